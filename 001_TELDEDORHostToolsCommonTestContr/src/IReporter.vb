@@ -1,0 +1,20 @@
+Public Interface IReporter
+
+    Enum ReportWindows
+        Standard
+        Other
+        Both
+    End Enum
+
+    'Report to details textbox
+    Sub Clear(ByVal aReportWindow As ReportWindows)
+    Sub Report(ByVal aReportWindow As ReportWindows, ByVal aReportText As String)
+
+    ''' <summary>
+    ''' Overloads let a 32-bit or a 64-bit bit field be passed with the same format string.
+    ''' </summary>
+    Sub ReportBits(ByVal aReportWindow As ReportWindows, ByVal aFormatString As String, ByVal aBitField As UInt32)
+    Sub ReportBits(ByVal aReportWindow As ReportWindows, ByVal aFormatString As String, ByVal aBitField As ULong)
+
+    Property ActiveReportWindow() As ReportWindows
+End Interface
