@@ -107,7 +107,9 @@ namespace XnlXcmpDevice
     {
         FRSM_SW_VERSION = 0x00,
         FRSM_HW_NAME = 0xC0,
-        FRSM_HW_VERSION = 0xC1
+        FRSM_HW_VERSION = 0xC1,
+        VERSION_INFO_TYPE_ACCY_SERIAL_NUMBER = 0xF1,
+        VERSION_INFO_TYPE_OTHER_TYPE_LITE_SOFTWARE_VERSION = 0xF2
     }
 
     /// <summary>

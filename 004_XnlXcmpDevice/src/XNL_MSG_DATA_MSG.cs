@@ -35,8 +35,8 @@ namespace XnlXcmpDevice
                 }
 
                 /* Update XNL header */
-                hdr.opcode = (ushort)xnl_config.xnl_opcode_t.DATA_MSG;                  /* Opcode */
-                hdr.protocol_id = (byte)xnl_config.xnl_protocol_id_t.XCMP_OVER_XNL;     /* Protocol ID */
+                hdr.opcode = (ushort)xnl_device.XNL_DATA_MSG_OPCODE_000B;                  /* Opcode */
+                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XCMP;     /* Protocol ID */
      
                 /* Tx flag reset if it exceeded 7 */
                 if (xnl_device.device.tx_flag > 7)
@@ -90,7 +90,7 @@ namespace XnlXcmpDevice
 
 
                 /* Update Tx Buffer before transmit*/
-                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_header_t.XNL_HEADER_SIZE, payload_data_ptr, payload_length);
+                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_device.XNL_HEADER_SIZE, payload_data_ptr, payload_length);
 
                 if (true == xnl_device.device.is_ack_feature_enabled)
                 {
@@ -101,13 +101,13 @@ namespace XnlXcmpDevice
                         xnl_device.device.is_ack_pending = true;
 
                         xnl_device.device.retry_message_size
-                            = (ushort)((ushort)xnl_header_t.XNL_HEADER_SIZE + payload_length);
+                            = (ushort)((ushort)xnl_device.XNL_HEADER_SIZE + payload_length);
 
                         // Copies the frame just assembled by xnl_tx_buffer. It must follow that
                         // call and come before the buffer is reused, so a retry can resend the
                         // same bytes.
                         xnl_config.xnl_tx_copy_to_retry_buffer(xnl_device.xnl_transmit_array_glb.ToArray(),
-                                            (ushort)(xnl_header_t.XNL_HEADER_SIZE + payload_length));
+                                            (ushort)(xnl_device.XNL_HEADER_SIZE + payload_length));
                        
                         // Cancelling first restarts the wait from this send rather than from an
                         // older schedule.
@@ -152,8 +152,8 @@ namespace XnlXcmpDevice
                 }
 
                 /* Update XNL header */
-                hdr.opcode = (ushort)xnl_config.xnl_opcode_t.DATA_MSG;                  /* Opcode */
-                hdr.protocol_id = (byte)xnl_config.xnl_protocol_id_t.XCMP_OVER_XNL;     /* Protocol ID */
+                hdr.opcode = (ushort)xnl_device.XNL_DATA_MSG_OPCODE_000B;                  /* Opcode */
+                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XCMP;     /* Protocol ID */
 
                 /* Tx flag reset if it exceeded 7 */
                 if (xnl_device.device.tx_flag > 7)
@@ -196,7 +196,7 @@ namespace XnlXcmpDevice
 
 
                 /* Update Tx Buffer before transmit*/
-                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_header_t.XNL_HEADER_SIZE, payload_data_ptr, payload_length);
+                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_device.XNL_HEADER_SIZE, payload_data_ptr, payload_length);
 
                 if (true == xnl_device.device.is_ack_feature_enabled)
                 {
@@ -205,10 +205,10 @@ namespace XnlXcmpDevice
                         xnl_device.device.is_ack_pending = true;
 
                         xnl_device.device.retry_message_size
-                            = (ushort)((ushort)xnl_header_t.XNL_HEADER_SIZE + payload_length);
+                            = (ushort)((ushort)xnl_device.XNL_HEADER_SIZE + payload_length);
 
                         xnl_config.xnl_tx_copy_to_retry_buffer(xnl_device.xnl_transmit_array_glb.ToArray(),
-                                            (ushort)(xnl_header_t.XNL_HEADER_SIZE + payload_length));
+                                            (ushort)(xnl_device.XNL_HEADER_SIZE + payload_length));
 
                         xnl_config.xnl_cancel_timer(xnl_config.XNL_MSG_ACK_TIMER);
                         xnl_config.xnl_schedule_timer(xnl_config.XNL_MSG_ACK_TIMER, 500);

@@ -17,8 +17,8 @@ namespace XnlXcmpDevice
             {
                 /* Update XNL header */
                 xnl_header_t hdr = new xnl_header_t();
-                hdr.opcode = (ushort)xnl_config.xnl_opcode_t.DATA_MSG_ACK;          /* Opcode */
-                hdr.protocol_id = (byte)xnl_config.xnl_protocol_id_t.XCMP_OVER_XNL; /* Protocol ID */
+                hdr.opcode = (ushort)xnl_device.XNL_DATA_MSG_ACK_OPCODE_000C;          /* Opcode */
+                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XCMP; /* Protocol ID */
                 hdr.xnl_flags = xnl_device.device.rx_flag;                          /* Flags */
 
                 hdr.destination_address = xnl_device.device.master_address;         /* Destination address */
@@ -35,7 +35,7 @@ namespace XnlXcmpDevice
                 }
 
                 /* Update Tx Buffer before transmit*/
-                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_header_t.XNL_HEADER_SIZE, null, 0);
+                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_device.XNL_HEADER_SIZE, null, 0);
 
                 /* Transmit the XNL Data Msg ack */
                 xnl_config.xnl_send_msg(xnl_device.device, xnl_device.xnl_transmit_array_glb, (ushort)(xnl_device.xnl_transmit_array_glb.Count));

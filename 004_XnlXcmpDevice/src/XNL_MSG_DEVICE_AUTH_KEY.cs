@@ -17,9 +17,9 @@ namespace XnlXcmpDevice
             {
                 /* Update XNL header */
                 xnl_header_t hdr = new xnl_header_t();
-                hdr.opcode = (ushort)xnl_config.xnl_opcode_t.DEVICE_AUTH_KEY_REQUEST;       /* Opcode */
+                hdr.opcode = (ushort)xnl_device.XNL_DEVICE_AUTH_KEY_REQUEST_OPCODE_0004;       /* Opcode */
                 // This is a link-layer XNL message, not XCMP-over-XNL.
-                hdr.protocol_id = (byte)xnl_config.xnl_protocol_id_t.XNL;                   /* Protocol ID */
+                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XNL_CTRL;                   /* Protocol ID */
                 hdr.xnl_flags = 0;                                                          /* Flags */
                 // The master address must already be known from the master status broadcast.
                 hdr.destination_address = xnl_device.device.master_address;                 /* Destination address */
@@ -29,7 +29,7 @@ namespace XnlXcmpDevice
 
 
                 /* Update Tx Buffer before transmit*/
-                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_header_t.XNL_HEADER_SIZE, null, 0);
+                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_device.XNL_HEADER_SIZE, null, 0);
 
                 /* Tx the XNL query message */
                 xnl_config.xnl_send_msg(xnl_device.device, xnl_device.xnl_transmit_array_glb, (ushort)(xnl_device.xnl_transmit_array_glb.Count));

@@ -78,8 +78,8 @@ namespace XnlXcmpDevice
 
                 xnl_encrypt_auth_key(encrypted_value);
 
-                hdr.opcode = (ushort)xnl_config.xnl_opcode_t.DEVICE_CONN_REQ;               /* Opcode */
-                hdr.protocol_id = (byte)xnl_config.xnl_protocol_id_t.XNL;                   /* Protocol ID */
+                hdr.opcode = (ushort)xnl_device.XNL_DEVICE_CONN_REQUEST_OPCODE_0006;               /* Opcode */
+                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XNL_CTRL;                   /* Protocol ID */
                 hdr.xnl_flags = 8;                                                          /* Flags */
                 hdr.destination_address = xnl_device.device.master_address;                 /* Destination address */
                 // Uses the temporary address, because the final device address is only assigned
@@ -104,7 +104,7 @@ namespace XnlXcmpDevice
                 encrypted_payload[11] = (byte)(encrypted_value[3] & 0x00ff);
 
                 /* Update Tx Buffer before transmit*/
-                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_header_t.XNL_HEADER_SIZE, encrypted_payload, hdr.payload_length);
+                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_device.XNL_HEADER_SIZE, encrypted_payload, hdr.payload_length);
 
                 /* Transmit the XNL Device connection request message */
                 xnl_config.xnl_send_msg(xnl_device.device, xnl_device.xnl_transmit_array_glb, (ushort)(xnl_device.xnl_transmit_array_glb.Count));

@@ -16,8 +16,8 @@ namespace XnlXcmpDevice
             {
                 /* Update XNL header */
                 xnl_header_t hdr = new xnl_header_t();
-                hdr.opcode = (ushort)xnl_config.xnl_opcode_t.DEVICE_MASTER_STATUS_QUERY;    /* Opcode */
-                hdr.protocol_id = (byte)xnl_config.xnl_protocol_id_t.XNL;                   /* Protocol ID */
+                hdr.opcode = (ushort)xnl_device.XNL_DEVICE_MASTER_QUERY_OPCODE_0003;    /* Opcode */
+                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XNL_CTRL;                   /* Protocol ID */
                 hdr.xnl_flags = 0;                                                          /* Flags */
                 hdr.destination_address = 0;                                                /* Destination address */
                 hdr.source_address = 0;                                                     /* Source address */
@@ -26,7 +26,7 @@ namespace XnlXcmpDevice
 
 
                 /* Update Tx Buffer before transmit*/
-                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_header_t.XNL_HEADER_SIZE, null, 0);
+                xnl_config.xnl_tx_buffer(hdr.ToByteArray(), (ushort)xnl_device.XNL_HEADER_SIZE, null, 0);
 
                 /* Transmit the XNL query message */
                 xnl_config.xnl_send_msg(xnl_device.device, xnl_device.xnl_transmit_array_glb, (ushort)(xnl_device.xnl_transmit_array_glb.Count));

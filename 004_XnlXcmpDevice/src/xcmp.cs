@@ -79,7 +79,7 @@ namespace XnlXcmpDevice
                     // the handshake, and any other opcode is reported as unsupported without being
                     // recorded.
                     case xcmp_states_t.XCMP_IDLE:
-                    case xcmp_states_t.WAITING_FOR_XCMP_DEVINIT_STATUS:
+                    case xcmp_states_t.WAITING_FOR_XCMP_DEVINIT:
                         switch (opcode)
                         {
                             case xcmp_msg_dev_init_status.XCMP_MSG_OPCODE_BROADCAST_DEVICE_INITIALIZATION_STATUS:
@@ -133,7 +133,7 @@ namespace XnlXcmpDevice
                                     // four bytes. On an exception inside the reader it is 0, which
                                     // is neither COMPLETE nor UPDATE, so the message counts as a
                                     // failure.
-                                    if (status_type == (byte)xcmp_dev_init_status_type_t.XCMP_DEVINIT_TYPE_COMPLETE)
+                                    if (status_type == (byte)xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_TYPE_COMPLETE)
                                     {
                                         /* Success - we're now ready to move on! */
                                         status = xcmp_return_value_t.XCMP_SUCCESS;
@@ -144,7 +144,7 @@ namespace XnlXcmpDevice
                                         // device sends COMPLETE.
                                         xnl_device.device.is_xcmp_authentication_complete = true;
                                     }
-                                    else if (status_type == (byte)xcmp_dev_init_status_type_t.XCMP_DEVINIT_TYPE_UPDATE)
+                                    else if (status_type == (byte)xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_TYPE_UPDATE)
                                     {
                                         /* ignoring updates */
                                         status = xcmp_return_value_t.XCMP_SUCCESS;
@@ -241,23 +241,23 @@ namespace XnlXcmpDevice
                                 status = (xcmp_return_value_t)xcmp_msg_radio_status.xcmp_msg_rx_radio_status_reply(payload_length);
                                 break;
 
-                            case xcmp_msg_vol_cntrl.XCMP_MSG_OPCODE_BROADCAST_VOLUME_CONTROL:
+                            case xcmp_msg_vol_cntrl.XCMP_MSG_OPCODE_BROADCAST_VOL_CNTRL:
                                 status = (xcmp_return_value_t)xcmp_msg_vol_cntrl.xcmp_msg_rx_volume_control_broadcast(payload_length);
                                 break;
 
-                            case xcmp_msg_vol_cntrl.XCMP_MSG_OPCODE_REPLY_VOLUME_CONTROL:
+                            case xcmp_msg_vol_cntrl.XCMP_MSG_OPCODE_REPLY_VOL_CNTRL:
                                 status = (xcmp_return_value_t)xcmp_msg_vol_cntrl.xcmp_msg_rx_volume_control_reply(payload_length);
                                 break;
 
-                            case xcmp_msg_tone_ctrl.XCMP_MSG_OPCODE_REPLY_TONE_CONTROL:
+                            case xcmp_msg_tone_ctrl.XCMP_MSG_OPCODE_REPLY_TONE_CNTRL:
                                 status = (xcmp_return_value_t)xcmp_msg_tone_ctrl.xcmp_msg_rx_tone_control_reply(payload_length);
                                 break;
 
-                            case xcmp_msg_tone_ctrl.XCMP_MSG_OPCODE_BROADCAST_TONE_CONTROL:
+                            case xcmp_msg_tone_ctrl.XCMP_MSG_OPCODE_BROADCAST_TONE_CNTRL:
                                 status = (xcmp_return_value_t)xcmp_msg_tone_ctrl.xcmp_msg_rx_tone_control_bcast(payload_length);
                                 break;
 
-                            case xcmp_msg_pu_input.XCMP_MSG_OPCODE_BROADCAST_PUI:
+                            case xcmp_msg_pu_input.XCMP_MSG_OPCODE_BROADCAST_PU_INPUT:
                                 status = (xcmp_return_value_t)xcmp_msg_pu_input.xcmp_msg_rx_physical_user_input_bcast(payload_length);
                                 break;
 

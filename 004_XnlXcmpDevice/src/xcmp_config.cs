@@ -151,11 +151,11 @@ namespace XnlXcmpDevice
             try
             {
                 // Only successful replies are examined. Failed results are ignored.
-                if (vol_ctl_rep.result == (byte)xnl_msg_result_code_t.XNL_MSG_RESULT_CODE_SUCC)
+                if (vol_ctl_rep.result == (byte)xcmp_reply_result_t.REPLY_SUCCESS)
                 {
                     switch (vol_ctl_rep.function)
                     {
-                        case xcmp_msg_vol_cntrl.XCMP_MSG_FUNC_VOL_CTRL_REQUEST_GET_VOLUME:
+                        case xcmp_msg_vol_cntrl.XCMP_MSG_VOL_CTRL_FUNC_REPLY_VOLUME:
                             // A GET_VOLUME reply carries its volume only when the payload is at
                             // least 7 bytes long.
                             if (payload_length >= 7)
@@ -163,8 +163,8 @@ namespace XnlXcmpDevice
                             }
                             break;
 
-                        case xcmp_msg_vol_cntrl.XCMP_MSG_FUNC_VOL_CTRL_REQUEST_INCREASE:
-                        case xcmp_msg_vol_cntrl.XCMP_MSG_FUNC_VOL_CTRL_REQUEST_DECREASE:
+                        case (byte)xcmp_msg_volume_ctrl_function_t.INCREMENT:
+                        case (byte)xcmp_msg_volume_ctrl_function_t.DECREMENT:
                             break;
                         default:
                             break;
@@ -192,7 +192,7 @@ namespace XnlXcmpDevice
         {
             try
             {
-                if (tone_ctrl_rep.result == (byte)xnl_msg_result_code_t.XNL_MSG_RESULT_CODE_SUCC)
+                if (tone_ctrl_rep.result == (byte)xcmp_reply_result_t.REPLY_SUCCESS)
                 {
                 }
             }
@@ -222,7 +222,7 @@ namespace XnlXcmpDevice
                 switch (pui_brdcst_msg.id)
                 {
 
-                    case (byte)pui_id_t.PUI_VOLUME_CONTROL_ID:
+                    case (byte)xcmp_msg_pu_input.PUI_ID_ROTATORY_VOLUME:
                         if (pui_brdcst_msg.state == (byte)pui_volume_control_state_t.PUI_VOLUME_CONTROL_IDLE)
                         {
                         }
@@ -326,10 +326,10 @@ namespace XnlXcmpDevice
             {
                 // Only accepted replies with the DINC type update the profile. Rejected replies
                 // keep the earlier value.
-                if (audio_filt_rep.result == (byte)xcmp_message_accepted_balance_t.XCMP_MSG_RESULT_CODE_ACCEPTED)
+                if (audio_filt_rep.result == (byte)xcmp_reply_result_t.REPLY_SUCCESS)
                 {
                     /* Check to see if the type response reply is for requested DINC */
-                    if (audio_filt_rep.type == (byte)xcmp_msg_audio_filter_type_t.XCMP_MSG_AUDIO_FILT_TYPE_DINC_INDEX)
+                    if (audio_filt_rep.type == (byte)xcmp_msg_audio_filter.AUDIO_FILTER_TYPE_DINC)
                     {
                         /* Note : Increment profile msg returned by XCMP_AUDIO_FILTER by 1
                         Profile B (5V/5V) - Return 1 in MAIN App, Send back 1 to XNL App
@@ -355,7 +355,7 @@ namespace XnlXcmpDevice
             try
             {
                 /* Check to see if the type of XCMP_AUDIO_FILTER broadcast is for DINC */
-                if (audio_filt_bcast.type == (byte)xcmp_msg_audio_filter_type_t.XCMP_MSG_AUDIO_FILT_TYPE_DINC_INDEX)
+                if (audio_filt_bcast.type == (byte)xcmp_msg_audio_filter.AUDIO_FILTER_TYPE_DINC)
                 {
                     /* Note : Increment profile msg returned by XCMP_AUDIO_FILTER by 1
                        Profile B (5V/5V) - Return 1 in MAIN App, Send back 1 to XNL App
@@ -386,15 +386,15 @@ namespace XnlXcmpDevice
 
                 switch (ver_info)
                 {
-                    case version_info_type_t.VEROSION_INFO_TYPE_FIRMWARE_VERSION_NUMBER:
+                    case version_info_type_t.FRSM_SW_VERSION:
                     case version_info_type_t.VERSION_INFO_TYPE_ACCY_SERIAL_NUMBER:
                     case version_info_type_t.VERSION_INFO_TYPE_OTHER_TYPE_LITE_SOFTWARE_VERSION:
-                        xcmp_msg_ver_info.xcmp_msg_tx_version_info_reply((byte)xnl_msg_result_code_t.XNL_MSG_RESULT_CODE_SUCC, fw_version_num, FRSM_SW_VERSION_BUFFER_SIZE);
+                        xcmp_msg_ver_info.xcmp_msg_tx_version_info_reply((byte)xcmp_reply_result_t.REPLY_SUCCESS, fw_version_num, FRSM_SW_VERSION_BUFFER_SIZE);
                         break;
 
                     // Any other type gets an INVALID result with no data.
                     default:
-                        xcmp_msg_ver_info.xcmp_msg_tx_version_info_reply((byte)xnl_msg_result_code_t.XNL_MSG_RESULT_CODE_INVALID, null, (byte)0);
+                        xcmp_msg_ver_info.xcmp_msg_tx_version_info_reply((byte)xcmp.INVALID_MSG_REPLY_RESULT_CODE, null, (byte)0);
                         break;
                 }
             }
@@ -416,7 +416,7 @@ namespace XnlXcmpDevice
                 // present.
                 if (payload_size >= FRSM_INVALID_VER_REQ_MES_SIZE)
                 {
-                    if (ver_info_rep.result == (byte)xnl_msg_result_code_t.XNL_MSG_RESULT_CODE_SUCC)
+                    if (ver_info_rep.result == (byte)xcmp_reply_result_t.REPLY_SUCCESS)
                     {
                         // && binds tighter than ||, so this reads as value[1]=='0' OR
                         // (value[1]=='1' AND value[2]=='0').
@@ -427,11 +427,11 @@ namespace XnlXcmpDevice
                 }
                 else if (payload_size == 1)
                 {
-                    if (ver_info_rep.result == (byte)xnl_msg_result_code_t.XNL_MSG_RESULT_CODE_SUCC
-                    && (ver_info_rep.value[0] == (byte)version_info_type_t.VEROSION_INFO_TYPE_FIRMWARE_VERSION_NUMBER))
+                    if (ver_info_rep.result == (byte)xcmp_reply_result_t.REPLY_SUCCESS
+                    && (ver_info_rep.value[0] == (byte)version_info_type_t.FRSM_SW_VERSION))
                     {
                         /* Request the firmware version. */
-                        xcmp_msg_ver_info.xcmp_msg_tx_version_info_request((byte)version_info_type_t.VEROSION_INFO_TYPE_FIRMWARE_VERSION_NUMBER);
+                        xcmp_msg_ver_info.xcmp_msg_tx_version_info_request((byte)version_info_type_t.FRSM_SW_VERSION);
                     }
                 }
             }

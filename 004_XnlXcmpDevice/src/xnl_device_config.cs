@@ -129,15 +129,17 @@ namespace XnlXcmpDevice
         #endregion
 
         /// <summary>
-        /// Each call adds another Elapsed handler, so a timer scheduled n times raises the expiry
-        /// handling n times per tick.
+        /// The Elapsed handler is attached once per timer, so each expiry is handled once.
         /// </summary>
         public static void xnl_schedule_timer(Timer timer, int delay)
         {
             timer.Interval = delay;
-            timer.Elapsed += (sender, args) => xnlTimer_Elapsed(timer);
+            timer.Elapsed -= xnlTimer_Tick;
+            timer.Elapsed += xnlTimer_Tick;
             timer.Start();
         }
+
+        private static void xnlTimer_Tick(object sender, ElapsedEventArgs args) => xnlTimer_Elapsed((Timer)sender);
 
         public static void xnl_cancel_timer(Timer timer)
         {
@@ -160,7 +162,7 @@ namespace XnlXcmpDevice
         /// Queues the header bytes and then the payload bytes onto the shared transmit queue; the
         /// order forms the wire message.
         /// </summary>
-        public static void xnl_tx_buffer(byte[] xnl_msg_ptr, byte xnl_msg_size, byte[] payload_ptr, UInt16 payload_size)
+        public static void xnl_tx_buffer(byte[] xnl_msg_ptr, UInt16 xnl_msg_size, byte[] payload_ptr, UInt16 payload_size)
         {
             try
             {

@@ -109,12 +109,12 @@ namespace XnlXcmpDevice
                 // their defaults, yet the message is still sent.
                 switch (function)
                 {
-                    case xcmp_msg_volume_ctrl_function_t.XCMP_MSG_VOL_CTRL_FUNC_SET_VOLUME:
+                    case xcmp_msg_volume_ctrl_function_t.SPECIFIED_VALUE:
                         xcmp_msg.function = XCMP_MSG_VOL_CTRL_FUNC_SET_VOLUME;
                         xcmp_msg.volume_data = current_volume;
                         break;
 
-                    case xcmp_msg_volume_ctrl_function_t.XCMP_MSG_VOL_CTRL_FUNC_REPLY_VOLUME:
+                    case xcmp_msg_volume_ctrl_function_t.REPLY_CURR_VOL_SETTING:
                         xcmp_msg.function = XCMP_MSG_VOL_CTRL_FUNC_REPLY_VOLUME;
                         xcmp_msg.volume_data = current_volume;
                         break;
