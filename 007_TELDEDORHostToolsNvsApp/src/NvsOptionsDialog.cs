@@ -191,6 +191,16 @@ namespace TELDEDOR.HostTools.NvsApp
                 }
             }
 
+            // Mono raises no grid validation when OK takes the focus, and never raises
+            // RowValidating, so a pending cell edit and each row's start + length are checked here.
+            res &= dataGridExclusions.EndEdit();
+            foreach (DataGridViewRow row in dataGridExclusions.Rows)
+            {
+                DataGridViewCellCancelEventArgs rowCheck = new DataGridViewCellCancelEventArgs(0, row.Index);
+                dataGridExclusions_RowValidating(dataGridExclusions, rowCheck);
+                res &= !rowCheck.Cancel;
+            }
+
             return res;
         }
 
@@ -246,13 +256,13 @@ namespace TELDEDOR.HostTools.NvsApp
                     EXCLUDE_REGION_REG_KEY_NAME_PREFIX,
                     xi);
 
-                // Registry.GetValue returns null only when the region key is missing, and returns
-                // the supplied default when just the value is missing. So this test asks whether
+                // With a null default, Registry.GetValue gives null when the region key or value is
+                // missing (Mono returns the default even for a missing key). So this test asks whether
                 // the slot was ever saved, and an unsaved slot keeps the constructor default.
                 if (Registry.GetValue(
                     regionKey,
                     EXCLUDE_REGION_ENABLE_REG_VALUE_NAME,
-                    0) != null)
+                    null) != null)
                 {
                     bool enabled = Convert.ToUInt32(Registry.GetValue(
                         regionKey,
@@ -364,11 +374,13 @@ namespace TELDEDOR.HostTools.NvsApp
 
 
                 WriteRegistry();
+                // Set here, not on buttonOK: Mono raises the closing events as soon as the button
+                // sets it, before this handler runs, and resetting it then still closes the form.
+                DialogResult = DialogResult.OK;
             }
             else
             {
-                // buttonOK carries DialogResult.OK, which would close the form after this handler.
-                // Resetting it keeps the dialog open, and no option is copied out.
+                // DialogResult stays None, so the dialog stays open and no option is copied out.
                 DialogResult = DialogResult.None;
             }
         }
