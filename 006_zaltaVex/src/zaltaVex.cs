@@ -138,7 +138,7 @@ namespace zaltaVex
 						break;
 					}
 
-					if (recv == null) // no response = connection closed
+					if (rval == 0) // no response = connection closed
 					{
 						Debug.WriteLine(MethodBase.GetCurrentMethod().Name + ": The connection has been closed!!!");
 						break;
