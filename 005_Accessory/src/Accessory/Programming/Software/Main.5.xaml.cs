@@ -249,13 +249,13 @@ namespace Accessory.Programming.Software
                             {
                                 lbl.Foreground = Brushes.Red; //error
                                 lbl.IsEnabled = false;
-                                tbx.Text = cpElement.Value.defaultValue.ToString();
+                                tbx.Text = HexWords(cpElement.Value.defaultValue, cpElement.Value.size);
                             }
                             else
                             {
                                 lbl.Foreground = Brushes.Black;
                                 tbx.IsEnabled = true;
-                                tbx.Text = cpElement.Value.value.ToString();
+                                tbx.Text = HexWords(cpElement.Value.value, cpElement.Value.size);
                             }
                         }
                     }
@@ -320,7 +320,7 @@ namespace Accessory.Programming.Software
                 TextBox tbx = new TextBox();
                 tbx.IsReadOnly = true;
                 tbx.Background = Brushes.White;
-                tbx.Text = cpElement.value.ToString();
+                tbx.Text = HexWords(cpElement.value, cpElement.size);
                 tbx.Width = 150;
                 tbx.Height = 20;
                 tbx.FontSize = 11;

@@ -1,6 +1,7 @@
 using accyBT;
 using accyUtils;
 using apsUtils;
+using zaltaVex;
 using InTheHand.Net;
 using InTheHand.Net.Sockets;
 using Microsoft.Win32;

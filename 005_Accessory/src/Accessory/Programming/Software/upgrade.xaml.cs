@@ -2076,7 +2076,7 @@ namespace Accessory.Programming.Software
                                             Thread.Sleep(1000);
                                         }
 
-                                        return;
+                                        continue;
                                     }
 
                                     // Cleared before the DSP DFU request so only its reply can end
@@ -2109,7 +2109,7 @@ namespace Accessory.Programming.Software
                                         "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
                                         wtr.WriteLine("Unable to enter DSP DFU: " + DateTime.Now.ToString("hh:mm:ss_MMddyyyy") + System.Environment.NewLine);
                                         wtr.Flush();
-                                        return;
+                                        continue;
                                     }
 
                                     // DSP entry credits 5 s, matching its 5 s allowance in
@@ -2155,7 +2155,7 @@ namespace Accessory.Programming.Software
                                         "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
                                         wtr.WriteLine("DSP failed to upgrade: " + DateTime.Now.ToString("hh:mm:ss_MMddyyyy") + System.Environment.NewLine);
                                         wtr.Flush();
-                                        return;
+                                        continue;
                                     }
 
                                     FileStream atmelFile = new FileStream(upakImage, FileMode.Open, FileAccess.Read);
