@@ -23,7 +23,8 @@ namespace TELDEDOR.HostTools.ConfigApp
         {
             DataSourceUnknown,
             DataSourceDevice,
-            DataSourceText
+            DataSourceHtfFile,
+            DataSourceBinFolder
         }
 
         #region File Menu Events

@@ -74,7 +74,7 @@ namespace TELDEDOR.HostTools.ConfigApp
 
         private AdvTree GetActiveTree()
         {
-            if (GetUIMode() == UIMode.ChipVersion)
+            if (GetUIMode() == UIMode.Chip)
                 return advTreeChips;
             else
                 return advTreeKeys;
@@ -204,11 +204,11 @@ namespace TELDEDOR.HostTools.ConfigApp
             MessageHandler.DebugEntry();
             string stringFilter = toolStripTextBoxDynamicFilter.Text.ToUpperInvariant();
             bool bStringFiltering = !string.IsNullOrEmpty(stringFilter);
-            bool setFiltering = menuItemViewShowOnlySet.Checked;
+            bool setFiltering = menuItemViewShowOnlySet.Checked && advTree == advTreeKeys;
             // Despite its name, this flag is true when the "show internal keys" menu item is
             // unchecked, so the code below hides internal keys while the item is unchecked and
             // shows them only when it is checked.
-            bool showInternalKeys = !menuItemViewShowInternalKeys.Checked;
+            bool showInternalKeys = !menuItemViewShowInternalKeys.Checked && advTree == advTreeKeys;
             advTree.BeginUpdate();
             try
             {

@@ -107,7 +107,7 @@ namespace TELDEDOR.HostTools.ConfigApp
             MessageHandler.DebugExit();
         }
 
-        private void SetupLayerDisplayArea(bool isHidingLayers, bool canAddRawKey)
+        private void SetupLayerDisplayArea(bool canAddRawKey, bool isHidingLayers)
         {
             MessageHandler.DebugEntry();
             layerFilter1.Visible = !isHidingLayers;

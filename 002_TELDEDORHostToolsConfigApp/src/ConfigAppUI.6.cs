@@ -24,7 +24,7 @@ namespace TELDEDOR.HostTools.ConfigApp
         {
             MessageHandler.DebugEntry();
 
-            if (MessageHandler.IsDebugLevelEnabled(DebugLevel.DebugBasic))
+            if (MessageHandler.IsDebugLevelEnabled(DebugLevel.Basic))
             {
                 MessageHandler.DebugBasic("Detected debug logging on - app may be slow!");
                 if (MessageBox.Show("Warning - Debug logging is currently enabled.\n" +
@@ -42,10 +42,10 @@ namespace TELDEDOR.HostTools.ConfigApp
 
                     // Logging is switched off per group for this run only; the four groups match
                     // the four messages logged above, which are written before logging stops.
-                    MessageHandler.SetDebugLevel(DebugLevel.DebugAll, false, Group.ConfigApp);
-                    MessageHandler.SetDebugLevel(DebugLevel.DebugAll, false, Group.ConfigServ);
-                    MessageHandler.SetDebugLevel(DebugLevel.DebugAll, false, Group.ConfigCore);
-                    MessageHandler.SetDebugLevel(DebugLevel.DebugAll, false, Group.CommonUtil);
+                    MessageHandler.SetDebugLevel(DebugLevel.All, false, Group.Application);
+                    MessageHandler.SetDebugLevel(DebugLevel.All, false, Group.ConfigFwManagedLib);
+                    MessageHandler.SetDebugLevel(DebugLevel.All, false, Group.ConfigToolsCoreFrameworkLib);
+                    MessageHandler.SetDebugLevel(DebugLevel.All, false, Group.Utility);
                 }
                 else
                 {
@@ -79,7 +79,7 @@ namespace TELDEDOR.HostTools.ConfigApp
             statusStripLastLoad.Visible = false;
 
             // Parse the command-line options:
-            string inputFile = this.GetCmdLineOptionStr("-input", ".htf");
+            string inputFile = GetCmdLineOptionStr("-input", ".htf");
             // A relative path is made absolute against the current directory at startup; if
             // resolution throws (invalid characters, bad format), the input file is dropped rather
             // than aborting startup.
@@ -97,7 +97,7 @@ namespace TELDEDOR.HostTools.ConfigApp
             // database (SDB file) to use (comprising the device metadata and
             // the locally-stored key values).
             bool metadataLoaded = false;
-            string db = this.GetCmdLineOptionStr("-database", ".sdb");
+            string db = GetCmdLineOptionStr("-database", ".sdb");
             // An empty result covers both a missing option and one rejected by
             // GetCmdLineOptionStr, so either case falls back to the stored default.
             if (string.IsNullOrEmpty(db))
