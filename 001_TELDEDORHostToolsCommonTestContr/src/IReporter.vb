@@ -4,6 +4,28 @@ Public Interface IReporter
         Standard
         Other
         Both
+        ' Names the test classes use for the same panes.
+        Main = Standard
+        DEFAULT_WINDOW = Standard
+        REPORT = Standard
+        CONSOLE = Standard
+        TESTER_IF = Standard
+        RPT_INFO = Standard
+        RPT_ERROR = Standard
+        LIVE = Standard
+        HyperTerminal = Standard
+        Results = Standard
+        RESULT = Standard
+        SIGNAL = Standard
+        TEST_WINDOW = Standard
+        TEXT = Standard
+        Table = Other
+        STATS_WINDOW = Other
+        INFO = Other
+        MainError = Both
+        SUMMARY_WINDOW = Both
+        ALERTS = Both
+        All = Both
     End Enum
 
     'Report to details textbox

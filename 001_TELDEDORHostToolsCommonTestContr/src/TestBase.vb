@@ -3,6 +3,10 @@ Imports TELDEDOR.HostTools.Common.Util
 
 Public MustInherit Class TestBase
 
+  ' Results of RunTest and PerformContinuousTest.
+  Public Const RESULT_SUCCESS As Integer = 1
+  Public Const RESULT_FAILURE As Integer = 0
+
   ''' <summary>
   ''' These two fields are Shared, so every test in the process uses one device control and one
   ''' reporter, and setting either from any test replaces it for all.

@@ -251,7 +251,7 @@ Partial Public Class TestControlBase
         'TestControlBase
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
-        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
         Me.Controls.Add(Me.ButtonHelp)
         Me.Controls.Add(Me.ButtonClose)
         Me.Controls.Add(Me.GroupBoxTestResults)

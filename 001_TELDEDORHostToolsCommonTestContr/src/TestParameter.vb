@@ -28,6 +28,29 @@ Public Class TestParameter
         x8   ' 8  Hex digits
         x12  ' 12 Hex digits (48bit)
         x16  ' 16 Hex digits (64Bit)
+        ' Names the test classes use for the same types.
+        [Integer] = ui
+        INT_DECIMAL = ui
+        INT_HEX_DECIMAL = ui
+        u32 = ui
+        INDEX = ui
+        LONG_Renamed = ui
+        UINT = ui
+        UNSIGNED_INTEGER_LIST_BOX = ui
+        [ENUM] = ui
+        RANGE = ui
+        u8 = ub
+        u16 = us
+        UNSIGNED_SHORT_INTEGER = us
+        s16 = ss
+        NUMERIC = ss
+        ValueSeparatedByCommas = ss
+        Power = ml
+        Hex = x
+        Hex4 = x4
+        INT_HEX = x8
+        HEX_NUMBER = x8
+        BLUETOOTH_ADDRESS = x12
     End Enum
 
     Private ReadOnly mName As String
@@ -350,6 +373,10 @@ Public Class TestParameter
     ''' aDefaultValue goes to mValue only. x12 and x16 read mValue64, d reads mValueDouble and ml
     ''' reads the array, so those need their own overloads.
     ''' </summary>
+    Public Sub New(ByVal aName As String, ByVal aDefaultValue As Long)
+        Me.New(aName, aDefaultValue, DataType.ui)
+    End Sub
+
     Public Sub New(ByVal aName As String, ByVal aDefaultValue As Long, ByVal aType As DataType)
         MyBase.New()
         Me.mName = aName

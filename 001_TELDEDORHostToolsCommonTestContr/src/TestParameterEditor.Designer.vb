@@ -60,7 +60,7 @@ Partial Class TestParameterEditor
         'TestParameterEditor
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
-        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
         Me.Controls.Add(Me.ComboBoxValue)
         Me.Controls.Add(Me.LabelText)
         Me.Controls.Add(Me.TextBoxValue)

@@ -39,7 +39,7 @@ Partial Class BlueTest3App
         'BlueTest3App
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
-        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
         Me.ClientSize = New System.Drawing.Size(534, 566)
         Me.Controls.Add(Me.BlueTest3Control1)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog

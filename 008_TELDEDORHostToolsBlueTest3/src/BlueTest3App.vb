@@ -86,12 +86,17 @@ Public Class BlueTest3App
             AddHandler Me.ContextMenu.MenuItems.Add(IDS_ABOUT).Click, AddressOf MenuAbout_Click
 
             'now do the complicated Windows API calls to add to the upper left corner menu...
-            Dim hSysMenu As Integer = GetSystemMenu(Me.Handle.ToInt32, False)
-            ' A zero flag on the next two calls means a plain text item, and append order is menu
-            ' order: separator, tester setup, then About.
-            AppendMenu(hSysMenu, MF_SEPARATOR, 0, CType(Nothing, String))
-            AppendMenu(hSysMenu, 0, IDM_TESTER_IF, IDS_TESTER_IF)
-            AppendMenu(hSysMenu, 0, IDM_ABOUT, IDS_ABOUT)
+            ' Where user32 is missing (Mono on Linux) there is no system menu to extend; the
+            ' context menu above still offers both items.
+            Try
+                Dim hSysMenu As Integer = GetSystemMenu(Me.Handle.ToInt32, False)
+                ' A zero flag on the next two calls means a plain text item, and append order is menu
+                ' order: separator, tester setup, then About.
+                AppendMenu(hSysMenu, MF_SEPARATOR, 0, CType(Nothing, String))
+                AppendMenu(hSysMenu, 0, IDM_TESTER_IF, IDS_TESTER_IF)
+                AppendMenu(hSysMenu, 0, IDM_ABOUT, IDS_ABOUT)
+            Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+            End Try
 
             Me.BlueTest3Control1.HelpFilePath = System.IO.Path.GetDirectoryName( _
                 System.Reflection.Assembly.GetExecutingAssembly.Location) + _

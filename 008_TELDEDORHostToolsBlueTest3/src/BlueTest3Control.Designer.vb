@@ -27,7 +27,7 @@ Partial Class BlueTest3Control
         'BlueTest3Control
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
-        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
         Me.Name = "BlueTest3Control"
         Me.ResumeLayout(False)
         Me.PerformLayout()

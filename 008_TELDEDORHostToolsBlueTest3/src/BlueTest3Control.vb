@@ -380,6 +380,9 @@ Public Class BlueTest3Control
             Else
                 AddTest(New SetFreqTrimsCda2Test())
             End If
+        ElseIf TestEngine.ChipFamily = 1 Then
+            AddTest(New GetFreqOffsetTest())
+            AddTest(New SetHcFreqTrimTestReg())
         End If
         AddTest(NoTest.Instance)
 

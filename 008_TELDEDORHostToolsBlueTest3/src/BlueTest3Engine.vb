@@ -96,6 +96,28 @@ End Class
 ''' </summary>
 Public Class RadTxEnhancedTest
     Inherits RadEnhancedTest
+
+    ''' <summary>
+    ''' PerformTest reads the parameters by index, so their order must match it.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New("ENHANCED TX")
+        Parameters.Add(New TestParameter($"Channel (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter("Packet Type", CLng(EnhPacketType.DH5), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(EnhPacketType)))
+        Parameters.Add(New TestParameter("Payload length (bytes)", 339, TestParameter.DataType.UNSIGNED_SHORT_INTEGER))
+        Parameters.Add(New TestParameter("ACL min payload length (bytes)", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter("User payload", 0, TestParameter.DataType.HEX_NUMBER))
+        Parameters.Add(New TestParameter("SCO index", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter($"LT Address (0-{mMaxLtAddr})", 1, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter($"Hop offset (0-{MAX_HOP_OFFSET})", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter($"Edge channels to remove (0-{MAX_EDGE_CHANNELS})", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter("Channel usage", CLng(ChannelUsage.ALL), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(ChannelUsage)))
+        Parameters.Add(New TestParameter("Payload bit pattern", CLng(EnhPayloadBitPattern.PSEUDO_RANDOM_BS9), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(EnhPayloadBitPattern)))
+        ' Zero keeps the test running until it is stopped.
+        Parameters.Add(New TestParameter("Packet limit", 0, TestParameter.DataType.UINT))
+        Parameters.Add(New TestParameter("Radio gain", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter($"Power (0-{mMaxPowerLevel})", mMaxPowerLevel, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    End Sub
     Public Overrides Function PerformTest() As Integer
         ' Parameters are read either way, but validation and the start only run if
         ' StopIfRequired returned 1.
@@ -189,6 +211,30 @@ End Class
 Public Class RadRxEnhancedTest
     Inherits RadEnhancedTest
     Protected Const MAX_RX_SW_GAIN As Byte = 5
+
+    ''' <summary>
+    ''' PerformTest reads the parameters by index, so their order must match it.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New("ENHANCED RX")
+        ContinuousEnabled = True
+        Parameters.Add(New TestParameter($"Channel (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter("Packet Type", CLng(EnhPacketType.DH5), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(EnhPacketType)))
+        Parameters.Add(New TestParameter("Payload length (bytes)", 339, TestParameter.DataType.UNSIGNED_SHORT_INTEGER))
+        Parameters.Add(New TestParameter("Sweep gap", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter("Slots to wait", 0, TestParameter.DataType.UINT))
+        Parameters.Add(New TestParameter("Receive type", CLng(SignalType.BURSTING), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(SignalType)))
+        Parameters.Add(New TestParameter($"LT Address (0-{mMaxLtAddr})", 1, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter($"Hop offset (0-{MAX_HOP_OFFSET})", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter($"Edge channels to remove (0-{MAX_EDGE_CHANNELS})", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter("Channel usage", CLng(ChannelUsage.ALL), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(ChannelUsage)))
+        Parameters.Add(New TestParameter("Payload bit pattern", CLng(EnhPayloadBitPattern.PSEUDO_RANDOM_BS9), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(EnhPayloadBitPattern)))
+        ' Zero keeps the test running until it is stopped.
+        Parameters.Add(New TestParameter("Packet limit", 0, TestParameter.DataType.UINT))
+        Parameters.Add(New TestParameter("Radio gain", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter($"RX SW gain (0-{MAX_RX_SW_GAIN})", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+        Parameters.Add(New TestParameter("Report interval (s)", 1, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    End Sub
 
     Private mReportIntervalSecs As Byte
     Private mPacketLimit As UInt32

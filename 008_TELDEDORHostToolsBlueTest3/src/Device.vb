@@ -253,7 +253,7 @@ Public Class Device
 
                 mAppDisabled = (lRes = 1)
 
-                If Not Connected Then
+                If Connected Then
                     If mAppDisabled Then
                         mReporter.Report(IReporter.ReportWindows.RPT_ERROR, "Device application disabled")
                     Else

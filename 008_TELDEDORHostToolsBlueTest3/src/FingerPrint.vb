@@ -326,6 +326,20 @@ Public Class StartAudioToneTest
     ''' </summary>
     Private Const REPEAT_PERIOD_MS As UShort = 50000
 
+    ''' <summary>
+    ''' PerformTest reads 0 sink device, 1 instance, 2 channel. The tone restarts every
+    ''' REPEAT_PERIOD_MS while it runs.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New("Audio Tone Start")
+        ContinuousEnabled = True
+        Parameters.Add(New TestParameter("Sink Device", CType(StreamDevice.CODEC, UInt32), TestParameter.DataType.INT_DECIMAL, GetType(StreamDevice)))
+        Parameters.Add(New TestParameter("Sink Instance", CType(0, UInt32), TestParameter.DataType.INT_DECIMAL))
+        Parameters.Add(New TestParameter("Sink Channel", CType(0, UInt32), TestParameter.DataType.INT_DECIMAL))
+        ' Tone message: message id 1, then (frequency Hz, duration ms) pairs, ended by 0.
+        RINGTONE_MESSAGE = New UShort() {1, 880, 200, 659, 200, 880, 400, 0}
+    End Sub
+
     Public Overrides Function PerformTest() As Integer
 
         Dim streamDevId As StreamDevice = CType(Parameters.Item(0).Value, StreamDevice)
@@ -502,6 +516,10 @@ End Class
 ''' </summary>
 Public Class StopAudioToneTest
     Inherits AudioToneTest
+
+    Public Sub New()
+        MyBase.New("Audio Tone Stop")
+    End Sub
 
     Public Overrides Function PerformTest() As Integer
 

@@ -21,7 +21,7 @@ Public MustInherit Class QHciRadioBtPowerTableTestCda2
    End Sub
 
    Protected Function ReadPowerTable(ByVal dataLen As UInt16, ByRef data() As Byte, ByRef readDataLen As UInt16) As Integer
-      Dim result As Integer = TestEngine.teNvmTagReadEx(TestEngine.TestEngineHandle, NVM_TAG_ID_TX_POWER_CTRL_TX_POWER_TABLE, dataLen, data, readDataLen)
+      Dim result As Integer = Global.TestEngine.teNvmTagReadEx(TestEngine.TestEngineHandle, NVM_TAG_ID_TX_POWER_CTRL_TX_POWER_TABLE, dataLen, data, readDataLen)
 
       ' Result values other than 0 and 1 are returned without a message.
       If result = 0 Then  'ERROR
@@ -39,7 +39,7 @@ Public MustInherit Class QHciRadioBtPowerTableTestCda2
    End Function
 
    Protected Function WritePowerTable(ByVal dataLen As UInt16, ByRef data() As Byte) As Integer
-      Dim result As Integer = TestEngine.teNvmTagWriteEx(TestEngine.TestEngineHandle, NVM_TAG_ID_TX_POWER_CTRL_TX_POWER_TABLE, dataLen, data)
+      Dim result As Integer = Global.TestEngine.teNvmTagWriteEx(TestEngine.TestEngineHandle, NVM_TAG_ID_TX_POWER_CTRL_TX_POWER_TABLE, dataLen, data)
 
       If result <> 1 Then
          mReporter.Report(IReporter.ReportWindows.Results, String.Format("ERROR: NVM write failed for tag ID {0}", NVM_TAG_ID_TX_POWER_CTRL_TX_POWER_TABLE))
@@ -58,7 +58,7 @@ Public MustInherit Class QHciRadioBtPowerTableTestCda2
          Dim writeData(255) As Byte
          Dim writeDataLen As Byte = 1
          writeData(0) = 0
-         result = TestEngine.teNvmTagWrite(TestEngine.TestEngineHandle, NVM_TAG_ID_RADIO_CONFIGURATIONS_TEMP_COMP_EN, writeDataLen, writeData)
+         result = Global.TestEngine.teNvmTagWrite(TestEngine.TestEngineHandle, NVM_TAG_ID_RADIO_CONFIGURATIONS_TEMP_COMP_EN, writeDataLen, writeData)
          If result <> 1 Then
             mReporter.Report(IReporter.ReportWindows.Results, String.Format("ERROR: NVM write failed for tag ID {0}", NVM_TAG_ID_RADIO_CONFIGURATIONS_TEMP_COMP_EN))
          Else

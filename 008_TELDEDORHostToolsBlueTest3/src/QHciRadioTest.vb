@@ -42,6 +42,7 @@ Public MustInherit Class QHciRadioTest
         <Description("3-DH3")> THREE_DH3 = 43
         <Description("2-DH5")> TWO_DH5 = 46
         <Description("3-DH5")> THREE_DH5 = 47
+        <Description("3-DH5")> DH5_3 = THREE_DH5
         <Description("2-EV3")> TWO_EV3 = 54
         <Description("3-EV3")> THREE_EV3 = 55
         <Description("2-EV5")> TWO_EV5 = 60
@@ -74,6 +75,9 @@ Public MustInherit Class QHciRadioTest
     Protected Const DEFAULT_BREDR_CHANNEL As Byte = 39
     Protected Const MAX_POWER_TABLE_ENTRIES As Byte = 12
     Protected Const MAX_LTADDR As Byte = 7
+    Protected Const mMaxBredrChannel As Byte = MAX_BREDR_CHANNEL
+    Protected Const mMaxLeChannel As Byte = MAX_LE_CHANNEL
+    Protected Const mMaxLtAddr As Byte = MAX_LTADDR
     Protected Const DEFAULT_LTADDR As Byte = 1
     Protected Const MAX_HOP_CHANNELS As Integer = 5
     Protected Const MAX_QHS_PAYLOAD_LEN As UInt16 = 1023
@@ -152,7 +156,7 @@ Public MustInherit Class QHciRadioTest
         Dim pktsRdTotal As ULong
         Dim bitErrsTotal As ULong
 
-        result = TestEngine.teRadRxGetStats(TestEngine.TestEngineHandle, packetLen, pktsRd, accCodeErrs, hecErrs,
+        result = Global.TestEngine.teRadRxGetStats(TestEngine.TestEngineHandle, packetLen, pktsRd, accCodeErrs, hecErrs,
                                             crcErrs, bitErrs, rssiDbm, 0)
 
         ' A result of 1 is success. On any other value nothing is reported and the running totals
@@ -375,7 +379,7 @@ Public MustInherit Class QHciRadioTest
         ' When nothing needs stopping, the result is 1 so callers go on to start their test. A
         ' failed stop leaves the flag set, so the next attempt retries the stop.
         If (mRadStopRequired = True) Then
-            result = TestEngine.teRadStop(TestEngine.TestEngineHandle)
+            result = Global.TestEngine.teRadStop(TestEngine.TestEngineHandle)
             If (result = 1) Then
                 ' Clearing the flag only after a confirmed stop keeps a failed stop from being
                 ' forgotten.
@@ -447,7 +451,7 @@ Public MustInherit Class QHciRadioTest
 
         ' Any return other than 1 means the device did not recognise the type, and maxLen is not
         ' used.
-        If (TestEngine.teRadGetMaxPayloadLen(aPktTypeId, maxLen) <> 1) Then
+        If (Global.TestEngine.teRadGetMaxPayloadLen(aPktTypeId, maxLen) <> 1) Then
             mReporter.Report(IReporter.ReportWindows.SUMMARY_WINDOW, $"ERROR: Packet type {aPktTypeId} is unknown")
         ElseIf (aPayloadBytes > maxLen) Then
             mReporter.Report(IReporter.ReportWindows.SUMMARY_WINDOW,
@@ -492,7 +496,7 @@ Public MustInherit Class QHciRadioTest
             ' Assigning Nothing to a Byte gives 0, so a read that returns no items fails the
             ' length check below.
             Dim returnedTagDataItems As Byte = Nothing
-            Dim result As Integer = TestEngine.teNvmTagRead(TestEngine.TestEngineHandle,
+            Dim result As Integer = Global.TestEngine.teNvmTagRead(TestEngine.TestEngineHandle,
                                                             NVM_TAG_ID_TX_POWER_CTRL_NUM_TX_POWER_TABLE_ENTRY,
                                                             tagLen,
                                                             tagData,
@@ -540,7 +544,7 @@ Public Class RadStopTest
     ''' is out of step with the device.
     ''' </summary>
     Public Overrides Function PerformTest() As Integer
-        Dim result As Integer = TestEngine.teRadStop(TestEngine.TestEngineHandle)
+        Dim result As Integer = Global.TestEngine.teRadStop(TestEngine.TestEngineHandle)
         If (result = 1) Then
             mRadStopRequired = False
             mRunningTxTest = Nothing
@@ -595,7 +599,7 @@ Public Class RadTxCwStartTest
             result = 0
         End If
         If (result = 1) Then
-            result = TestEngine.teRadTxCwStart(TestEngine.TestEngineHandle, channel, power)
+            result = Global.TestEngine.teRadTxCwStart(TestEngine.TestEngineHandle, channel, power)
             If (result = 1) Then
                 ReportBrEdrChannelFrequency(channel)
                 mRadStopRequired = True
@@ -725,7 +729,7 @@ Public Class RadRxContStartTest
         If result = 1 Then
             ' The tech type and channel are stored in fields so each continuous poll queries the
             ' same settings used to start.
-            result = TestEngine.teRadRxContStart(TestEngine.TestEngineHandle, CType(mTechType, Byte), mChannel, gain, phy)
+            result = Global.TestEngine.teRadRxContStart(TestEngine.TestEngineHandle, CType(mTechType, Byte), mChannel, gain, phy)
             If result = 1 Then
                 If mTechType = TechType.LE Then
                     ReportLeChannelFrequency(mChannel)
@@ -752,7 +756,7 @@ Public Class RadRxContStartTest
         Dim rssiDb As SByte
         ' This uses the tech type, channel and sample count captured when the test started, not
         ' the current parameter values.
-        Dim result As Integer = TestEngine.teRadRxGetRssi(TestEngine.TestEngineHandle, CType(mTechType, Byte), mChannel, mNumSamples, rssiDb)
+        Dim result As Integer = Global.TestEngine.teRadRxGetRssi(TestEngine.TestEngineHandle, CType(mTechType, Byte), mChannel, mNumSamples, rssiDb)
 
         If (result = 1) Then
             mReporter.Report(IReporter.ReportWindows.DEFAULT_WINDOW, $"RSSI (dBm): {rssiDb.ToString}")

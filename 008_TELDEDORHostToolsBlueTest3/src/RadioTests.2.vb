@@ -15,7 +15,7 @@ Public Class CfgTxTrimTest
     Public Overrides Function PerformTest() As Integer
         ' The 0-7 range in the label is not checked here; the value is only converted to
         ' UShort.
-        Return TestEngine.radiotestCfgTxTrim(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value))
+        Return Global.TestEngine.radiotestCfgTxTrim(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value))
     End Function
 End Class
 
@@ -30,7 +30,7 @@ Public Class CfgUapLapTest
 
     Public Overrides Function PerformTest() As Integer
         ' Both values are entered in hex; UAP is sent as UShort and LAP as UInteger.
-        Return TestEngine.radiotestCfgUapLap(Test.TestEngine.TestEngineHandle, CType(Parameters.Item(0).Value, UShort), CType(Parameters.Item(1).Value, UInteger))
+        Return Global.TestEngine.radiotestCfgUapLap(Test.TestEngine.TestEngineHandle, CType(Parameters.Item(0).Value, UShort), CType(Parameters.Item(1).Value, UInteger))
     End Function
 End Class
 
@@ -44,7 +44,7 @@ Public Class LoopBackTest
     End Sub
 
     Public Overrides Function PerformTest() As Integer
-        Return TestEngine.radiotestLoopback(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), Me.Power1(1), Me.Power2(1))
+        Return Global.TestEngine.radiotestLoopback(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), Me.Power1(1), Me.Power2(1))
     End Function
 End Class
 
@@ -56,7 +56,7 @@ Public Class PauseTest
     End Sub
 
     Public Overrides Function PerformTest() As Integer
-        Return TestEngine.radiotestPause(Test.TestEngine.TestEngineHandle)
+        Return Global.TestEngine.radiotestPause(Test.TestEngine.TestEngineHandle)
     End Function
 End Class
 
@@ -76,10 +76,10 @@ Public Class RadioStatusFullTest
 
         ' The HQ read is only tried after the status command returned 1; any other result is
         ' passed back unchanged and nothing is reported.
-        ReturnVal = TestEngine.radiotestRadioStatusArray(Test.TestEngine.TestEngineHandle)
+        ReturnVal = Global.TestEngine.radiotestRadioStatusArray(Test.TestEngine.TestEngineHandle)
 
         If ReturnVal = 1 Then
-            ReturnVal = TestEngine.hqGetRadioStatusArray(Test.TestEngine.TestEngineHandle, Status, HQ_TIMEOUT_MS)
+            ReturnVal = Global.TestEngine.hqGetRadioStatusArray(Test.TestEngine.TestEngineHandle, Status, HQ_TIMEOUT_MS)
         End If
 
         If ReturnVal = 1 Then
@@ -116,7 +116,7 @@ Public MustInherit Class RxDataTest
         Dim ReturnVal As Integer
 
         ' The data array is only read, at indexes 0-4, after a result of 1.
-        ReturnVal = TestEngine.hqGetRxdata(Test.TestEngine.TestEngineHandle, 1000, mDataArrayUS)
+        ReturnVal = Global.TestEngine.hqGetRxdata(Test.TestEngine.TestEngineHandle, 1000, mDataArrayUS)
 
         If ReturnVal = 1 Then
             Dim VarString As String = String.Format("RXPKTSTATS: NP: {0}, NGP: {1}, NCP: {2}, RSSI: {3},{4}.", mDataArrayUS(0), mDataArrayUS(1), mDataArrayUS(2), mDataArrayUS(3), mDataArrayUS(4))
@@ -138,7 +138,7 @@ Public Class RxData1Test
     End Sub
 
     Public Overrides Function PerformTest() As Integer
-        Return TestEngine.radiotestRxdata1(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), CByte(Parameters.Item(1).Value), CUShort(Parameters.Item(2).Value))
+        Return Global.TestEngine.radiotestRxdata1(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), CByte(Parameters.Item(1).Value), CUShort(Parameters.Item(2).Value))
     End Function
 End Class
 
@@ -153,7 +153,7 @@ Public Class RxData2Test
     End Sub
 
     Public Overrides Function PerformTest() As Integer
-        Return TestEngine.radiotestRxdata2(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), CByte(Parameters.Item(1).Value), CUShort(Parameters.Item(2).Value))
+        Return Global.TestEngine.radiotestRxdata2(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), CByte(Parameters.Item(1).Value), CUShort(Parameters.Item(2).Value))
     End Function
 End Class
 
@@ -203,7 +203,7 @@ Public Class RxStart1Test
     End Sub
 
     Public Overrides Function PerformTest() As Integer
-        Return TestEngine.radiotestRxstart1(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), CByte(Parameters.Item(1).Value), CUShort(Me.GetRxAttenuation()))
+        Return Global.TestEngine.radiotestRxstart1(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), CByte(Parameters.Item(1).Value), CUShort(Me.GetRxAttenuation()))
     End Function
 
 End Class
@@ -224,14 +224,14 @@ Public Class RxStart2Test
     End Sub
 
     Public Overrides Function PerformTest() As Integer
-        Return TestEngine.radiotestRxstart2(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), CByte(Parameters.Item(1).Value), CUShort(Me.GetRxAttenuation()), RSSI_SAMPLES)
+        Return Global.TestEngine.radiotestRxstart2(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), CByte(Parameters.Item(1).Value), CUShort(Me.GetRxAttenuation()), RSSI_SAMPLES)
     End Function
 
     Public Overrides Function PerformContinuousTest() As Integer
         Dim ReturnVal As Integer
         Dim Counter As UShort
 
-        ReturnVal = TestEngine.hqGetRssi(Test.TestEngine.TestEngineHandle, 1000, RSSI_SAMPLES, mDataArrayUS)
+        ReturnVal = Global.TestEngine.hqGetRssi(Test.TestEngine.TestEngineHandle, 1000, RSSI_SAMPLES, mDataArrayUS)
 
         If ReturnVal = 1 Then
             For Counter = 0 To (RSSI_SAMPLES - 1)
@@ -255,7 +255,7 @@ Public Class TxData1Test
     End Sub
 
     Public Overrides Function PerformTest() As Integer
-        Return TestEngine.radiotestTxdata1(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), Me.Power1(1), Me.Power2(1))
+        Return Global.TestEngine.radiotestTxdata1(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), Me.Power1(1), Me.Power2(1))
     End Function
 End Class
 
@@ -269,7 +269,7 @@ Public Class TxData2Test
     End Sub
 
     Public Overrides Function PerformTest() As Integer
-        Return TestEngine.radiotestTxdata2(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), Me.Power1(1), Me.Power2(1))
+        Return Global.TestEngine.radiotestTxdata2(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), Me.Power1(1), Me.Power2(1))
     End Function
 End Class
 
@@ -283,7 +283,7 @@ Public Class TxData3Test
     End Sub
 
     Public Overrides Function PerformTest() As Integer
-        Return TestEngine.radiotestTxdata3(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), Me.Power1(1), Me.Power2(1))
+        Return Global.TestEngine.radiotestTxdata3(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), Me.Power1(1), Me.Power2(1))
     End Function
 End Class
 
@@ -297,7 +297,7 @@ Public Class TxData4Test
     End Sub
 
     Public Overrides Function PerformTest() As Integer
-        Return TestEngine.radiotestTxdata4(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), Me.Power1(1), Me.Power2(1))
+        Return Global.TestEngine.radiotestTxdata4(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), Me.Power1(1), Me.Power2(1))
     End Function
 End Class
 
@@ -342,7 +342,7 @@ Public Class TxStartTest
             aExtPower = aExternalPA And &HFF
         End If
         ' Modulation frequency is a signed parameter, hence CShort.
-        Return TestEngine.radiotestTxstart(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), _
+        Return Global.TestEngine.radiotestTxstart(Test.TestEngine.TestEngineHandle, CUShort(Parameters.Item(0).Value), _
                                            aIntPower, aExtPower, CShort(Parameters.Item(2).Value))
     End Function
 End Class
@@ -372,6 +372,7 @@ Public MustInherit Class BleRadioTest
     ''' </summary>
     Public Enum BitPattern As Byte
         <Description("Pseudo-rdm 9")> PSEUDO_RANDOM_BIT_SEQ_9 = 0
+        <Description("Pseudo-rdm 9")> PRBS_9 = PSEUDO_RANDOM_BIT_SEQ_9
         <Description("Alt. 11110000")> ALTERNATING_NIBBLE_1_FIRST
         <Description("Alt. 10101010")> ALTERNATING_BIT_1_FIRST
         <Description("Pseudo-rdm 15")> PSEUDO_RANDOM_BIT_SEQ_15
@@ -453,7 +454,7 @@ Public MustInherit Class BleRadioTestBasic
                                       ByVal aTxPayload As Byte) As Integer
         Dim ReturnVal As Integer
 
-        ReturnVal = TestEngine.radiotestBle(Test.TestEngine.TestEngineHandle, CByte(aCommand), aChannel, aTxLen, aTxPayload)
+        ReturnVal = Global.TestEngine.radiotestBle(Test.TestEngine.TestEngineHandle, CByte(aCommand), aChannel, aTxLen, aTxPayload)
 
         If ReturnVal = 1 Then
             ' State only moves on success, so after a failed start the earlier test, if any,
@@ -468,13 +469,13 @@ Public MustInherit Class BleRadioTestBasic
         Dim ReturnVal As Integer
         Dim Count As UShort
 
-        ReturnVal = TestEngine.radiotestBle(Test.TestEngine.TestEngineHandle, CByte(BleRadioTest.TestCommands.TEST_END), 0, 0, 0)
+        ReturnVal = Global.TestEngine.radiotestBle(Test.TestEngine.TestEngineHandle, CByte(BleRadioTest.TestCommands.TEST_END), 0, 0, 0)
 
         If ReturnVal = 1 Then
 
             ' The packet count is only fetched after an RX test.
             If mLastGoodCommand = BleRadioTest.TestCommands.TEST_RX Then
-                ReturnVal = TestEngine.hqGetBleRxPktCount(Test.TestEngine.TestEngineHandle, PKT_REPORT_TIMEOUT_MS, Count)
+                ReturnVal = Global.TestEngine.hqGetBleRxPktCount(Test.TestEngine.TestEngineHandle, PKT_REPORT_TIMEOUT_MS, Count)
                 If ReturnVal = 1 Then
                     mReporter.Report(IReporter.ReportWindows.Main, String.Format("Received packet count: {0}", Count))
                 End If
@@ -606,7 +607,7 @@ Public MustInherit Class BleRadioTestEnhanced
 
         ' One HCI call both ends the test and returns the packet count; the count is only
         ' reported after an RX test.
-        ReturnVal = TestEngine.hciLeTestEnd(Test.TestEngine.TestEngineHandle, Count)
+        ReturnVal = Global.TestEngine.hciLeTestEnd(Test.TestEngine.TestEngineHandle, Count)
 
         If ReturnVal = 1 Then
 
@@ -676,7 +677,7 @@ Public Class BleRadioTxTestEnhanced
             ' start then fails.
             WarnIf2LePhyNotApplicable(aChannel, aPhy)
 
-            ReturnVal = TestEngine.hciLeEnhancedTransmitterTest(Test.TestEngine.TestEngineHandle, _
+            ReturnVal = Global.TestEngine.hciLeEnhancedTransmitterTest(Test.TestEngine.TestEngineHandle, _
                                                                 aChannel, CType(Parameters.Item(1).Value, Byte), _
                                                                 CType(Parameters.Item(2).Value, Byte), aPhy)
             If ReturnVal = 1 Then
@@ -730,7 +731,7 @@ Public Class BleRadioRxTestEnhanced
     Private Function StartTest() As Integer
         Dim ReturnVal As Integer
 
-        ReturnVal = TestEngine.hciLeEnhancedReceiverTest(Test.TestEngine.TestEngineHandle, CType(Parameters.Item(0).Value, Byte), _
+        ReturnVal = Global.TestEngine.hciLeEnhancedReceiverTest(Test.TestEngine.TestEngineHandle, CType(Parameters.Item(0).Value, Byte), _
                                                          CType(Parameters.Item(1).Value, Byte), CType(Parameters.Item(2).Value, Byte))
         If ReturnVal = 1 Then
             mLastGoodCommand = BleRadioTest.TestCommands.TEST_RX

@@ -41,7 +41,7 @@ Public Class ReadAdcTest
       extraFlag = CType(Parameters(2).Value, UShort)
     End If
 
-    Dim retval As Integer = TestEngine.teAdcGet(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UShort), delay, extraFlag, resp)
+    Dim retval As Integer = Global.TestEngine.teAdcGet(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UShort), delay, extraFlag, resp)
 
     ' A return value of 1 means success here and in the other tests. Any other value is passed
     ' back to the caller unchanged.
@@ -69,7 +69,7 @@ Public Class ReadCSenseTest
   Public Overrides Function PerformTest() As Integer
     Dim resp As UInteger
 
-    Dim retval As Integer = TestEngine.teCapacitiveSensorRead(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UShort), resp)
+    Dim retval As Integer = Global.TestEngine.teCapacitiveSensorRead(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UShort), resp)
 
     If retval = 1 Then
       mReporter.Report(IReporter.ReportWindows.Main, String.Format("Capacitive Sense Pad {0} value: 0x{1:X}", Parameters(0).Value, resp))
@@ -108,7 +108,7 @@ Public Class CheckLicenseTest
     ' licensed has the same length as features, and that length is also passed as the count, so
     ' the engine writes one flag per feature ID.
     Dim licensed() As Byte = New Byte(features.GetUpperBound(0)) {}
-    Dim retval As Integer = TestEngine.teCheckLicenses(TestEngine.TestEngineHandle, CType(features.Length, UInt16), _
+    Dim retval As Integer = Global.TestEngine.teCheckLicenses(TestEngine.TestEngineHandle, CType(features.Length, UInt16), _
                                                      features, licensed)
 
     If retval = 1 Then
@@ -149,16 +149,16 @@ Public Class EnableDutModeTest
     ' records which step was reached.
     If TestEngine.ChipUsesQHci Then
       'the OF will handle the manual-enable-connect in QHCi mode
-      result = TestEngine.hciSlave(TestEngine.TestEngineHandle)
+      result = Global.TestEngine.hciSlave(TestEngine.TestEngineHandle)
       If result = 1 Then
         'connection successful
         mExtraResult = " (Device made connectable)"
-        result = TestEngine.hciEnableDeviceUnderTestMode(TestEngine.TestEngineHandle)
+        result = Global.TestEngine.hciEnableDeviceUnderTestMode(TestEngine.TestEngineHandle)
       Else
         mExtraResult = " (Enable Dev Connect error)"
       End If
     Else
-      result = TestEngine.bccmdEnableDeviceConnect(TestEngine.TestEngineHandle)
+      result = Global.TestEngine.bccmdEnableDeviceConnect(TestEngine.TestEngineHandle)
 
       'If the enable dev connect succeeds, or fails because device is already connectable
       'then we go on to enter DUT mode
@@ -171,7 +171,7 @@ Public Class EnableDutModeTest
         Return result
       End If
 
-      result = TestEngine.bccmdEnableDeviceUnderTestMode(TestEngine.TestEngineHandle)
+      result = Global.TestEngine.bccmdEnableDeviceUnderTestMode(TestEngine.TestEngineHandle)
     End If
 
     Return result
@@ -197,7 +197,7 @@ Public Class ProvokeFaultTest
 
   Public Overrides Function PerformTest() As Integer
     mFaultToProvoke = CType(Parameters(0).Value, UInt16)
-    Return TestEngine.bccmdProvokeFault(TestEngine.TestEngineHandle, mFaultToProvoke)
+    Return Global.TestEngine.bccmdProvokeFault(TestEngine.TestEngineHandle, mFaultToProvoke)
   End Function
 End Class
 
@@ -375,7 +375,7 @@ Public MustInherit Class BerTest
     ' Indices 0 to 8 of the returned array are read as: bits received, bits in error, access code
     ' errors, packets received, packets expected, header errors, CRC errors, uncorrectable errors
     ' and sync timeouts.
-    Dim retVal As Integer = TestEngine.hqGetBer(TestEngine.TestEngineHandle, 1000, mDataArrayUI)
+    Dim retVal As Integer = Global.TestEngine.hqGetBer(TestEngine.TestEngineHandle, 1000, mDataArrayUI)
 
     If retVal = 1 Then
       ' Main gets a full labelled block on every poll. Any other active window gets one compact
@@ -443,7 +443,7 @@ Public Class Ber1Test
   End Sub
 
   Public Overrides Function PerformTest() As Integer
-    Return TestEngine.radiotestBer1(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UShort), _
+    Return Global.TestEngine.radiotestBer1(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UShort), _
                                     CType(Parameters(1).Value, Byte), CType(Parameters(2).Value, UShort), _
                                     CType(Parameters(3).Value, UInteger))
   End Function
@@ -460,7 +460,7 @@ Public Class Ber2Test
   End Sub
 
   Public Overrides Function PerformTest() As Integer
-    Return TestEngine.radiotestBer2(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UShort), _
+    Return Global.TestEngine.radiotestBer2(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UShort), _
                                     CType(Parameters(1).Value, Byte), CType(Parameters(2).Value, UShort), _
                                     CType(Parameters(3).Value, UInteger))
   End Function
@@ -478,7 +478,7 @@ Public Class BerLoopBackTest
   End Sub
 
   Public Overrides Function PerformTest() As Integer
-    Return TestEngine.radiotestBerLoopback(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UShort), _
+    Return Global.TestEngine.radiotestBerLoopback(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UShort), _
                                     Power1(1), _
                                     Power2(1), _
                                     CType(Parameters(2).Value, UInteger))
@@ -497,7 +497,7 @@ Public Class CfgBerTest
   End Sub
 
   Public Overrides Function PerformTest() As Integer
-    Return TestEngine.radiotestCfgBitError(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UInteger), CType(Parameters(1).Value, Byte))
+    Return Global.TestEngine.radiotestCfgBitError(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UInteger), CType(Parameters(1).Value, Byte))
   End Function
 End Class
 
@@ -511,7 +511,7 @@ Public Class CfgFreqTest
   End Sub
 
   Public Overrides Function PerformTest() As Integer
-    Return TestEngine.radiotestCfgFreq(TestEngine.TestEngineHandle, _
+    Return Global.TestEngine.radiotestCfgFreq(TestEngine.TestEngineHandle, _
                                        CType(Parameters(0).Value, UInt16), CType(Parameters(1).Value, UInt16), _
                                        CType(Parameters(2).Value, UInt16))
   End Function
@@ -528,7 +528,7 @@ Public Class CfgFreqMsTest
   End Sub
 
   Public Overrides Function PerformTest() As Integer
-    Return TestEngine.radiotestCfgFreqMs(TestEngine.TestEngineHandle, _
+    Return Global.TestEngine.radiotestCfgFreqMs(TestEngine.TestEngineHandle, _
                                          CType(Parameters(0).Value, UInt16), CType(Parameters(1).Value, UInt16), _
                                          CType(Parameters(2).Value, UInt16))
   End Function
@@ -551,7 +551,7 @@ Public Class CfgHoppingSeqTest
     Dim channels() As UInt16 = {CType(Parameters(0).Value, UInt16), CType(Parameters(1).Value, UInt16), _
                                 CType(Parameters(2).Value, UInt16), CType(Parameters(3).Value, UInt16), _
                                 CType(Parameters(4).Value, UInt16)}
-    Return TestEngine.radiotestCfgHoppingSeq(TestEngine.TestEngineHandle, channels)
+    Return Global.TestEngine.radiotestCfgHoppingSeq(TestEngine.TestEngineHandle, channels)
   End Function
 End Class
 
@@ -563,7 +563,7 @@ Public Class CfgIqTrimTest
   End Sub
 
   Public Overrides Function PerformTest() As Integer
-    Return TestEngine.radiotestCfgIqTrim(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UInt16))
+    Return Global.TestEngine.radiotestCfgIqTrim(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UInt16))
   End Function
 End Class
 
@@ -575,7 +575,7 @@ Public Class CfgLoLvlTest
   End Sub
 
   Public Overrides Function PerformTest() As Integer
-    Return TestEngine.radiotestCfgLoLvl(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UInt16))
+    Return Global.TestEngine.radiotestCfgLoLvl(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UInt16))
   End Function
 End Class
 
@@ -665,7 +665,7 @@ Public Class CfgPktTest
                                      Parameters(0).DisplayForm(0), pktSizeMax))
       retVal = 0
     Else
-      retVal = TestEngine.radiotestCfgPkt(TestEngine.TestEngineHandle, CType(pktType, UInt16), pktSize)
+      retVal = Global.TestEngine.radiotestCfgPkt(TestEngine.TestEngineHandle, CType(pktType, UInt16), pktSize)
     End If
     Return retVal
 
@@ -681,7 +681,7 @@ Public Class CfgTxIfTest
 
   Public Overrides Function PerformTest() As Integer
     ' The offset is sent as a signed Int16, so negative values are allowed.
-    Return TestEngine.radiotestCfgTxIf(TestEngine.TestEngineHandle, CType(Parameters(0).Value, Int16))
+    Return Global.TestEngine.radiotestCfgTxIf(TestEngine.TestEngineHandle, CType(Parameters(0).Value, Int16))
   End Function
 End Class
 
@@ -693,7 +693,7 @@ Public Class CfgTxPaAttenTest
   End Sub
 
   Public Overrides Function PerformTest() As Integer
-    Return TestEngine.radiotestCfgTxPaAtten(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UInt16))
+    Return Global.TestEngine.radiotestCfgTxPaAtten(TestEngine.TestEngineHandle, CType(Parameters(0).Value, UInt16))
   End Function
 End Class
 
@@ -705,7 +705,7 @@ Public Class CfgTxPowerTest
   End Sub
 
   Public Overrides Function PerformTest() As Integer
-    Return TestEngine.radiotestCfgTxPower(TestEngine.TestEngineHandle, CType(Parameters(0).Value, Int16))
+    Return Global.TestEngine.radiotestCfgTxPower(TestEngine.TestEngineHandle, CType(Parameters(0).Value, Int16))
   End Function
 
 End Class

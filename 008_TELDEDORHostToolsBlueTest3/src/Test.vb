@@ -10,6 +10,20 @@ Public MustInherit Class Test
 
 #Region "Variables"
     Protected mRequiresHq As Boolean
+
+    ' Results of the native calls and of PerformTest.
+    Public Const Passed As Integer = 1
+    Public Const Failed As Integer = 0
+    Protected Const PASS As Integer = 1
+    Protected Const FAIL As Integer = 0
+    ' Audio sample rates, in Hz, as teAudioConfigure takes them.
+    Protected Const QCOM_SAMPLE_RATE_48K As UInteger = 48000
+    Protected Const QCOM_SAMPLE_RATE_8K As UInteger = 8000
+
+    ''' <summary>Chip families as teGetChipFamily reports them.</summary>
+    Public Enum ChipFamilyType As Byte
+        CSRA68100 = 5
+    End Enum
 #End Region
 
 #Region "Properties"

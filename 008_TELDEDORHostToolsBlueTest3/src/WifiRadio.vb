@@ -107,7 +107,7 @@ Public Class WifiTxTest
 
    Public Overrides Function StopTestMode() As Integer
       ' All zeros sends mode 0, which is TxMode.OFF.
-      Return TestEngine.teWifiRadTx(TestEngine.TestEngineHandle, 0, 0, 0, 0, 0, 0, 0, 0, 0)
+      Return Global.TestEngine.teWifiRadTx(TestEngine.TestEngineHandle, 0, 0, 0, 0, 0, 0, 0, 0, 0)
    End Function
 
    Public Overloads Overrides Function PerformTest() As Integer
@@ -166,14 +166,14 @@ Public Class WifiTxTest
       If (result = 1) AndAlso (mode <> TxMode.OFF AndAlso pwrMode = PowerMode.AUTO) Then
          ' The target is only queried in Auto mode. A failure here also stops the transmit call
          ' below.
-         result = TestEngine.teWifiRadTxGetTgtPwr(TestEngine.TestEngineHandle, freq, txRate, 0US, tgtPwr)
+         result = Global.TestEngine.teWifiRadTxGetTgtPwr(TestEngine.TestEngineHandle, freq, txRate, 0US, tgtPwr)
          If result = 1 Then
             mReporter.Report(IReporter.ReportWindows.Results, String.Format("Target power = {0} dBm.", tgtPwr))
          End If
       End If
 
       If result = 1 Then
-         result = TestEngine.teWifiRadTx(TestEngine.TestEngineHandle, mode, freq, txRate, gi, maxPkts, pktLen, pwrMode, pwrVal, dutyCycle)
+         result = Global.TestEngine.teWifiRadTx(TestEngine.TestEngineHandle, mode, freq, txRate, gi, maxPkts, pktLen, pwrMode, pwrVal, dutyCycle)
          If result = 1 Then
             ' This is recorded even for mode Off, so the next run calls StopTestMode first.
             mRunningTest = Me
