@@ -1,7 +1,10 @@
 // Serial port wrapper the accessory tool uses for its USB CDC accessories. Mono never raises
 // SerialPort.DataReceived, so a reader thread of its own raises dataReceivedEvent (sender = the SerialPort).
 using System;
+using System.IO;
 using System.IO.Ports;
+using System.Reflection;
+using System.Runtime.Serialization;
 using System.Threading;
 
 namespace rs232
@@ -38,10 +41,38 @@ namespace rs232
         {
             closeDevice();
             port = new SerialPort(deviceConfig.PortName, deviceConfig.BaudRate, deviceConfig.Parity, deviceConfig.DataBits, deviceConfig.StopBits);
-            port.Open();
+            try
+            {
+                port.Open();
+            }
+            catch (System.IO.IOException)
+            {
+                OpenWithoutModemLines(port);
+            }
             running = true;
             reader = new Thread(ReadLoop) { IsBackground = true, Name = "rs232 " + deviceConfig.PortName };
             reader.Start(port);
+        }
+
+        /// <summary>
+        /// Mono's SerialPort.Open sets DTR/RTS, which a pty (socat pair) refuses ("Inappropriate ioctl");
+        /// this opens the same port stream without touching the modem lines.
+        /// </summary>
+        static void OpenWithoutModemLines(SerialPort sp)
+        {
+            const BindingFlags any = BindingFlags.Instance | BindingFlags.Static | BindingFlags.NonPublic;
+            Type streamType = typeof(SerialPort).Assembly.GetType("System.IO.Ports.SerialPortStream");
+            if (streamType == null)
+                throw new IOException("Cannot open " + sp.PortName);
+            int fd = (int)streamType.GetMethod("open_serial", any).Invoke(null, new object[] { sp.PortName });
+            if (fd == -1 || !(bool)streamType.GetMethod("set_attributes", any).Invoke(null, new object[] { fd, sp.BaudRate, sp.Parity, sp.DataBits, sp.StopBits, sp.Handshake }))
+                throw new IOException("Cannot open " + sp.PortName);
+            object stream = FormatterServices.GetUninitializedObject(streamType);
+            streamType.GetField("fd", any).SetValue(stream, fd);
+            streamType.GetField("read_timeout", any).SetValue(stream, sp.ReadTimeout);
+            streamType.GetField("write_timeout", any).SetValue(stream, sp.WriteTimeout);
+            typeof(SerialPort).GetField("stream", any).SetValue(sp, stream);
+            typeof(SerialPort).GetField("is_open", any).SetValue(sp, true);
         }
 
         public void closeDevice()
@@ -65,26 +96,19 @@ namespace rs232
         }
 
         /// <summary>
-        /// Raises dataReceivedEvent whenever the count of waiting bytes changes; the handlers read
-        /// the bytes themselves from the SerialPort passed as sender, as with DataReceived.
+        /// Raises dataReceivedEvent while bytes wait and someone listens; the handlers read the bytes
+        /// themselves from the SerialPort passed as sender, as with DataReceived.
         /// </summary>
         void ReadLoop(object state)
         {
             SerialPort sp = (SerialPort)state;
-            int seen = 0;
             while (running)
             {
                 try
                 {
-                    int n = sp.BytesToRead;
-                    if (n > 0 && n != seen)
-                    {
-                        SerialDataReceivedEventHandler handler = dataReceivedEvent;
-                        if (handler != null)
-                            handler(sp, null);
-                        n = sp.IsOpen ? sp.BytesToRead : 0;
-                    }
-                    seen = n;
+                    SerialDataReceivedEventHandler handler = dataReceivedEvent;
+                    if (handler != null && sp.BytesToRead > 0)
+                        handler(sp, null);
                 }
                 catch (Exception)
                 {
