@@ -34,6 +34,8 @@ namespace AccessorySim
         public byte Access;
         public Faults Fault = Faults.None;
         public byte RtModel = 2, ChannelKnob = 1;
+        /// <summary>Bootloader the DFU request starts: "AtmelDFU" (serial block transfer or the Atmel tool) or "NxpDFU" (radio flashing library).</summary>
+        public string DfuMode = "AtmelDFU";
 
         const int CUSTOM_BASE = 0xF600;
         const byte AUDIO_SENS = (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS, AUDIO_CUSTOM = (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM;
@@ -149,7 +151,7 @@ namespace AccessorySim
             switch (cmd)
             {
                 case 0x01: TestMode = true; break;
-                case 0x02: Reply(0, 0xC1); ChangeMode("AtmelDFU"); break;
+                case 0x02: Reply(0, 0xC1); ChangeMode(DfuMode); break;
                 case 0x03: Reply(0, 0xC1); ChangeMode("CSR"); break;
                 case 0x08: Reply(0, 0xC1); ChangeMode("DspDFU"); break;
                 case 0x0B: lock (IdentifiedLeds) IdentifiedLeds.Add(Encoding.ASCII.GetString(p, 2, p.Length - 2)); break;
