@@ -1,5 +1,4 @@
 using System;
-using TELDEDOR.HostTools.Common.XapHelperClr;
 
 namespace TELDEDOR.HostTools.ConfigApp
 {
@@ -13,17 +12,18 @@ namespace TELDEDOR.HostTools.ConfigApp
         /// <summary>Opens a stream on the connection; 0 means success and sets aStream.</summary>
         internal static int pttrans_stream_open(ref uint aStream, string aConnection)
         {
-            return -1;
+            return VirtualChip.Transport.StreamOpen(ref aStream, aConnection);
         }
 
-        /// <summary>The id of the chip on an open stream, which XapHelper turns into a chip type.</summary>
-        internal static XapHelper.ChipVersions GetCXapHelperFromStream(uint aStream)
+        /// <summary>The chip helper of an open stream: its value is the chip's id, which XapHelper turns into a chip type.</summary>
+        internal static IntPtr GetCXapHelperFromStream(uint aStream)
         {
-            return default(XapHelper.ChipVersions);
+            return new IntPtr(VirtualChip.Transport.ChipId(aStream));
         }
 
         internal static void pttrans_stream_close(uint aStream)
         {
+            VirtualChip.Transport.StreamClose(aStream);
         }
     }
 }

@@ -1,8 +1,9 @@
 // Stand-in for a configurable chip on the far side of a transport (the chip and its transport
 // library can't be had here). A chip is a folder, one per port, under the folder that the
 // VIRTUALCHIP_DIR environment variable names. Its chip.txt holds the chip id, the bytes its
-// non-volatile memory has room for, and its stores; each store's contents lie beside it in
-// <location>_<id>.bin. Whatever is written is kept there and read back, and the refusals (a store
+// non-volatile memory has room for, and its stores (device number as the configuration database
+// numbers devices, store id, size, linked application id, paired); each store's contents lie
+// beside it in <device>_<id>.bin. Whatever is written is kept there and read back, and the refusals (a store
 // that doesn't fit, an id already used) come from that state.
 using System;
 using System.Collections.Generic;
@@ -16,14 +17,14 @@ namespace VirtualChip
     /// <summary>One key store on the chip.</summary>
     public sealed class ChipStore
     {
-        public string Location { get; set; }
+        public int Device { get; set; }
         public int Id { get; set; }
         public int Size { get; set; }
         public int AppId { get; set; }
         public bool Paired { get; set; }
         public byte[] Data { get; set; } = new byte[0];
 
-        internal string FileName => string.Format(CultureInfo.InvariantCulture, "{0}_{1:X4}.bin", Location, Id);
+        internal string FileName => string.Format(CultureInfo.InvariantCulture, "{0}_{1:X4}.bin", Device, Id);
     }
 
     public sealed class Chip
@@ -84,7 +85,7 @@ namespace VirtualChip
                     case "i2cmask": chip.I2cMask = Number(w[1]); break;
                     case "resets": chip.Resets = Number(w[1]); break;
                     case "store":
-                        ChipStore s = new ChipStore { Location = w[1], Id = Number(w[2]), Size = Number(w[3]), AppId = Number(w[4]), Paired = w[5] != "0" };
+                        ChipStore s = new ChipStore { Device = Number(w[1]), Id = Number(w[2]), Size = Number(w[3]), AppId = Number(w[4]), Paired = w[5] != "0" };
                         string data = Path.Combine(folder, s.FileName);
                         s.Data = File.Exists(data) ? File.ReadAllBytes(data) : new byte[0];
                         chip.Stores.Add(s);
@@ -103,13 +104,13 @@ namespace VirtualChip
 
         public int FreeBytes => Capacity - Stores.Sum(s => s.Size);
 
-        public ChipStore Find(string aLocation, int aId)
+        public ChipStore Find(int aDevice, int aId)
         {
-            return Stores.FirstOrDefault(s => s.Location == aLocation && s.Id == aId);
+            return Stores.FirstOrDefault(s => s.Device == aDevice && s.Id == aId);
         }
 
         /// <summary>Adds an empty store; returns null, or why the chip refuses it.</summary>
-        public string CreateStore(string aLocation, int aId, int aSize, int aAppId, bool aPaired)
+        public string CreateStore(int aDevice, int aId, int aSize, int aAppId, bool aPaired)
         {
             if (Stores.Any(s => s.Id == aId))
             {
@@ -119,19 +120,25 @@ namespace VirtualChip
             {
                 return string.Format(CultureInfo.InvariantCulture, "A store of {0} bytes doesn't fit: the device has {1} bytes free.", aSize, FreeBytes);
             }
-            Stores.Add(new ChipStore { Location = aLocation, Id = aId, Size = aSize, AppId = aAppId, Paired = aPaired });
+            Stores.Add(new ChipStore { Device = aDevice, Id = aId, Size = aSize, AppId = aAppId, Paired = aPaired });
             Save();
             return null;
         }
 
-        /// <summary>Replaces a store's contents; returns null, or why they don't fit.</summary>
-        public string Write(ChipStore aStore, byte[] aData)
+        /// <summary>Replaces the stores' contents, all or none; returns null, or why they don't fit.</summary>
+        public string Write(IEnumerable<KeyValuePair<ChipStore, byte[]>> aContents)
         {
-            if (aData.Length > aStore.Size)
+            foreach (KeyValuePair<ChipStore, byte[]> c in aContents)
             {
-                return string.Format(CultureInfo.InvariantCulture, "{0} bytes don't fit in store {1} 0x{2:X4} of {3} bytes.", aData.Length, aStore.Location, aStore.Id, aStore.Size);
+                if (c.Value.Length > c.Key.Size)
+                {
+                    return string.Format(CultureInfo.InvariantCulture, "{0} bytes don't fit in store 0x{1:X4} of {2} bytes on the device.", c.Value.Length, c.Key.Id, c.Key.Size);
+                }
             }
-            aStore.Data = aData;
+            foreach (KeyValuePair<ChipStore, byte[]> c in aContents)
+            {
+                c.Key.Data = c.Value;
+            }
             Save();
             return null;
         }
@@ -148,7 +155,7 @@ namespace VirtualChip
             };
             foreach (ChipStore s in Stores)
             {
-                lines.Add(string.Format(CultureInfo.InvariantCulture, "store {0} 0x{1:X4} {2} {3} {4}", s.Location, s.Id, s.Size, s.AppId, s.Paired ? 1 : 0));
+                lines.Add(string.Format(CultureInfo.InvariantCulture, "store {0} 0x{1:X4} {2} {3} {4}", s.Device, s.Id, s.Size, s.AppId, s.Paired ? 1 : 0));
                 File.WriteAllBytes(Path.Combine(Folder, s.FileName), s.Data);
             }
             File.WriteAllLines(Path.Combine(Folder, "chip.txt"), lines);
