@@ -3,8 +3,9 @@
 // VIRTUALCHIP_DIR environment variable names. Its chip.txt holds the chip id, the bytes its
 // non-volatile memory has room for, and its stores (device number as the configuration database
 // numbers devices, store id, size, linked application id, paired); each store's contents lie
-// beside it in <device>_<id>.bin. Whatever is written is kept there and read back, and the refusals (a store
-// that doesn't fit, an id already used) come from that state.
+// beside it in store_<device>_<id>.bin, a binary store file such as File->Save Keys to->Binary
+// writes. Whatever is written is kept there and read back, and the refusals (a store that
+// doesn't fit, an id already used) come from that state.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -24,7 +25,7 @@ namespace VirtualChip
         public bool Paired { get; set; }
         public byte[] Data { get; set; } = new byte[0];
 
-        internal string FileName => string.Format(CultureInfo.InvariantCulture, "{0}_{1:X4}.bin", Device, Id);
+        internal string FileName => string.Format(CultureInfo.InvariantCulture, "store_{0}_{1:X4}.bin", Device, Id);
     }
 
     public sealed class Chip
