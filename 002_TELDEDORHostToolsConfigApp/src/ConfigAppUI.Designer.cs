@@ -652,12 +652,14 @@ namespace TELDEDOR.HostTools.ConfigApp
             // toolStripTextBoxDynamicFilter
             // 
             this.toolStripTextBoxDynamicFilter.Name = "toolStripTextBoxDynamicFilter";
+            this.toolStripTextBoxDynamicFilter.AutoSize = false;
             this.toolStripTextBoxDynamicFilter.Size = new System.Drawing.Size(337, 25);
             this.toolStripTextBoxDynamicFilter.ToolTipText = "Enter filter text";
             this.toolStripTextBoxDynamicFilter.TextChanged += new System.EventHandler(this.toolStripTextBoxDynamicFilter_TextChanged);
             // 
             // toolStripCheckBoxKeysWithValues
             // 
+            this.toolStripCheckBoxKeysWithValues.Control.AutoSize = true;
             this.toolStripCheckBoxKeysWithValues.Margin = new System.Windows.Forms.Padding(5, 1, 0, 2);
             this.toolStripCheckBoxKeysWithValues.Name = "toolStripCheckBoxKeysWithValues";
             this.toolStripCheckBoxKeysWithValues.Text = "&Keys with values set";

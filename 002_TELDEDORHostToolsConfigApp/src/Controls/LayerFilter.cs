@@ -94,8 +94,8 @@ namespace TELDEDOR.HostTools.ConfigApp.Controls
         }
 
         /// <summary>
-        /// Lists a new set of layers. The layer viewed keeps its index where it can; otherwise the
-        /// highest editable layer (else ALL) is viewed.
+        /// Lists a new set of layers. A listed layer viewed keeps its index where it can; otherwise
+        /// the highest editable layer (else ALL) is viewed.
         /// </summary>
         public void ReplaceLayers(Dictionary<LayerIndex, Layer> layers, BitVector32 populated, uint editMask)
         {
@@ -120,7 +120,7 @@ namespace TELDEDOR.HostTools.ConfigApp.Controls
             UpdateItems();
 
             Layer selected;
-            if (!mLayers.TryGetValue(mSelectedLayer.Index, out selected))
+            if (mSelectedLayer == Layer.Empty || !mLayers.TryGetValue(mSelectedLayer.Index, out selected))
             {
                 selected = mLayers.Values.Where(l => IsEditable(l)).OrderByDescending(l => l.Index).FirstOrDefault();
                 if (selected == null && !mLayers.TryGetValue(LayerIndex.ALL, out selected))

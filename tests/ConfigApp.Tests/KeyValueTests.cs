@@ -1,0 +1,159 @@
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using DevComponents.AdvTree;
+using DevComponents.DotNetBar;
+using TELDEDOR.HostTools.Common.Controls;
+using TELDEDOR.HostTools.ConfigApp.Controls;
+using TELDEDOR.Hyd.ConfigurationTools;
+using Xunit;
+
+public class KeyValueTests
+{
+    static TextBox ValueBox(Ui ui)
+    {
+        return ui.Get<KeyEditor>("keyEditor1").Controls.OfType<TextBox>().Single();
+    }
+
+    static void Press(Ui ui, string button)
+    {
+        ui.Get<KeyEditor>("keyEditor1").Controls.OfType<FlowLayoutPanel>().SelectMany(p => p.Controls.OfType<Button>()).Single(b => b.Text == button).PerformClick();
+        Ui.Pump();
+    }
+
+    static string Error(Ui ui)
+    {
+        return ui.Get<KeyEditor>("keyEditor1").Controls.OfType<Label>().Single(l => l.Dock == DockStyle.Bottom).Text;
+    }
+
+    static void Select(Ui ui, string key)
+    {
+        ui.Get<AdvTree>("advTreeKeys").SelectedNode = StartTests.Key(ui, key);
+        Ui.Pump();
+    }
+
+    [Fact]
+    public void LoadsTextAndBinaryAndSavesWhatLoadsBackTheSame()
+    {
+        using (var ui = new Ui())
+        {
+            StartTests.PickSystem(ui, "A06", Path.Combine(ui.Dir, "example.htf"));
+            Assert.StartsWith("Keys last loaded from file [", ui.Get<ToolStripStatusLabel>("statusStripLastLoad").Text);
+            Assert.Same(ui.Get<ElementStyle>("elementStyleSelected"), StartTests.Key(ui, "POWER_MODE").Cells[0].StyleNormal);
+            Assert.Same(ui.Get<ElementStyle>("elementStylePopulated"), StartTests.Key(ui, "BATTERY_MV").Cells[0].StyleNormal);
+            Assert.Same(ui.Get<ElementStyle>("elementStyleNormal"), StartTests.Key(ui, "PAIRING_KEY").Cells[0].StyleNormal);
+
+            Chip chip = ui.Get<Chip>("mChip");
+            string text1 = Path.Combine(ui.Dir, "saved1.htf"), text2 = Path.Combine(ui.Dir, "saved2.htf"), folder = Path.Combine(ui.Dir, "saved");
+            Directory.CreateDirectory(folder);
+            Assert.True((bool)ui.Call("SaveKeysToText", chip, text1));
+            Assert.True((bool)ui.Call("SaveKeysToBinary", chip, folder));
+
+            StartTests.PickSystem(ui, "A06", folder);
+            Assert.StartsWith("Keys last loaded from folder [", ui.Get<ToolStripStatusLabel>("statusStripLastLoad").Text);
+            Assert.Same(ui.Get<ElementStyle>("elementStylePopulated"), StartTests.Key(ui, "BATTERY_MV").Cells[0].StyleNormal);
+            Assert.True((bool)ui.Call("SaveKeysToText", chip, text2));
+            Assert.Equal(File.ReadAllText(text1), File.ReadAllText(text2));
+        }
+    }
+
+    [Fact]
+    public void EditsAValueInALayerAndRefusesMalformedValuesAndReadOnlyLayers()
+    {
+        using (var ui = new Ui())
+        {
+            StartTests.PickSystem(ui, "A06", Path.Combine(ui.Dir, "example.htf"));
+            Select(ui, "POWER_MODE");
+            Assert.Contains("LOW", ValueBox(ui).Text);
+            Assert.Contains("OFF(0)", ValueBox(ui).Text);
+
+            ValueBox(ui).Text = "SLOW";
+            Press(ui, "&Apply");
+            Assert.NotEqual("", Error(ui));
+            ValueBox(ui).Text = "OFF";
+            Press(ui, "&Apply");
+            Assert.Equal("", Error(ui));
+            Assert.Equal("Unsaved Changes", ui.Get<ToolStripStatusLabel>("statusStripUnsavedChanges").Text);
+            var layers = ui.Get<LayerFilter>("layerFilter1");
+            Assert.Equal(LayerIndex.Application - 13, layers.SelectedLayer.Index);
+            var node = (NodeData)StartTests.Key(ui, "POWER_MODE").Tag;
+            Assert.Equal("POWER_MODE = OFF", ui.Get<FrameworkFacade>("mFrameworkFacade").GetValue(node.Subsystem, 3, null, 2));
+
+            // The defaults are read only; a pending edit holds the layer until it is applied or dropped.
+            ValueBox(ui).Text = "FULL";
+            ListView list = layers.Controls.OfType<ListView>().Single();
+            ui.Answer = (f, text) => DialogResult.Cancel;
+            list.Items.Cast<ListViewItem>().Single(i => i.Text == "ROM defaults").Selected = true;
+            Ui.Pump();
+            Assert.Equal("MTP 0x1001", layers.SelectedLayer.Name);
+            Assert.Contains("has been changed but not applied", ui.Seen.Last());
+            ui.Answer = (f, text) => DialogResult.No;
+            list.Items.Cast<ListViewItem>().Single(i => i.Text == "ROM defaults").Selected = true;
+            Ui.Pump();
+            Assert.Equal("ROM defaults", layers.SelectedLayer.Name);
+            Assert.True(ValueBox(ui).ReadOnly);
+            Assert.Contains("FULL", ValueBox(ui).Text);
+        }
+    }
+
+    [Fact]
+    public void TableIndexesPickTheValueShown()
+    {
+        using (var ui = new Ui())
+        {
+            StartTests.PickSystem(ui, "A06", Path.Combine(ui.Dir, "example.htf"));
+            Select(ui, "CHANNEL_GAIN");
+            Assert.StartsWith("0", ValueBox(ui).Text);
+            ui.Get<KeyEditor>("keyEditor1").Controls.OfType<FlowLayoutPanel>().First().Controls[0].Controls.OfType<NumberUpDown>().Single().Value = 2;
+            Ui.Pump();
+            Assert.StartsWith("-6", ValueBox(ui).Text);
+        }
+    }
+
+    [Fact]
+    public void AddsAPsKeyToTheAudioSubsystemAndGivesItAValue()
+    {
+        using (var ui = new Ui())
+        {
+            StartTests.PickSystem(ui, "A06");
+            AdvTree keys = ui.Get<AdvTree>("advTreeKeys");
+            keys.SelectedNode = keys.Nodes[1];
+            Button add = ui.Get<Button>("buttonAddNewPsKey");
+            Assert.True(add.Visible);
+            ui.Answer = (f, text) =>
+            {
+                f.Controls.OfType<TextBox>().Single().Text = "4661";
+                f.Controls.OfType<Button>().Single(b => b.DialogResult == DialogResult.OK).PerformClick();
+                return null;
+            };
+            add.PerformClick();
+            Ui.Pump();
+            Assert.Equal("4661", keys.SelectedNode.Text);
+            Assert.Contains("00 00", ValueBox(ui).Text);
+            ValueBox(ui).Text = "% [ 01 02 ] %";
+            Press(ui, "&Apply");
+            Assert.Equal("", Error(ui));
+            var node = (NodeData)keys.SelectedNode.Tag;
+            Assert.Contains("01 02", ui.Get<FrameworkFacade>("mFrameworkFacade").GetValue(node.Subsystem, 4661, null, 1));
+            Assert.Equal("Unsaved Changes", ui.Get<ToolStripStatusLabel>("statusStripUnsavedChanges").Text);
+        }
+    }
+
+    [Fact]
+    public void ExitAsksAboutUnsavedChanges()
+    {
+        using (var ui = new Ui())
+        {
+            StartTests.PickSystem(ui, "A06", Path.Combine(ui.Dir, "example.htf"));
+            Select(ui, "TX_POWER");
+            ValueBox(ui).Text = "5";
+            Press(ui, "&Apply");
+            ui.Get<ToolStripMenuItem>("menuItemFileExit").PerformClick();
+            Assert.Equal("Values have not been saved, continue?", ui.Seen.Last());
+            Assert.True(ui.Form.Visible);
+            ui.Answer = (f, text) => DialogResult.Yes;
+            ui.Get<ToolStripMenuItem>("menuItemFileExit").PerformClick();
+            Assert.False(ui.Form.Visible);
+        }
+    }
+}

@@ -1,0 +1,121 @@
+using System.Linq;
+using System.Windows.Forms;
+using DevComponents.AdvTree;
+using TELDEDOR.HostTools.Common.EngineFrameworkClr;
+using TELDEDOR.HostTools.ConfigApp.Controls;
+using Xunit;
+
+public class StartTests
+{
+    internal static void PickSystem(Ui ui, string rom, string input = null)
+    {
+        AdvTree chips = ui.Get<AdvTree>("advTreeChips");
+        chips.SelectedNode = chips.FindNodeByText(rom, true);
+        ui.Call("SelectChipAndLoad", input);
+    }
+
+    internal static Node Key(Ui ui, string name)
+    {
+        return ui.Get<AdvTree>("advTreeKeys").Nodes.Cast<Node>().SelectMany(n => n.Nodes.Cast<Node>()).First(n => n.Text == name);
+    }
+
+    [Fact]
+    public void OpensTheRememberedDatabaseAndListsItsChips()
+    {
+        using (var ui = new Ui())
+        {
+            AdvTree chips = ui.Get<AdvTree>("advTreeChips");
+            Assert.Equal(new[] { "FHT-A06", "AMB-B01", "CRS-C02" }, chips.Nodes.Cast<Node>().Select(n => n.Text));
+            Node version = chips.Nodes[0].Nodes[0];
+            Assert.Equal(new[] { "A06", "fht_a06_r1", "2021-03-15", "Fehrahalt headset firmware r1" }, version.Cells.Cast<Cell>().Select(c => c.Text));
+            Assert.EndsWith("example.sdb", ui.Form.Text);
+            Assert.Empty(ui.Seen);
+        }
+    }
+
+    [Fact]
+    public void PickingASystemShowsItsKeysAndStoresAndIsRemembered()
+    {
+        using (var ui = new Ui())
+        {
+            PickSystem(ui, "A06");
+            Assert.Contains("Would you like to load keys from a connected device now?", ui.Seen.Single());
+            AdvTree keys = ui.Get<AdvTree>("advTreeKeys");
+            Assert.Equal(new[] { "Application", "Audio" }, keys.Nodes.Cast<Node>().Select(n => n.Text));
+            Assert.Equal(new[] { "POWER_MODE", "Power mode", "3" }, Key(ui, "POWER_MODE").Cells.Cast<Cell>().Select(c => c.Text));
+            Assert.Equal(new[] { "ALL (combined)", "MTP 0x1001", "EEPROM 0x0001", "ROM defaults" },
+                ui.Get<LayerFilter>("layerFilter1").Layers.OrderByDescending(l => l.Key).Select(l => l.Value.Name));
+            Assert.Equal("fht_a06_r1", new TELDEDOR.HostTools.Common.Util.Registry().GetRegistry("DefaultChipVersionLabel"));
+            Assert.Contains("fht_a06_r1 from", ui.Form.Text);
+        }
+    }
+}
+
+public class BrowseAndHelpTests
+{
+    static string[] Shown(AdvTree keys, int subsystem = 0)
+    {
+        return keys.Nodes[subsystem].Nodes.Cast<Node>().Where(n => n.Visible).Select(n => n.Text).ToArray();
+    }
+
+    [Fact]
+    public void BrowsingFiltersSortsHidesColumnsAndShowsTooltips()
+    {
+        using (var ui = new Ui())
+        {
+            StartTests.PickSystem(ui, "A06", System.IO.Path.Combine(ui.Dir, "example.htf"));
+            AdvTree keys = ui.Get<AdvTree>("advTreeKeys");
+            Assert.Equal(new[] { "BATTERY_MV", "BD_ADDR", "CHANNEL_GAIN", "DEVICE_NAME", "LINK_CONFIG", "POWER_MODE", "TX_POWER", "VOLUME_STEPS" }, Shown(keys));
+            Assert.Equal("Has data in EEPROM 0x0001 ", StartTests.Key(ui, "BATTERY_MV").Cells[1].Tooltip);
+
+            ui.Get<ToolStripTextBox>("toolStripTextBoxDynamicFilter").Text = "power";
+            Assert.Equal(new[] { "POWER_MODE", "TX_POWER" }, Shown(keys));
+            ui.Get<ToolStripMenuItem>("menuItemViewShowOnlySet").PerformClick();
+            ui.Get<ToolStripTextBox>("toolStripTextBoxDynamicFilter").Text = "a";
+            Assert.DoesNotContain("FACTORY_CAL", Shown(keys));
+            ui.Get<ToolStripMenuItem>("menuItemViewShowInternalKeys").PerformClick();
+            Assert.Contains("FACTORY_CAL", Shown(keys));
+
+            // Hiding the Description column takes it out of the text filter.
+            ui.Get<ToolStripTextBox>("toolStripTextBoxDynamicFilter").Text = "transmit";
+            Assert.Equal(new[] { "TX_POWER" }, Shown(keys));
+            ui.Get<ToolStripMenuItem[]>("mMenuItemsView")[1].PerformClick();
+            Assert.False(keys.Columns[1].Visible);
+            Assert.Empty(Shown(keys));
+
+            ui.Get<ToolStripTextBox>("toolStripTextBoxDynamicFilter").Text = "";
+            var psid = keys.Columns[2];
+            ui.Call("columnHeaderXxxx_Click", psid, System.EventArgs.Empty);
+            Assert.Equal(eSortDirection.Ascending, psid.SortDirection);
+            ui.Call("columnHeaderXxxx_Click", psid, System.EventArgs.Empty);
+            Assert.Equal(new[] { "SERIAL_BLOB", "BATTERY_MV", "FACTORY_CAL", "CHANNEL_GAIN" }, Shown(keys).Take(4));
+        }
+    }
+
+    [Fact]
+    public void HelpAboutHotkeysAndTheDebugLoggingPrompt()
+    {
+        using (var ui = new Ui(u =>
+        {
+            MessageHandler.SetDebugLevel(DebugLevel.Basic, true, Group.Application);
+            u.Answer = (f, text) => DialogResult.Yes;
+        }))
+        {
+            Assert.Contains("Debug logging is currently enabled", ui.Seen[0]);
+            Assert.False(MessageHandler.IsDebugLevelEnabled(DebugLevel.Basic));
+
+            ui.Get<ToolStripMenuItem>("menuItemHelpAbout").PerformClick();
+            Assert.StartsWith("About", ui.Seen[1]);
+            Assert.False(ui.Get<ToolStripMenuItem>("menuItemHelpContents").Available);
+
+            var split = ui.Get<SplitContainer>("splitContainerMetadataKeyEditor");
+            Assert.True(split.Panel1Collapsed);
+            ui.Call("OnKeyDown", new KeyEventArgs(Keys.M | Keys.Shift | Keys.Control | Keys.Alt));
+            Assert.False(split.Panel1Collapsed);
+            ui.Call("OnKeyDown", new KeyEventArgs(Keys.D | Keys.Shift | Keys.Control | Keys.Alt));
+            Assert.True(ui.Get<Form>("mLogViewer").Visible);
+            ui.Call("OnKeyDown", new KeyEventArgs(Keys.D | Keys.Shift | Keys.Control | Keys.Alt));
+            Assert.False(ui.Get<Form>("mLogViewer").Visible);
+        }
+    }
+}
