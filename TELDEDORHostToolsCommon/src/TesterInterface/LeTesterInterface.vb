@@ -62,21 +62,21 @@ Namespace TELDEDOR.HostTools.Common.TesterInterface
 
         ''' <summary>
         ''' Opens the port and starts reading. A failure is reported and leaves Connected False.
-        ''' Mono's SerialPort cannot open a pseudo-terminal (it sets DTR), so on Unix such a port is
-        ''' served through the C library instead.
+        ''' Mono's SerialPort cannot open a pseudo-terminal (it sets DTR, which a pty refuses), so on
+        ''' Unix a port without modem lines is served through the C library instead.
         ''' </summary>
         Public Sub Open(aPort As String, aBaud As UInteger)
-            Try
-                mPort = New SerialPort(aPort, CInt(aBaud), Parity.None, 8, StopBits.One) With {.ReadTimeout = BYTE_TIMEOUT_MS}
-                mPort.Open()
-            Catch ex As Exception
-                mPort = Nothing
-                If Path.DirectorySeparatorChar = "/"c AndAlso TypeOf ex Is IOException Then mPty = PtyPort.Open(aPort)
-                If mPty Is Nothing Then
+            If Path.DirectorySeparatorChar = "/"c Then mPty = PtyPort.Open(aPort)
+            If mPty Is Nothing Then
+                Try
+                    mPort = New SerialPort(aPort, CInt(aBaud), Parity.None, 8, StopBits.One) With {.ReadTimeout = BYTE_TIMEOUT_MS}
+                    mPort.Open()
+                Catch ex As Exception
+                    mPort = Nothing
                     Report(String.Format("Failed to open tester interface port {0}: {1}", aPort, ex.Message))
                     Return
-                End If
-            End Try
+                End Try
+            End If
             mStop = False
             mConnected = True
             mReader = New Thread(AddressOf ReadCommands) With {.IsBackground = True, .Name = "LE tester interface"}
@@ -169,7 +169,7 @@ Namespace TELDEDOR.HostTools.Common.TesterInterface
                 Public REvents As Short
             End Structure
 
-            Private Const O_RDWR As Integer = 2, O_NOCTTY As Integer = &H100, POLLIN As Short = 1
+            Private Const O_RDWR As Integer = 2, O_NOCTTY As Integer = &H100, POLLIN As Short = 1, TIOCMGET As Integer = &H5415
             <DllImport("libc", EntryPoint:="open")> Private Shared Function LibcOpen(aPath As String, aFlags As Integer) As Integer
             End Function
             <DllImport("libc", EntryPoint:="poll")> Private Shared Function LibcPoll(ByRef aFd As PollFd, aCount As IntPtr, aTimeout As Integer) As Integer
@@ -177,6 +177,8 @@ Namespace TELDEDOR.HostTools.Common.TesterInterface
             <DllImport("libc", EntryPoint:="read")> Private Shared Function LibcRead(aFd As Integer, aBuffer As Byte(), aCount As IntPtr) As IntPtr
             End Function
             <DllImport("libc", EntryPoint:="write")> Private Shared Function LibcWrite(aFd As Integer, aBuffer As Byte(), aCount As IntPtr) As IntPtr
+            End Function
+            <DllImport("libc", EntryPoint:="ioctl")> Private Shared Function LibcIoctl(aFd As Integer, aRequest As IntPtr, ByRef aValue As Integer) As Integer
             End Function
             <DllImport("libc", EntryPoint:="close")> Private Shared Function LibcClose(aFd As Integer) As Integer
             End Function
@@ -187,10 +189,13 @@ Namespace TELDEDOR.HostTools.Common.TesterInterface
                 mFd = aFd
             End Sub
 
-            ''' <summary>Nothing when the path does not open.</summary>
+            ''' <summary>Nothing when the path does not open or is a serial port with modem lines.</summary>
             Public Shared Function Open(aPath As String) As PtyPort
                 Dim lFd As Integer = LibcOpen(aPath, O_RDWR Or O_NOCTTY)
-                Return If(lFd < 0, Nothing, New PtyPort(lFd))
+                Dim lLines As Integer
+                If lFd >= 0 AndAlso LibcIoctl(lFd, New IntPtr(TIOCMGET), lLines) < 0 Then Return New PtyPort(lFd)
+                If lFd >= 0 Then LibcClose(lFd)
+                Return Nothing
             End Function
 
             Public Function ReadByte(aTimeout As Integer) As Integer
