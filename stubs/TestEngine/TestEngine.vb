@@ -551,7 +551,7 @@ Public NotInheritable Class TestEngine
         Dim max As UShort
         If teRadGetMaxPayloadLen(aType, max) <> 1 OrElse aLen > max Then Return 0
         Dim limit = If(c.Cfg.ContainsKey("pktlimit"), CDbl(c.Cfg("pktlimit")), 0)
-        Return StartRadio(aHandle, "RX PKT", "channel", aChannels(0), "len", aLen, "hop", aHop, "limit", limit, "channels", aChannels.Distinct().Count())
+        Return StartRadio(aHandle, "RX PKT", "channel", aChannels(0), "len", aLen, "hop", aHop, "limit", limit, "channels", aChannels.Length)
     End Function
 
     Public Shared Function teRadRxEnhanced(aHandle As UInteger, aChannel As Byte, aType As Byte, aLen As UShort, aGap As Byte, aSlots As UInteger, aRxType As Byte, aLt As Byte, aHopEdgeUsage As Byte, aPattern As String, aLimit As UInteger, aGain As Byte, aPower As Byte) As Integer

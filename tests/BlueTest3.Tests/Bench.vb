@@ -1,0 +1,81 @@
+Imports System.Threading
+Imports TELDEDOR.HostTools.BlueTest3
+Imports TELDEDOR.HostTools.Common.Transport
+
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' BlueTest3Control on a form, connected to a simulated chip through the transport dialog, driven
+''' through its own list, editors and buttons.
+''' </summary>
+Friend Class Bench
+    Implements IDisposable
+
+    Public ReadOnly Form As New Form
+    Public ReadOnly Control As New BlueTest3Control
+    Public ReadOnly Transport As New TransportDialog With {.ApplicationName = "BlueTest3.Tests", .TransportTypesAllowed = TransportTypes.Usb}
+
+    ''' <summary>Attaches aChip to port 1 of this machine's setting and opens aPort.</summary>
+    Public Sub New(aChip As String, Optional aPort As String = "1", Optional aWait As Boolean = True)
+        Environment.SetEnvironmentVariable(TransportDialog.PORTS_SETTING, "1=" & aChip)
+        Form.Controls.Add(Control)
+        Form.Show()
+        Transport.Show()
+        Transport.Controls.OfType(Of ComboBox)().ElementAt(1).Text = aPort
+        Transport.AcceptButton.PerformClick()
+        Control.Transport = Transport
+        If aWait Then WaitFor(Function() List.Items.Count > 0)
+    End Sub
+
+    Public Function Find(Of T As Control)(aName As String) As T
+        Return CType(Control.Controls.Find(aName, True)(0), T)
+    End Function
+
+    Public ReadOnly Property List As ListBox
+        Get
+            Return Find(Of ListBox)("ListBoxTests")
+        End Get
+    End Property
+
+    Public ReadOnly Property Output(Optional aPane As String = "MessageWindowStandard") As String
+        Get
+            Application.DoEvents()
+            Return Find(Of TextBox)(aPane).Text
+        End Get
+    End Property
+
+    Public Shared Function WaitFor(aCondition As Func(Of Boolean), Optional aMs As Integer = 5000) As Boolean
+        Dim until = DateTime.Now.AddMilliseconds(aMs)
+        Do
+            Application.DoEvents()
+            If aCondition() Then Return True
+            Thread.Sleep(20)
+        Loop While DateTime.Now < until
+        Return False
+    End Function
+
+    ''' <summary>Selects a test and returns its parameter editors' input boxes.</summary>
+    Public Function Pick(aTest As String) As List(Of Control)
+        List.SelectedItem = aTest
+        Application.DoEvents()
+        Return Find(Of TableLayoutPanel)("TableLayoutPanelParams").Controls.Cast(Of Control)() _
+            .Select(Function(ed) ed.Controls.Cast(Of Control)().First(Function(c) c.Visible AndAlso (TypeOf c Is TextBox OrElse TypeOf c Is ComboBox))).ToList()
+    End Function
+
+    ''' <summary>Runs a test with optional new values for its first parameters; returns what it reported.</summary>
+    Public Function Run(aTest As String, ParamArray aValues() As String) As String
+        Dim editors = Pick(aTest)
+        For i = 0 To aValues.Length - 1
+            If aValues(i) IsNot Nothing Then editors(i).Text = aValues(i)
+        Next
+        Dim before = Output.Length
+        Find(Of Button)("ButtonExecute").PerformClick()
+        Return Output.Substring(before)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Control.Close()
+        Transport.Dispose()
+        Form.Dispose()
+    End Sub
+End Class

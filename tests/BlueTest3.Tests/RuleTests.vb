@@ -1,0 +1,64 @@
+Imports TELDEDOR.HostTools.Common.TestControl
+Imports Xunit
+
+''' <summary>The rules the jobs rest on: parameter validation, the continuous loop's end.</summary>
+Public Class RuleTests
+
+    <Theory>
+    <InlineData(TestParameter.DataType.ub, "255", True, 255)>
+    <InlineData(TestParameter.DataType.ub, "256", False, 7)>
+    <InlineData(TestParameter.DataType.ui, "0x10", True, 16)>
+    <InlineData(TestParameter.DataType.ui, "-1", False, 7)>
+    <InlineData(TestParameter.DataType.ss, "-5", True, -5)>
+    <InlineData(TestParameter.DataType.x4, "1FFFF", False, 7)>
+    <InlineData(TestParameter.DataType.x8, "FFFFFFFF", True, 4294967295L)>
+    <InlineData(TestParameter.DataType.ui, "1.5", False, 7)>
+    Public Sub Validate_AcceptsOnlyTextOfItsType_AndKeepsTheOldValueOnError(type As TestParameter.DataType, text As String, valid As Boolean, value As Long)
+        Dim p As New TestParameter("p", 7L, type)
+        Assert.Equal(valid, p.Validate({text}))
+        Assert.Equal(value, p.Value)
+    End Sub
+
+    <Fact>
+    Public Sub NumericDefault_IsADecimalParameter_NotABoolean()
+        Dim p As New TestParameter("LO Freq. (MHz)", 2402L)
+        Assert.Equal(TestParameter.DataType.ui, p.Type)
+        Assert.Equal({"2402"}, p.DisplayForm())
+    End Sub
+
+    <Fact>
+    Public Sub InvalidEntry_IsReportedAndTheTestDoesNotRun()
+        Using b As New Bench("bc7")
+            Dim r = b.Run("BIT ERR1", "abc")
+            Assert.Contains("Validation failed for highlighted parameter", r)
+            Assert.DoesNotContain("BIT ERR1", r)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ContinuousTest_EndsAtItsPacketLimit()
+        Using b As New Bench("cda2")
+            Dim editors = b.Pick("ENHANCED RX")
+            editors(11).Text = "500"
+            b.Find(Of Button)("ButtonExecute").PerformClick()
+            Assert.True(Bench.WaitFor(Function() b.Output.Contains("ENHANCED RX stopped"), 4000))
+            Dim length = b.Output.Length
+            Bench.WaitFor(Function() False, 1500)
+            Assert.Equal(length, b.Output.Length)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ContinuousTest_EndsWhenAPollFails()
+        Using b As New Bench("cda2")
+            b.Run("CONTINUOUS RX")
+            Assert.True(Bench.WaitFor(Function() b.Output.Contains("RSSI (dBm): "), 2500))
+            Global.TestEngine.teRadStop(CType(TestBase.DeviceControl, TELDEDOR.HostTools.BlueTest3.Device).TestEngineHandle)
+            Bench.WaitFor(Function() False, 1500)
+            Dim length = b.Output.Length
+            Bench.WaitFor(Function() False, 1500)
+            Assert.Equal(length, b.Output.Length)
+        End Using
+    End Sub
+
+End Class
