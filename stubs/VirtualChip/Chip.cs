@@ -41,6 +41,7 @@ namespace VirtualChip
         /// <summary>How often the chip was reset after a write.</summary>
         public int Resets { get; set; }
         public List<ChipStore> Stores { get; } = new List<ChipStore>();
+        readonly List<string> mComments = new List<string>();
 
         /// <summary>
         /// The port a connection string names: HCIPORT= or HIFID= where given, otherwise its last
@@ -75,7 +76,11 @@ namespace VirtualChip
             foreach (string line in File.ReadAllLines(Path.Combine(folder, "chip.txt")))
             {
                 string[] w = line.Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
-                if (w.Length < 2 || w[0].StartsWith("#", StringComparison.Ordinal))
+                if (w.Length > 0 && w[0].StartsWith("#", StringComparison.Ordinal))
+                {
+                    chip.mComments.Add(line);
+                }
+                if (w.Length < 2)
                 {
                     continue;
                 }
@@ -147,7 +152,7 @@ namespace VirtualChip
         /// <summary>Writes the chip's state back to its folder.</summary>
         public void Save()
         {
-            List<string> lines = new List<string>
+            List<string> lines = new List<string>(mComments)
             {
                 string.Format(CultureInfo.InvariantCulture, "id 0x{0:X4}", Id),
                 "capacity " + Capacity.ToString(CultureInfo.InvariantCulture),
