@@ -652,14 +652,14 @@ namespace TELDEDOR.HostTools.ConfigApp
             // toolStripTextBoxDynamicFilter
             // 
             this.toolStripTextBoxDynamicFilter.Name = "toolStripTextBoxDynamicFilter";
-            this.toolStripTextBoxDynamicFilter.AutoSize = false;
+            this.toolStripTextBoxDynamicFilter.TextBox.MinimumSize = new System.Drawing.Size(337, 0);
             this.toolStripTextBoxDynamicFilter.Size = new System.Drawing.Size(337, 25);
             this.toolStripTextBoxDynamicFilter.ToolTipText = "Enter filter text";
             this.toolStripTextBoxDynamicFilter.TextChanged += new System.EventHandler(this.toolStripTextBoxDynamicFilter_TextChanged);
             // 
             // toolStripCheckBoxKeysWithValues
             // 
-            this.toolStripCheckBoxKeysWithValues.Control.AutoSize = true;
+            this.toolStripCheckBoxKeysWithValues.Control.MinimumSize = new System.Drawing.Size(200, 0);
             this.toolStripCheckBoxKeysWithValues.Margin = new System.Windows.Forms.Padding(5, 1, 0, 2);
             this.toolStripCheckBoxKeysWithValues.Name = "toolStripCheckBoxKeysWithValues";
             this.toolStripCheckBoxKeysWithValues.Text = "&Keys with values set";
@@ -737,7 +737,7 @@ namespace TELDEDOR.HostTools.ConfigApp
             // buttonAddNewPsKey
             // 
             this.buttonAddNewPsKey.Anchor = System.Windows.Forms.AnchorStyles.Bottom;
-            this.buttonAddNewPsKey.Location = new System.Drawing.Point(130, 130);
+            this.buttonAddNewPsKey.Location = new System.Drawing.Point(130, 330);
             this.buttonAddNewPsKey.Name = "buttonAddNewPsKey";
             this.buttonAddNewPsKey.Size = new System.Drawing.Size(130, 23);
             this.buttonAddNewPsKey.TabIndex = 37;
