@@ -670,7 +670,7 @@ Public NotInheritable Class TestEngine
     End Function
 
     Public Shared Function radiotestBerLoopback(aHandle As UInteger, aLo As UShort, aP1 As UShort, aP2 As UShort, aSamples As UInteger) As Integer
-        Return StartRadio(aHandle, "RX BERLOOPBACK", "lo", aLo, "power", aP1, "power2", aP2, "limit", aSamples)
+        Return StartRadio(aHandle, "RX BERLOOPBACK", "lo", aLo, "power", aP1, "power2", aP2, "samples", aSamples)
     End Function
 
     Public Shared Function radiotestRxstart1(aHandle As UInteger, aLo As UShort, aHiSide As Byte, aAtten As UShort) As Integer
@@ -690,11 +690,11 @@ Public NotInheritable Class TestEngine
     End Function
 
     Public Shared Function radiotestBer1(aHandle As UInteger, aLo As UShort, aHiSide As Byte, aAtten As UShort, aSamples As UInteger) As Integer
-        Return StartRadio(aHandle, "RX BER1", "lo", aLo, "hiside", aHiSide, "atten", aAtten, "limit", aSamples)
+        Return StartRadio(aHandle, "RX BER1", "lo", aLo, "hiside", aHiSide, "atten", aAtten, "samples", aSamples)
     End Function
 
     Public Shared Function radiotestBer2(aHandle As UInteger, aCc As UShort, aHiSide As Byte, aAtten As UShort, aSamples As UInteger) As Integer
-        Return StartRadio(aHandle, "RX BER2", "lo", aCc, "hiside", aHiSide, "atten", aAtten, "limit", aSamples)
+        Return StartRadio(aHandle, "RX BER2", "lo", aCc, "hiside", aHiSide, "atten", aAtten, "samples", aSamples)
     End Function
 
     ''' <summary>BER counters since the last read: bits, bit errors, access code errors, packets, expected, header, CRC, uncorrected, sync timeouts.</summary>

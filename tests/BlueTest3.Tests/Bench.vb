@@ -12,12 +12,17 @@ Friend Class Bench
     Implements IDisposable
 
     Public ReadOnly Form As New Form
-    Public ReadOnly Control As New BlueTest3Control
+    Public ReadOnly Control As BlueTest3Control
+    ' The LE tester interface this machine may have enabled for BlueTest3 stays off while a bench runs.
+    Private Const APP_KEY As String = "Software\TELDEDOR\Development Kit\BlueTest3"
+    Private ReadOnly mTesterIfEnabled As Object = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(APP_KEY).GetValue("TesterIfEnabled")
     Public ReadOnly Transport As New TransportDialog With {.ApplicationName = "BlueTest3.Tests", .TransportTypesAllowed = TransportTypes.Usb}
 
     ''' <summary>Attaches aChip to port 1 of this machine's setting and opens aPort.</summary>
     Public Sub New(aChip As String, Optional aPort As String = "1", Optional aWait As Boolean = True)
         Environment.SetEnvironmentVariable(TransportDialog.PORTS_SETTING, "1=" & aChip)
+        Microsoft.Win32.Registry.CurrentUser.CreateSubKey(APP_KEY).SetValue("TesterIfEnabled", 0)
+        Control = New BlueTest3Control
         Form.Controls.Add(Control)
         Form.Show()
         Transport.Show()
@@ -77,5 +82,6 @@ Friend Class Bench
         Control.Close()
         Transport.Dispose()
         Form.Dispose()
+        If mTesterIfEnabled IsNot Nothing Then Microsoft.Win32.Registry.CurrentUser.CreateSubKey(APP_KEY).SetValue("TesterIfEnabled", mTesterIfEnabled)
     End Sub
 End Class

@@ -100,7 +100,7 @@ Public Class JobTests
     Public Sub Faults_ProvokedOnAnHqChip_AreReported()
         Using b As New Bench("hydra")
             Assert.Contains("Provoke Fault 0x2A successful", b.Run("Provoke Fault", "2A"))
-            Assert.True(Bench.WaitFor(Function() b.Output.Contains("Description: Firmware fault 2A"), 3000))
+            Assert.True(Bench.WaitFor(Function() b.Output.Contains("Description: Firmware fault 2A"), 3000), b.Output)
             Assert.Contains("Code: 0x2A", b.Output)
         End Using
     End Sub
