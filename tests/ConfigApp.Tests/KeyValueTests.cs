@@ -1,3 +1,4 @@
+using System;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -33,7 +34,7 @@ public class KeyValueTests
     }
 
     [Fact]
-    public void LoadsTextAndBinaryAndSavesWhatLoadsBackTheSame()
+    public void LoadsTextAtStartAndSavesAndLoadsItThroughTheFileMenu()
     {
         using (var ui = new Ui())
         {
@@ -43,17 +44,40 @@ public class KeyValueTests
             Assert.Same(ui.Get<ElementStyle>("elementStylePopulated"), StartTests.Key(ui, "BATTERY_MV").Cells[0].StyleNormal);
             Assert.Same(ui.Get<ElementStyle>("elementStyleNormal"), StartTests.Key(ui, "PAIRING_KEY").Cells[0].StyleNormal);
 
-            Chip chip = ui.Get<Chip>("mChip");
-            string text1 = Path.Combine(ui.Dir, "saved1.htf"), text2 = Path.Combine(ui.Dir, "saved2.htf"), folder = Path.Combine(ui.Dir, "saved");
-            Directory.CreateDirectory(folder);
-            Assert.True((bool)ui.Call("SaveKeysToText", chip, text1));
-            Assert.True((bool)ui.Call("SaveKeysToBinary", chip, folder));
-
-            StartTests.PickSystem(ui, "A06", folder);
-            Assert.StartsWith("Keys last loaded from folder [", ui.Get<ToolStripStatusLabel>("statusStripLastLoad").Text);
+            string saved = Path.Combine(ui.Dir, "saved.htf"), again = Path.Combine(ui.Dir, "again.htf");
+            ui.Answer = (f, text) => Ui.Choose(f, saved);
+            ui.Call("menuItemFileSaveText_Click", null, EventArgs.Empty);
+            ui.Call("menuItemFileLoadText_Click", null, EventArgs.Empty);
+            Assert.EndsWith("saved.htf]", ui.Get<ToolStripStatusLabel>("statusStripLastLoad").Text);
             Assert.Same(ui.Get<ElementStyle>("elementStylePopulated"), StartTests.Key(ui, "BATTERY_MV").Cells[0].StyleNormal);
-            Assert.True((bool)ui.Call("SaveKeysToText", chip, text2));
-            Assert.Equal(File.ReadAllText(text1), File.ReadAllText(text2));
+            Assert.True((bool)ui.Call("SaveKeysToText", ui.Get<Chip>("mChip"), again));
+            Assert.Equal(File.ReadAllText(saved), File.ReadAllText(again));
+        }
+    }
+
+    [Fact]
+    public void SavesABinaryFolderAfterTheDeletePromptAndLoadsItBack()
+    {
+        using (var ui = new Ui())
+        {
+            StartTests.PickSystem(ui, "B01");
+            Select(ui, "I2C_ADDRESS");
+            ValueBox(ui).Text = "0x51";
+            Press(ui, "&Apply");
+            string folder = Path.Combine(ui.Dir, "amb");
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, "old.txt"), "");
+            Ui.Remember("BinaryOutputPath", folder);
+            Ui.Remember("BinaryInputPath", folder);
+            ui.Answer = (f, text) => text.Contains("delete them all") ? DialogResult.Yes : Ui.Choose(f, folder);
+            ui.Call("menuItemFileSaveBinary_Click", null, EventArgs.Empty);
+            Assert.False(File.Exists(Path.Combine(folder, "old.txt")));
+            Assert.Equal("", ui.Get<ToolStripStatusLabel>("statusStripUnsavedChanges").Text);
+
+            ui.Call("menuItemFileLoadBinary_Click", null, EventArgs.Empty);
+            Assert.StartsWith("Keys last loaded from folder [", ui.Get<ToolStripStatusLabel>("statusStripLastLoad").Text);
+            var node = (NodeData)StartTests.Key(ui, "I2C_ADDRESS").Tag;
+            Assert.Equal("I2C_ADDRESS = 0x51", ui.Get<FrameworkFacade>("mFrameworkFacade").GetValue(node.Subsystem, 1, null, 1));
         }
     }
 

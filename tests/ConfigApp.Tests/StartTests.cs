@@ -11,7 +11,11 @@ public class StartTests
     {
         AdvTree chips = ui.Get<AdvTree>("advTreeChips");
         chips.SelectedNode = chips.FindNodeByText(rom, true);
-        ui.Call("SelectChipAndLoad", input);
+        if (input == null)
+            ui.Get<Button>("buttonSelectChip").PerformClick();
+        else
+            ui.Call("SelectChipAndLoad", input);
+        Ui.Pump();
     }
 
     internal static Node Key(Ui ui, string name)
@@ -30,6 +34,21 @@ public class StartTests
             Assert.Equal(new[] { "A06", "fht_a06_r1", "2021-03-15", "Fehrahalt headset firmware r1" }, version.Cells.Cast<Cell>().Select(c => c.Text));
             Assert.EndsWith("example.sdb", ui.Form.Text);
             Assert.Empty(ui.Seen);
+        }
+    }
+
+    [Fact]
+    public void FileOpenDatabaseLoadsItAndRemembersItWhenAsked()
+    {
+        using (var ui = new Ui())
+        {
+            string other = System.IO.Path.Combine(ui.Dir, "other.sdb");
+            System.IO.File.Copy(System.IO.Path.Combine(ui.Dir, "example.sdb"), other);
+            ui.Answer = (f, text) => text.Contains("next time?") ? DialogResult.Yes : Ui.Choose(f, other);
+            ui.Get<ToolStripMenuItem>("menuItemFileOpen").PerformClick();
+            Assert.EndsWith("other.sdb", ui.Form.Text);
+            Assert.Equal(3, ui.Get<AdvTree>("advTreeChips").Nodes.Count);
+            Assert.Equal(other, new TELDEDOR.HostTools.Common.Util.Registry().GetRegistry("DefaultMetadataDatabase"));
         }
     }
 

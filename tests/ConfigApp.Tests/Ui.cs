@@ -42,9 +42,8 @@ sealed class Ui : IDisposable
         Directory.CreateDirectory(Path.Combine(Dir, "binary"));
         foreach (string file in Directory.GetFiles(Path.Combine(Examples, "binary")))
             File.Copy(file, Path.Combine(Dir, "binary", Path.GetFileName(file)));
-        var registry = new TELDEDOR.HostTools.Common.Util.Registry();
-        registry.SetRegistry("DefaultMetadataDatabase", Path.Combine(Dir, "example.sdb"));
-        registry.SetRegistry("DefaultChipVersionLabel", "");
+        Remember("DefaultMetadataDatabase", Path.Combine(Dir, "example.sdb"));
+        Remember("DefaultChipVersionLabel", "");
         mTimer.Tick += (s, e) => AnswerBoxes();
         mTimer.Start();
         Form = new ConfigAppUI();
@@ -64,6 +63,21 @@ sealed class Ui : IDisposable
             if (answer.HasValue)
                 box.DialogResult = answer.Value;
         }
+    }
+
+    /// <summary>Picks the path in a file dialog (typed as the file name) or a folder dialog (opened at the path the program remembered) and presses its OK.</summary>
+    public static DialogResult? Choose(Form dialog, string path)
+    {
+        ComboBox name = dialog.Controls.OfType<ComboBox>().FirstOrDefault(c => c.GetType() == typeof(ComboBox) && !c.Text.Contains("(*"));
+        if (name != null)
+            name.Text = path;
+        dialog.Controls.OfType<Button>().First(b => b.Text == "Open" || b.Text == "Save" || b.Text == "OK").PerformClick();
+        return null;
+    }
+
+    public static void Remember(string name, string value)
+    {
+        new TELDEDOR.HostTools.Common.Util.Registry().SetRegistry(name, value);
     }
 
     static IEnumerable<string> Texts(Control control)
