@@ -90,6 +90,9 @@ public class KeyValueTests
             Select(ui, "POWER_MODE");
             Assert.Contains("LOW", ValueBox(ui).Text);
             Assert.Contains("OFF(0)", ValueBox(ui).Text);
+            ui.Get<ToolStripMenuItem>("menuItemViewRawEditMode").PerformClick();
+            Assert.Equal("LOW", ValueBox(ui).Text);
+            ui.Get<ToolStripMenuItem>("menuItemViewRawEditMode").PerformClick();
 
             ValueBox(ui).Text = "SLOW";
             Press(ui, "&Apply");

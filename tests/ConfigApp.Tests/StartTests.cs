@@ -34,6 +34,8 @@ public class StartTests
             Assert.Equal(new[] { "A06", "fht_a06_r1", "2021-03-15", "Fehrahalt headset firmware r1" }, version.Cells.Cast<Cell>().Select(c => c.Text));
             Assert.EndsWith("example.sdb", ui.Form.Text);
             Assert.Empty(ui.Seen);
+            ui.Get<ToolStripTextBox>("toolStripTextBoxDynamicFilter").Text = "headset";
+            Assert.Equal(new[] { true, false, false }, chips.Nodes.Cast<Node>().Select(n => n.Nodes[0].Visible));
         }
     }
 
