@@ -163,6 +163,9 @@ public class KeyValueTests
             var node = (NodeData)keys.SelectedNode.Tag;
             Assert.Contains("01 02", ui.Get<FrameworkFacade>("mFrameworkFacade").GetValue(node.Subsystem, 4661, null, 1));
             Assert.Equal("Unsaved Changes", ui.Get<ToolStripStatusLabel>("statusStripUnsavedChanges").Text);
+            // A raw key whose value is removed leaves the tree.
+            Press(ui, "&Delete value");
+            Assert.DoesNotContain(keys.Nodes[1].Nodes.Cast<Node>(), n => n.Text == "4661");
         }
     }
 
