@@ -372,7 +372,10 @@ namespace DevComponents.AdvTree
             if (text != mShownTooltip)
             {
                 mShownTooltip = text;
-                mToolTip.SetToolTip(this, text);
+                if (text == null)
+                    mToolTip.Hide(this);
+                else
+                    mToolTip.Show(text, this, e.X + 12, e.Y + 20, 5000);
             }
         }
 
