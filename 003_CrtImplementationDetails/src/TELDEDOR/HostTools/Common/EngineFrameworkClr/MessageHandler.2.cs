@@ -9,8 +9,17 @@ namespace TELDEDOR.HostTools.Common.EngineFrameworkClr
     /// </summary>
     public partial class MessageHandler
     {
-        // Enabled debug levels per group, one bit per DebugLevel; all off until SetDebugLevel.
+        // Enabled debug levels per group, one bit per DebugLevel; off until SetDebugLevel, except
+        // the groups the native framework's setting names (here TELDEDOR_DEBUG_GROUPS, e.g.
+        // "Application,Utility"), which start with every level on.
         private static readonly int[] sDebugLevels = new int[(int)Group.ReservedLocal + 1];
+
+        static MessageHandler()
+        {
+            foreach (string lName in (Environment.GetEnvironmentVariable("TELDEDOR_DEBUG_GROUPS") ?? "").Split(','))
+                if (Enum.TryParse(lName.Trim(), out Group lGroup))
+                    SetDebugLevel(DebugLevel.All, true, lGroup);
+        }
 
         public unsafe MessageHandler()
         {
