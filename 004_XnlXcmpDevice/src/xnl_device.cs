@@ -774,6 +774,7 @@ namespace XnlXcmpDevice
                 device.hw_state = device_state_t.WAITING_FOR_XNL_OPCODE_HI;
                 device.payload_counter = 0;
                 device.payload_size = 0;
+                lock (device.hw_complete_msg) device.hw_complete_msg.Clear();
                 xnl_config.xnl_drop_parser_bytes();
             }
             catch (Exception ex)
