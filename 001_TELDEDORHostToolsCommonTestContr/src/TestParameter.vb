@@ -369,14 +369,14 @@ Public Class TestParameter
         Me.mAllowedValues = AllowedVals.ToArray
     End Sub
 
-    ''' <summary>
-    ''' aDefaultValue goes to mValue only. x12 and x16 read mValue64, d reads mValueDouble and ml
-    ''' reads the array, so those need their own overloads.
-    ''' </summary>
     Public Sub New(ByVal aName As String, ByVal aDefaultValue As Long)
         Me.New(aName, aDefaultValue, DataType.ui)
     End Sub
 
+    ''' <summary>
+    ''' aDefaultValue goes to mValue only. x12 and x16 read mValue64, d reads mValueDouble and ml
+    ''' reads the array, so those need their own overloads.
+    ''' </summary>
     Public Sub New(ByVal aName As String, ByVal aDefaultValue As Long, ByVal aType As DataType)
         MyBase.New()
         Me.mName = aName

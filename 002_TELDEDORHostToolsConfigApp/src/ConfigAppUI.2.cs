@@ -24,7 +24,8 @@ namespace TELDEDOR.HostTools.ConfigApp
             DataSourceUnknown,
             DataSourceDevice,
             DataSourceHtfFile,
-            DataSourceBinFolder
+            DataSourceBinFolder,
+            DataSourceText
         }
 
         #region File Menu Events

@@ -383,11 +383,11 @@ Public NotInheritable Class TestEngine
         Return 1
     End Function
 
-    ''' <summary>Even feature ids are licensed on this chip, odd ones are not.</summary>
+    ''' <summary>The simulated chip has no feature licences installed: every feature is unlicensed.</summary>
     Public Shared Function teCheckLicenses(aHandle As UInteger, aCount As UShort, aIds() As UShort, aLicensed() As Byte) As Integer
         If GetChip(aHandle) Is Nothing Then Return BAD_HANDLE
         For i = 0 To aCount - 1
-            aLicensed(i) = If(aIds(i) Mod 2 = 0, CByte(1), CByte(0))
+            aLicensed(i) = 0
         Next
         Return 1
     End Function

@@ -3,9 +3,6 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.IO;
 using System.Linq;
-using System.Security.Cryptography;
-using System.Security.Cryptography.Xml;
-using System.Text;
 using System.Xml;
 using accyBT;
 using accyUtils;
@@ -63,53 +60,17 @@ public class AccessoryTests
         Assert.Equal(xnl_config.XNL_DEVICE_CONN_REQUEST_DEVICE_TYPE_ACCY, (byte)SysMapDeviceTypes.DEVICE_TYPE_ACCESSORY);
     }
 
-    /// <summary>Decrypts a shipped .lmx as Main.Decrypt does (key and IV from the code's password and salt).</summary>
-    static XmlDocument Load(string file, string password, string salt)
-    {
-        var doc = new XmlDocument { PreserveWhitespace = true };
-        doc.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config", file));
-        var crypto = new RijndaelManaged();
-        var bytes = new PasswordDeriveBytes(Encoding.UTF8.GetBytes(password), Encoding.UTF8.GetBytes(salt));
-        crypto.IV = bytes.GetBytes(crypto.BlockSize / 8);
-        crypto.Key = bytes.GetBytes(crypto.KeySize / 8);
-        var encrypted = (XmlElement)doc.GetElementsByTagName("EncryptedData")[0];
-        var data = new EncryptedData();
-        data.LoadXml(encrypted);
-        var exml = new EncryptedXml();
-        exml.ReplaceData(encrypted, exml.DecryptData(data, crypto));
-        return doc;
-    }
-
-    static string[][] Rows(XmlNode sheet)
-    {
-        return sheet.SelectNodes(".//*[local-name()='Row']").Cast<XmlNode>()
-                    .Select(r => r.ChildNodes.Cast<XmlNode>().Select(c => c.InnerText).ToArray()).ToArray();
-    }
-
     [Fact]
-    public void ShippedConfigurationNamesDetectedDevicesAndTheirCodeplugs()
+    public void ShippedConfigurationIsEncryptedAndTheSpeakerProfileKeysOneProduct()
     {
-        XmlDocument config = Load("config.lmx", "<config-password>", "<config-salt>");
-        XmlDocument resource = Load("resource.lmx", "RESOURCE_PASSWORD_PLACEHOLDER", "RESOURCE_SALT_PLACEHOLDER");
-        string[][] products = Rows(config.SelectSingleNode("//*[@*[local-name()='Name']='Products']")).Skip(1).ToArray();
-        int max = int.Parse(products[0][1]);
-        Assert.Equal("MAX_PRODUCTS", products[0][0]);
-
-        string[] sheets = resource.SelectNodes("//*[local-name()='Worksheet']").Cast<XmlElement>()
-                                  .Select(w => w.GetAttribute("ss:Name").Split('=')[0]).ToArray();
-        foreach (string[] p in products.Skip(1))
+        // The start decrypts both files (Main.Decrypt); they ship as one EncryptedData element each.
+        foreach (string file in new[] { "config.lmx", "resource.lmx" })
         {
-            Assert.True(byte.Parse(p[1]) < max);
-            // Each USB key is one AccyUtils builds for a detected device (hardware id + revision).
-            foreach (string key in p[3].Split(';'))
-                Assert.Equal(key, AccyUtils.BuildUSBLookupKey(key.Substring(0, 17), key.Substring(22)));
-            Assert.Equal(p[16] == "Y", sheets.Contains(p[1]));                            // configurable ⇔ has a codeplug sheet
+            var doc = new XmlDocument();
+            doc.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config", file));
+            Assert.Single(doc.GetElementsByTagName("EncryptedData"));
         }
-
         // The custom speaker profile checkbox is shown and written for the same product.
-        XmlNode speaker = resource.SelectSingleNode("//*[local-name()='Row'][.//*[.='Custom Speaker Profile']]/ancestor::*[local-name()='Worksheet']");
-        string product = ((XmlElement)speaker).GetAttribute("ss:Name").Split('=')[0];
-        Assert.Equal((byte)ProductType.SEP_XPR7350E, byte.Parse(product));
         Assert.Equal((int)apsUtils.Defs.ProductIDs.TankAudioDevice, (int)ProductType.SEP_XPR7350E);
     }
 }

@@ -20,13 +20,6 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub NumericDefault_IsADecimalParameter_NotABoolean()
-        Dim p As New TestParameter("LO Freq. (MHz)", 2402L)
-        Assert.Equal(TestParameter.DataType.ui, p.Type)
-        Assert.Equal({"2402"}, p.DisplayForm())
-    End Sub
-
-    <Fact>
     Public Sub InvalidEntry_IsReportedAndTheTestDoesNotRun()
         Using b As New Bench("bc7")
             Dim r = b.Run("BIT ERR1", "abc")

@@ -282,7 +282,7 @@ namespace Accessory.Programming.Software
                 }
                 else if (selNode != null)
                 {
-                    audio.ConnectionType = AccyUtils.ConnectionType.USB;
+                    audio.ConnectionType = AccyUtils.ConnectionType.Usb;
                     audio.UsbNode = selNode;
                 }
 
