@@ -3,6 +3,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using AccessorySim;
 using accycp;
 using accyUtils;
@@ -172,7 +173,8 @@ public class AccessoryJobTests
             Assert.True(AccyUtils.GetUSBDevicesList(supported, ref found) && found.ContainsKey(rig.Port));
             AccyUtils.EnterAtmelDFUMode(rig.Dev);
             Assert.Equal(193, rig.Next()[8]);
-            Assert.True(AccyUtils.IsDeviceInAtmelDFUMode());
+            // The device answers first, then re-enumerates in its new mode.
+            Assert.True(SpinWait.SpinUntil(AccyUtils.IsDeviceInAtmelDFUMode, 3000));
 
             byte[] image = Enumerable.Range(0, 10000).Select(i => (byte)(i * 31 >> 3)).ToArray();
             ushort crc = 0;
@@ -205,8 +207,7 @@ public class AccessoryJobTests
             rig.Send(0, 0, 253, 2);
             Assert.Equal(new byte[] { 253, 0 }, Payload(rig.Next()));
             Assert.Equal(image, rig.Sim.FlashImage("atmel"));
-            Assert.False(AccyUtils.IsDeviceInAtmelDFUMode());
-            Assert.True(AccyUtils.IsDeviceInAtmelCDCMode(supported, rig.Port));
+            Assert.True(SpinWait.SpinUntil(() => !AccyUtils.IsDeviceInAtmelDFUMode() && AccyUtils.IsDeviceInAtmelCDCMode(supported, rig.Port), 3000));
         }
     }
 
