@@ -1,21 +1,10 @@
-// Stand-in for the radio flashing library (FZapIICommonLibrary / MainProcessor): flashes the NXP
-// images into the accessory stand-in waiting in NXP DFU mode (UsbBus) and restarts it.
+// Stand-in for the radio flashing processor (MainProcessor.dll): flashes the NXP images into the
+// accessory stand-in waiting in NXP DFU mode (FlashTools.UsbBus) and restarts it.
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using FlashTools;
-
-namespace MotorolaSolutions.SubscriberTools.FZapIICommonLibrary
-{
-    public enum Platform { Max7_Unpatched }
-
-    public class FZapExceptionClass : Exception
-    {
-        public int ErrorCode;
-        public FZapExceptionClass(int errorCode, string message) : base(message) { ErrorCode = errorCode; }
-    }
-}
 
 namespace MotorolaSolutions.SubscriberTools.MainProcessor
 {
