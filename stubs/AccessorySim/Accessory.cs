@@ -2,6 +2,7 @@
 // serial pty pair, answers the tool's request frames from its own state (version and checksum,
 // access, codeplug, audio profiles, log, identify, legacy flash block transfer with chained CRC) and
 // shows its mode changes in the USB device list (FlashTools.UsbBus) that the detection functions read.
+// The stand-in radio (stubs/RadioPeer) carries an accessory's frames to one made without a port.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -41,10 +42,12 @@ namespace AccessorySim
         const byte AUDIO_SENS = (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS, AUDIO_CUSTOM = (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM;
 
         readonly rs232Device link;
+        readonly Action<byte[]> send;
         readonly UsbDevice record;
         readonly List<byte> rx = new List<byte>();
         readonly List<byte> image = new List<byte>(), block = new List<byte>();
         int rawRemaining;
+        bool blockOpen;
         ushort chainCrc;
 
         /// <param name="devicePort">this end of the pty pair</param>
@@ -54,6 +57,7 @@ namespace AccessorySim
             Name = name;
             HostPort = hostPort;
             link = new rs232Device(new DeviceConfig { PortName = devicePort });
+            send = link.writeData;
             link.dataReceivedEvent += (s, e) =>
             {
                 SerialPort sp = (SerialPort)s;
@@ -68,6 +72,14 @@ namespace AccessorySim
             record["Languages"] = "0001,0004";
             record["HostInterface"] = "USB";
             record["Version"] = "1.2.3";
+        }
+
+        /// <summary>An accessory reached through a radio: the radio hands it each request frame (Receive) and carries its replies (send).</summary>
+        public Accessory(string name, Action<byte[]> send)
+        {
+            Name = name;
+            this.send = send;
+            record = new UsbDevice { Name = name };
         }
 
         public string Mode { get { return Reload()["Mode"]; } }
@@ -86,7 +98,7 @@ namespace AccessorySim
 
         public void Dispose()
         {
-            link.closeDevice();
+            link?.closeDevice();
             try { record.Remove(); } catch (Exception) { }
         }
 
@@ -97,7 +109,8 @@ namespace AccessorySim
             return record;
         }
 
-        /// <summary>Raw flash data first, then request frames: F8 00 a b c len16 payload CRC16; bad frames are skipped byte by byte.</summary>
+        /// <summary>Raw flash data first (up to the announced length or the tool's CRC request), then request
+        /// frames: F8 00 a b c len16 payload CRC16; bad frames are skipped byte by byte.</summary>
         public void Receive(byte[] data)
         {
             rx.AddRange(data);
@@ -105,10 +118,13 @@ namespace AccessorySim
             {
                 if (rawRemaining > 0)
                 {
-                    int n = Math.Min(rawRemaining, rx.Count);
-                    block.AddRange(rx.Take(n));
-                    rx.RemoveRange(0, n);
-                    rawRemaining -= n;
+                    int n = Math.Min(rawRemaining, rx.Count), end = CrcRequestAt(n);
+                    block.AddRange(rx.Take(end));
+                    rx.RemoveRange(0, end);
+                    rawRemaining -= end;
+                    if (end == n) continue;
+                    if (rx.Count < CRC_REQUEST_LENGTH) break; // may be the CRC request: wait for the rest
+                    rawRemaining = 0;                          // the CRC request ends a short block
                     continue;
                 }
                 if (rx[0] != AccyUtils.FRAME_START || (rx.Count > 1 && rx[1] != 0)) { rx.RemoveAt(0); continue; }
@@ -123,6 +139,24 @@ namespace AccessorySim
             }
         }
 
+        const int CRC_REQUEST_LENGTH = 13;
+
+        /// <summary>Where the tool's block CRC request (a 13-byte frame, payload FD 04 crc16) starts among the first n
+        /// bytes: n if nowhere, or the first possible start whose frame has not fully arrived.</summary>
+        int CrcRequestAt(int n)
+        {
+            for (int i = 0; i < n; i++)
+            {
+                if (rx[i] != AccyUtils.FRAME_START) continue;
+                if (rx.Count - i < CRC_REQUEST_LENGTH) return i;
+                byte[] f = rx.Skip(i).Take(CRC_REQUEST_LENGTH).ToArray();
+                if (f[1] == 0 && f[5] == 0 && f[6] == 4 && f[7] == 0xFD && f[8] == 4 &&
+                    AccyUtils.CalculateCRC(f, 11, 0xFFFF) == U16(f, 11))
+                    return i;
+            }
+            return n;
+        }
+
         void Reply(byte type, params byte[] payload)
         {
             byte[] frame = new byte[10 + payload.Length];
@@ -134,7 +168,7 @@ namespace AccessorySim
             if (Fault == Faults.BadCrc) frame[frame.Length - 1] ^= 0x5A;
             if (Fault == Faults.ShortFrame) frame = frame.Take(frame.Length - 3).ToArray();
             if (Fault == Faults.LeadingJunk) frame = new byte[] { 0x00, 0x13, 0xF8, 0x42 }.Concat(frame).ToArray();
-            link.writeData(frame);
+            send(frame);
         }
 
         static byte[] Cat(params object[] parts)
@@ -176,9 +210,11 @@ namespace AccessorySim
                 case 0x04: if (Granted(cmd)) ReadCodeplug(version, p); break;
                 case 0x05: if (Granted(cmd)) { WriteCodeplug(version, p); Reply(0, 0x85); } break;
                 case 0x07:
+                    // The log area answers at the length asked: erased (0xFF) past what was logged.
                     uint offset = (uint)(U16(p, 1) << 16 | U16(p, 3));
-                    int count = (int)Math.Max(0, Math.Min(U16(p, 5), Log.Length - (long)offset));
-                    Reply(0, Cat(0x87, p.Skip(1).Take(4).ToArray(), (ushort)count, Log.Skip((int)offset).Take(count).ToArray()));
+                    ushort count = U16(p, 5);
+                    byte[] area = Log.Skip((int)Math.Min(offset, int.MaxValue)).Concat(Enumerable.Repeat((byte)0xFF, count)).Take(count).ToArray();
+                    Reply(0, Cat(0x87, p.Skip(1).Take(4).ToArray(), count, area));
                     break;
                 case AUDIO_SENS: if (Granted(cmd)) AudioProfileCommand(p); break;
                 case AUDIO_CUSTOM: if (Granted(cmd)) CustomAudio(p); break;
@@ -243,7 +279,8 @@ namespace AccessorySim
         }
 
         /// <summary>Legacy flash: FD 03 announces a block (offset, length) followed by raw bytes, FD 04 carries the
-        /// block CRC chained from the previous block (seed 0), FD 02 ends the transfer and restarts the device.</summary>
+        /// block CRC chained from the previous block (seed 0), FD 02 ends the transfer and restarts the device;
+        /// while an announced block is unconfirmed, FD 02 fails, keeping what was confirmed, and the device stays in DFU mode.</summary>
         void Flash(byte[] p)
         {
             string mode = record.Mode;
@@ -256,18 +293,20 @@ namespace AccessorySim
                     if (offset != image.Count) { Reply(0, 0xFD, 1); return; }
                     block.Clear();
                     rawRemaining = U16(p, 6);
+                    blockOpen = true;
                     Reply(0, 0xFD, 0);
                     break;
                 case 4:
                     ushort crc = AccyUtils.CalculateCRC(block.ToArray(), block.Count, chainCrc);
                     bool good = crc == U16(p, 2);
-                    if (good) { image.AddRange(block); chainCrc = crc; }
+                    if (good) { image.AddRange(block); chainCrc = crc; blockOpen = false; }
                     block.Clear();
                     rawRemaining = 0;
                     Reply(0, 0xFD, good ? (byte)0 : (byte)1);
                     break;
                 case 2:
                     File.WriteAllBytes(record.DataFile(mode == "DspDFU" ? "dsp.bin" : "atmel.bin"), image.ToArray());
+                    if (blockOpen) { Reply(0, 0xFD, 1); return; }
                     Reply(0, 0xFD, 0);
                     ChangeMode("CDC");
                     break;

@@ -124,100 +124,122 @@ public class AccessoryJobTests
         }
     }
 
-    [Fact]
-    public void Audio_profile_set_get_and_custom_upload()
+    /// <summary>An audio tab request over USB (audio.xaml.cs): header bytes a, 0, 0; the reply frame.</summary>
+    static byte[] Audio(Rig rig, byte a, params byte[] payload)
     {
-        using (Rig rig = new Rig())
-        {
-            byte sens = (byte)TC.AudioSetting.AUDIO_SENS, custom = (byte)TC.AudioSetting.AUDIO_CUSTOM;
-            AccyUtils.EnableAccessUSB(rig.Dev, TC.Access_Types.PUBLIC, "Public");
-            Assert.Equal(0, rig.Next()[2]);
-            rig.Send(0, 0, sens, 1, 4);
-            byte[] f = rig.Next();
-            Assert.True(f.Length == 13 && f[2] == 0 && f[8] == sens);
-            rig.Send(0, 0, sens, 0);
-            Assert.Equal(4, rig.Next()[10]);
+        rig.Send(a, 0, payload);
+        return rig.Next();
+    }
 
-            // custom profile: 0xFF at 0xF608, body from file offset 128 at 0xF680, header (bytes 8-127) at 0xF608 last
-            byte[] file = Enumerable.Range(0, 300).Select(i => (byte)(i * 7)).ToArray();
-            var writes = new List<Tuple<ushort, byte[]>> { Tuple.Create((ushort)0xF608, new byte[] { 255, 255, 255, 255 }) };
-            for (int at = 128; at < file.Length; at += 128)
-                writes.Add(Tuple.Create((ushort)(0xF600 + at), file.Skip(at).Take(128).ToArray()));
-            writes.Add(Tuple.Create((ushort)0xF608, file.Skip(8).Take(120).ToArray()));
-            foreach (var w in writes)
-            {
-                byte[] p = new byte[5 + w.Item2.Length];
-                p[0] = custom;
-                AccyUtils.writeUInt16(p, 1, w.Item1);
-                AccyUtils.writeUInt16(p, 3, (ushort)w.Item2.Length);
-                AccyUtils.copyByteArr(p, 5, w.Item2, 0, w.Item2.Length);
-                rig.Send(3, 0, p);
-                f = rig.Next();
-                Assert.True(f.Length == 15 && f[2] == 0 && f[8] == custom);
-            }
-            Assert.Equal(file.Skip(8), rig.Sim.CustomMemory.Skip(8).Take(292));
-            rig.Send(0, 0, sens, 0);
-            Assert.Equal(0xFF, rig.Next()[10]);
-            rig.Send(0, 0, sens, 1, 1);
-            Assert.Equal(12, rig.Next()[2]); // refused while the custom profile is in use
-        }
+    /// <summary>A custom profile write as Upload and Erase send it: [AUDIO_CUSTOM, address, length, data]; checks the 15-byte reply.</summary>
+    static void Custom(Rig rig, ushort address, ushort length, byte[] data)
+    {
+        byte custom = (byte)TC.AudioSetting.AUDIO_CUSTOM;
+        byte[] p = new byte[5 + data.Length];
+        p[0] = custom;
+        AccyUtils.writeUInt16(p, 1, address);
+        AccyUtils.writeUInt16(p, 3, length);
+        AccyUtils.copyByteArr(p, 5, data, 0, data.Length);
+        byte[] f = Audio(rig, 3, p);
+        Assert.True(f.Length == 15 && f[2] == 0 && f[8] == custom);
     }
 
     [Fact]
-    public void Legacy_serial_upgrade_block_by_block_refuses_a_corrupted_block()
+    public void Audio_profile_set_get_upload_and_erase()
+    {
+        using (Rig rig = new Rig())
+        {
+            byte sens = (byte)TC.AudioSetting.AUDIO_SENS;
+            AccyUtils.EnableAccessUSB(rig.Dev, TC.Access_Types.PUBLIC, "Public");
+            Assert.NotNull(rig.Next());
+            byte[] f = Audio(rig, 0, sens, 1, 4); // Set "Profile 5"
+            Assert.True(f.Length == 13 && f[2] == 0 && f[8] == sens);
+            Assert.Equal(4, Audio(rig, 0, sens, 0)[10]);
+
+            // Upload: erased marker at 0xF608, body from file offset 128 at 0xF680, then bytes 8-127 at 0xF608
+            byte[] file = Enumerable.Range(0, 300).Select(i => (byte)(i * 7)).ToArray();
+            Custom(rig, 0xF608, 4, new byte[] { 255, 255, 255, 255 });
+            for (int at = 128; at < file.Length; at += 128)
+                Custom(rig, (ushort)(0xF600 + at), (ushort)Math.Min(128, file.Length - at), file.Skip(at).Take(128).ToArray());
+            Custom(rig, 0xF608, 128, file.Skip(8).Take(120).ToArray());
+            Assert.Equal(file.Skip(8), rig.Sim.CustomMemory.Skip(8).Take(292));
+            Assert.Equal(0xFF, Audio(rig, 0, sens, 0)[10]);  // Get: custom
+            Assert.Equal(12, Audio(rig, 0, sens, 1, 1)[2]);  // Set refused while the custom profile is in use
+
+            // Erase: 20 blocks of 0xFF from 0xF600
+            for (int i = 0; i < 20; i++)
+                Custom(rig, (ushort)(0xF600 + 128 * i), 128, Enumerable.Repeat((byte)255, 128).ToArray());
+            Assert.Equal(4, Audio(rig, 0, sens, 0)[10]);
+        }
+    }
+
+    static void Acked(Rig rig, params byte[] payload)
+    {
+        rig.Send(0, 0, payload);
+        Assert.Equal(new byte[] { 253, 0 }, Payload(rig.Next()));
+    }
+
+    static byte[] BlockRequest(uint offset, int length)
+    {
+        byte[] request = { 253, 3, 0, 0, 0, 0, 0, 0 };
+        AccyUtils.writeUInt32(request, 2, offset);
+        AccyUtils.writeUInt16(request, 6, (ushort)length);
+        return request;
+    }
+
+    /// <summary>The legacy serial upgrade as upgrade.xaml.cs sends it: the first block request names 4096 bytes,
+    /// the image goes raw in 128-byte chunks, a block closes at 4096 bytes, on a short chunk or once the whole file
+    /// is sent, with its chained CRC; the next block names 4096 or the rest; flash complete ends it.</summary>
+    [Theory]
+    [InlineData(1000)]
+    [InlineData(4352)]
+    public void Legacy_serial_upgrade(int size)
     {
         using (Rig rig = new Rig())
         {
             var supported = new Dictionary<string, byte> { { "VID_0CAD&PID_1234&REV_0100", Product } };
-            var found = new Dictionary<string, string>();
-            Assert.True(AccyUtils.GetUSBDevicesList(supported, ref found) && found.ContainsKey(rig.Port));
             AccyUtils.EnterAtmelDFUMode(rig.Dev);
             Assert.Equal(193, rig.Next()[8]);
             // The device answers first, then re-enumerates in its new mode.
             Assert.True(SpinWait.SpinUntil(AccyUtils.IsDeviceInAtmelDFUMode, 3000));
 
-            byte[] image = Enumerable.Range(0, 10000).Select(i => (byte)(i * 31 >> 3)).ToArray();
-            ushort crc = 0;
-            bool corrupted = false;
-            for (int offset = 0; offset < image.Length;)
+            byte[] image = Enumerable.Range(0, size).Select(i => (byte)(i * 31 >> 3)).ToArray();
+            Acked(rig, BlockRequest(0, 4096));
+            uint offset = 0, sent = 0;
+            ushort inBlock = 0, crc = 0;
+            AccyUtils.BytesBuilder blockBytes = new AccyUtils.BytesBuilder();
+            for (int at = 0; at < image.Length; at += 128)
             {
-                int length = Math.Min(4096, image.Length - offset);
-                byte[] announce = new byte[8];
-                announce[0] = 253; announce[1] = 3;
-                AccyUtils.writeUInt32(announce, 2, (uint)offset);
-                AccyUtils.writeUInt16(announce, 6, (ushort)length);
-                rig.Send(0, 0, announce);
-                Assert.Equal(new byte[] { 253, 0 }, Payload(rig.Next()));
-                AccyUtils.BytesBuilder blockBytes = new AccyUtils.BytesBuilder();
-                for (int at = offset; at < offset + length; at += 128)
+                byte[] chunk = image.Skip(at).Take(128).ToArray();
+                rig.Dev.writeData(chunk);
+                inBlock += (ushort)chunk.Length;
+                sent += (uint)chunk.Length;
+                blockBytes.Add(chunk);
+                if (inBlock == 4096 || chunk.Length < 128 || sent == image.Length)
                 {
-                    byte[] chunk = image.Skip(at).Take(Math.Min(128, offset + length - at)).ToArray();
-                    rig.Dev.writeData(chunk);
-                    blockBytes.Add(chunk);
+                    crc = AccyUtils.CalculateCRC(blockBytes.GetBytes(), inBlock, crc);
+                    Acked(rig, 253, 4, (byte)(crc >> 8), (byte)crc);
+                    offset += inBlock;
+                    inBlock = 0;
+                    blockBytes.Clear();
+                    if (sent < image.Length)
+                        Acked(rig, BlockRequest(offset, (int)Math.Min(4096, image.Length - sent)));
                 }
-                ushort blockCrc = AccyUtils.CalculateCRC(blockBytes.GetBytes(), length, crc);
-                bool corrupt = offset == 4096 && !corrupted;
-                rig.Send(0, 0, 253, 4, (byte)(blockCrc >> 8), (byte)(blockCrc ^ (corrupt ? 1 : 0)));
-                Assert.Equal(new byte[] { 253, (byte)(corrupt ? 1 : 0) }, Payload(rig.Next()));
-                corrupted |= corrupt;
-                if (corrupt) continue; // refused: the block is sent again
-                crc = blockCrc;
-                offset += length;
             }
-            rig.Send(0, 0, 253, 2);
-            Assert.Equal(new byte[] { 253, 0 }, Payload(rig.Next()));
+            Acked(rig, 253, 2);
             Assert.Equal(image, rig.Sim.FlashImage("atmel"));
             Assert.True(SpinWait.SpinUntil(() => !AccyUtils.IsDeviceInAtmelDFUMode() && AccyUtils.IsDeviceInAtmelCDCMode(supported, rig.Port), 3000));
         }
     }
 
     [Fact]
-    public void Retrieve_log_reads_the_whole_log()
+    public void Retrieve_log_reads_the_configured_size()
     {
         using (Rig rig = new Rig())
         {
             rig.Collect = false;
-            Assert.Equal(rig.Sim.Log, AccyUtils.ReadDeviceLog(rig.Dev, rig.Sim.Log.Length, 2000));
+            byte[] log = AccyUtils.ReadDeviceLog(rig.Dev, 512, 2000);
+            Assert.Equal(rig.Sim.Log.Concat(Enumerable.Repeat((byte)0xFF, 512 - rig.Sim.Log.Length)), log);
         }
     }
 

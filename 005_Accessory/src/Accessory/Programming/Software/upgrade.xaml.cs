@@ -1798,11 +1798,12 @@ namespace Accessory.Programming.Software
                                                 bytesTransfered += bytesRead;
 
                                                 crcBytes.Add(frameBytes);
-                                                // A block closes at exactly 4096 bytes or on a chunk
-                                                // shorter than 128. For a 10000-byte file the blocks
-                                                // are 4096, 4096 and 1808; the last closes on the
-                                                // final 16-byte chunk (10000 - 78 × 128).
-                                                if (bytesInBlock == 4096 || (bytesRead > 0 && bytesRead < 128))
+                                                // A block closes at exactly 4096 bytes, on a chunk
+                                                // shorter than 128 or once the whole file is sent.
+                                                // For a 10000-byte file the blocks are 4096, 4096 and
+                                                // 1808; the last closes on the final 16-byte chunk
+                                                // (10000 - 78 × 128).
+                                                if (bytesInBlock == 4096 || (bytesRead > 0 && bytesRead < 128) || bytesTransfered == totalBytesToBeTransfered)
                                                 {
                                                     // crcValue is passed back in, starts at 0 and is
                                                     // never reset between blocks, so each block's CRC
@@ -2188,9 +2189,10 @@ namespace Accessory.Programming.Software
 
                                         crcBytes.Add(frameBytes);
                                         // Same block rule as the legacy Atmel transfer: close at
-                                        // 4096 bytes or on a short chunk, wait for the CRC
-                                        // acknowledgement, then announce the next block.
-                                        if (bytesInBlock == 4096 || (bytesRead > 0 && bytesRead < 128))
+                                        // 4096 bytes, on a short chunk or once the whole file is
+                                        // sent, wait for the CRC acknowledgement, then announce
+                                        // the next block.
+                                        if (bytesInBlock == 4096 || (bytesRead > 0 && bytesRead < 128) || bytesTransfered == totalBytesToBeTransfered)
                                         {
                                             crcValue = AccyUtils.CalculateCRC(crcBytes.GetBytes(), bytesInBlock, crcValue);
 
