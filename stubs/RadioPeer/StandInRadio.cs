@@ -1,7 +1,9 @@
 // Stand-in for a two-way radio reached over Bluetooth SPP: a TCP loopback server that answers the
 // AT commands (model name, XCMP mode), plays the XNL master (checks the device's encrypted key with
 // its own TEA, assigns an address, sends a sysmap naming one accessory), runs the XCMP device-init
-// handshake and answers version-info and radio-status requests from its own state.
+// handshake and answers version-info and radio-status requests from its own state. Accessory
+// commands wrapped in XCMP 0xB41D go to the accessory stand-in (stubs/AccessorySim) behind it, and
+// its replies come back wrapped the same way.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -25,6 +27,8 @@ namespace RadioPeer
         public Dictionary<byte, string> AccessoryVersions = new Dictionary<byte, string> { { 0x00, "A01.00.00" }, { 0x41, "AC01 stand-in" }, { 0x42, "AS0001" } };
         public Dictionary<byte, byte[]> Status = new Dictionary<byte, byte[]> { { 0x0B, Encoding.ASCII.GetBytes("RS0001") }, { 0x1A, new byte[] { 0x4B } } };
         public Action<string> Log = s => { };
+        /// <summary>The accessory at AccessoryAddress.</summary>
+        public readonly AccessorySim.Accessory Accessory;
 
         /// <summary>Address given to the last device that connected (0 before), and its XCMP device-init STATUS payload.</summary>
         public ushort DeviceAddress { get; private set; }
@@ -38,8 +42,13 @@ namespace RadioPeer
         private uint[] nonce = new uint[2];
         private ushort tempAddress = 0xFFF0, nextAddress = 0x0101;
         private byte txFlag, txCounter;
+        private readonly List<byte[]> accessoryReplies = new List<byte[]>();
 
-        public StandInRadio(int port) { listener = new TcpListener(IPAddress.Loopback, port); }
+        public StandInRadio(int port)
+        {
+            listener = new TcpListener(IPAddress.Loopback, port);
+            Accessory = new AccessorySim.Accessory("radio-accessory", accessoryReplies.Add);
+        }
 
         public void Start()
         {
@@ -218,6 +227,13 @@ namespace RadioPeer
                 Data(from, txid, Status.TryGetValue(p[2], out byte[] value)
                     ? reply.Concat(new byte[] { 0, p[2] }).Concat(value).ToArray()
                     : reply.Concat(new byte[] { 0x04, p[2] }).ToArray());
+            }
+            else if (opcode == 0xB41D && from == AccessoryAddress && p.Length > 6) // accessory command: 0xB41D, 2 bytes, length, frame
+            {
+                accessoryReplies.Clear();
+                Accessory.Receive(p.Skip(6).ToArray());
+                foreach (byte[] frame in accessoryReplies)
+                    Data(from, txid, p.Take(4).Concat(Bytes((ushort)frame.Length)).Concat(frame).ToArray());
             }
             else if ((opcode & 0xF000) == 0) // other requests: unsupported
                 Data(from, txid, reply.Concat(new byte[] { 0x03 }).ToArray());
