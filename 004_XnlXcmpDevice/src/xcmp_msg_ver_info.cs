@@ -96,13 +96,10 @@ namespace XnlXcmpDevice
 					xcmp_ver_info.result = xcmp_config.xcmp_get_1byte();
 					if (xcmp_payload > MIN_VER_INFO_MSG_SIZE) {
 						for (msgValueSize = 0; msgValueSize < (xcmp_payload - MIN_VER_INFO_MSG_SIZE); msgValueSize++) {
-							xcmp_ver_info.value[msgValueSize] = xcmp_config.xcmp_get_1byte();
-							// The check runs after the write, so value[15] would be written first.
-							// When the loop breaks early, the count stays one below the bytes
-							// read.
 							if (msgValueSize >= VER_INFO_MAX_DATA) {
 								break; //limit exceeded
 							}
+							xcmp_ver_info.value[msgValueSize] = xcmp_config.xcmp_get_1byte();
 						}
 					}
 					xcmp_config.received_xcmp_ver_info_reply(xcmp_ver_info, msgValueSize);

@@ -200,6 +200,8 @@ namespace TELDEDOR.HostTools.NvsApp
                 dataGridExclusions_RowValidating(dataGridExclusions, rowCheck);
                 res &= !rowCheck.Cancel;
             }
+            // Repainted so that the rows' error icons show under Mono.
+            dataGridExclusions.Invalidate();
 
             return res;
         }

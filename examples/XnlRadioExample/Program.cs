@@ -19,6 +19,11 @@ public static class Program
 
     public static int Main()
     {
+        if (!ZaltaVex.BluetoothIsEnabled())
+        {
+            Console.WriteLine("Bluetooth is off: no Bluetooth stack was found (setting INTHEHAND_DEVICES).");
+            return 1;
+        }
         var radio = ZaltaVex.DiscoverDevices(true, true, false, false).First();
         Console.WriteLine("Radio: " + radio.DeviceName + " [" + AccyUtils.MacWithColons(radio.DeviceAddress.ToString()) + "]");
         link.BluetoothConnect(radio.DeviceAddress, Received);
