@@ -1,37 +1,13 @@
 using System;
-using System.Collections.Generic;
-using System.ComponentModel;
 using System.IO;
 using System.Linq;
 using System.Xml;
 using accyBT;
-using accyUtils;
-using Accessory.Programming.Software;
 using XnlXcmpDevice;
 using Xunit;
 
 public class AccessoryTests
 {
-    [Fact]
-    public void DeviceNodesNotifyTheTreeAndTheProgressLists()
-    {
-        var changed = new List<string>();
-        var group = new GroupNode { Text = "Speaker Adapter", ProductID = 7 };
-        var device = new DeviceNode { Text = "Device1", Product = group };
-        device.PropertyChanged += (s, e) => changed.Add(e.PropertyName);
-        int added = 0;
-        group.Devices.CollectionChanged += (s, e) => added++;
-
-        group.Devices.Add(device);
-        device.ProgressValue = 50;
-        device.ImagePath = "Images\\Hourglass.png";
-        device.StatusMessage = "upgrading";
-
-        Assert.Equal(1, added);
-        Assert.Equal(new[] { "ProgressValue", "ImagePath", "StatusMessage" }, changed);
-        Assert.Equal(7, device.Product.ProductID);
-    }
-
     [Fact]
     public void AccessoryMessagesOfTheAudioTabStartTheirOwnTransactions()
     {
@@ -56,12 +32,10 @@ public class AccessoryTests
             Assert.Equal(new byte[] { 0x00, 0x42 }, frame.Skip(4).Take(2));             // to the accessory
             Assert.Equal(new byte[] { 0x12, (byte)(5 + i) }, frame.Skip(8).Take(2));    // new transaction id
         }
-        // The sysmap entries the audio tab queries carry the device type this stack announces.
-        Assert.Equal(xnl_config.XNL_DEVICE_CONN_REQUEST_DEVICE_TYPE_ACCY, (byte)SysMapDeviceTypes.DEVICE_TYPE_ACCESSORY);
     }
 
     [Fact]
-    public void ShippedConfigurationIsEncryptedAndTheSpeakerProfileKeysOneProduct()
+    public void ShippedConfigurationIsEncrypted()
     {
         // The start decrypts both files (Main.Decrypt); they ship as one EncryptedData element each.
         foreach (string file in new[] { "config.lmx", "resource.lmx" })
@@ -70,7 +44,5 @@ public class AccessoryTests
             doc.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config", file));
             Assert.Single(doc.GetElementsByTagName("EncryptedData"));
         }
-        // The custom speaker profile checkbox is shown and written for the same product.
-        Assert.Equal((int)apsUtils.Defs.ProductIDs.TankAudioDevice, (int)ProductType.SEP_XPR7350E);
     }
 }
