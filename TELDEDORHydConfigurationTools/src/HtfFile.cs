@@ -17,6 +17,7 @@ namespace TELDEDOR.Hyd.ConfigurationTools
     /// DEVICE_NAME = "Headset"   a key by name, "=", its value in the per-key HTF grammar
     /// CHANNEL_GAIN.1 = -3       a table key's entry, by index (several indexes: .1.3)
     /// 4660 = % [ 00 01 ] %      a key by decimal PSID (raw keys)
+    /// TX_POWER = 3   # note     comments are no part of the value (a "#" inside quotes is)
     /// LINK = { 1, \             a value goes on over lines ending in "\", and while a
     ///        0x0100 }           brace, bracket, quote or "%" is open
     /// </code>
@@ -136,15 +137,18 @@ namespace TELDEDOR.Hyd.ConfigurationTools
 
         /// <summary>
         /// The value part of HTF text given for a key ("value", or "name = value" with the key's
-        /// name or decimal PSID), its lines trimmed; a raw key's value is put in raw form ("% ... %").
-        /// Returns null and the error for another key's name, no value, or unbalanced text.
+        /// name or decimal PSID), without comments, its lines trimmed; a raw key's value is put in
+        /// raw form ("% ... %"). Returns null and the error for another key's name, no value,
+        /// unbalanced text, or a value outside the key's rules (<see cref="ValueRules"/>).
         /// </summary>
         internal static string ValueText(Subsystem subsystem, int psid, string text, out string error)
         {
             string name = FrameworkFacade.KeyName(subsystem, psid);
-            text = string.Join("\n", text.Replace("\r\n", "\n").Replace('\r', '\n').Replace("\\\n", "\n").Split('\n').Select(l => l.TrimEnd())).Trim();
             bool open;
             int equals;
+            StringBuilder bare = new StringBuilder();
+            Scan(text.Replace("\r\n", "\n").Replace('\r', '\n').Replace("\\\n", "\n"), out open, out equals, bare);
+            text = string.Join("\n", bare.ToString().Split('\n').Select(l => l.TrimEnd())).Trim();
             error = Scan(text, out open, out equals);
             error = error == string.Empty ? "no value" : error;
             if (equals > 0 && KeyId.IsMatch(text.Substring(0, equals).Trim()))
@@ -170,8 +174,13 @@ namespace TELDEDOR.Hyd.ConfigurationTools
                 error = string.Format(CultureInfo.InvariantCulture, "Malformed value for {0}: {1}", name, error);
                 return null;
             }
-            Metadata key;
+            Metadata key = null;
             bool raw = subsystem.Type == SubsystemTypes.RawMode || !subsystem.Keys.TryGetValue(psid, out key) || key.MetadataType == MetadataTypes.RawData;
+            error = raw ? null : ValueRules.Check(key, text);
+            if (error != null)
+            {
+                return null;
+            }
             return raw && !text.StartsWith("%", StringComparison.Ordinal) ? "% " + text + " %" : text;
         }
 
@@ -179,8 +188,9 @@ namespace TELDEDOR.Hyd.ConfigurationTools
         /// Scans HTF text outside quotes and comments: gives the first "=" (or -1), whether a brace,
         /// bracket, quote, block comment or raw "%" is still open, and returns an error for a
         /// closing brace or bracket with none open ("" when the text is only comments and space).
+        /// Given bare, it adds the text scanned without its comments.
         /// </summary>
-        private static string Scan(string text, out bool open, out int equals)
+        private static string Scan(string text, out bool open, out int equals, StringBuilder bare = null)
         {
             int braces = 0, brackets = 0, percents = 0;
             bool quote = false, content = false;
@@ -192,12 +202,14 @@ namespace TELDEDOR.Hyd.ConfigurationTools
                 if (quote)
                 {
                     quote = c != '"';
+                    bare?.Append(c);
                     continue;
                 }
                 if (c == '#')
                 {
                     int end = text.IndexOf('\n', i);
                     i = end < 0 ? text.Length : end;
+                    bare?.Append(end < 0 ? string.Empty : "\n");
                     continue;
                 }
                 if (c == '/' && i + 1 < text.Length && text[i + 1] == '*')
@@ -205,12 +217,15 @@ namespace TELDEDOR.Hyd.ConfigurationTools
                     int end = text.IndexOf("*/", i + 2, StringComparison.Ordinal);
                     if (end < 0)
                     {
+                        bare?.Append(text.Substring(i));
                         open = true;
                         return content ? null : string.Empty;
                     }
                     i = end + 1;
+                    bare?.Append(' ');
                     continue;
                 }
+                bare?.Append(c);
                 content |= !char.IsWhiteSpace(c);
                 switch (c)
                 {

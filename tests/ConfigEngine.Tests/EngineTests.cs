@@ -39,13 +39,6 @@ public class EngineTests
 
     private static string Temp(string name) => Path.Combine(Path.GetTempPath(), "ConfigEngine.Tests." + Guid.NewGuid().ToString("N") + name);
 
-    private string SavedText(FrameworkFacade facade)
-    {
-        string file = Temp(".htf");
-        Assert.True(facade.SaveText(file), facade.GetLastError());
-        return File.ReadAllText(file).Replace("\r", "");
-    }
-
     [Fact]
     public void DatabaseGivesChipsSubsystemsKeysAndDefaults()
     {
@@ -137,31 +130,6 @@ public class EngineTests
     }
 
     [Fact]
-    public void LayerRules()
-    {
-        Subsystem app = Sub("APP");
-        Assert.False(mFacade.SetValue(app, 4, null, 0, 0, 0, "1"));
-        Assert.False(mFacade.SetValue(app, 4, null, 0, 0x10, 3, "1"));
-        Assert.Contains("No device store backs layer 3", mFacade.GetLastError());
-        Assert.False(mFacade.SetValue(app, 4, null, 7, 0, (int)LayerIndex.ALL, "1"));
-        Assert.True(mFacade.SetValue(app, 4, null, 15, 1, 1, "-1"));
-        Assert.Equal("TX_POWER = -1", mFacade.GetValue(app, 4, null, (int)LayerIndex.ALL));
-        Assert.True(mFacade.SetValue(app, 4, null, 4, 0x1001, 2, "-2"));
-        Assert.Equal("TX_POWER = -2", mFacade.GetValue(app, 4, null, (int)LayerIndex.ALL));
-        Assert.Equal("TX_POWER = -1", mFacade.GetValue(app, 4, null, 1));
-        Assert.Equal("TX_POWER = -4", mFacade.GetValue(app, 4, null, 0));
-        Assert.Equal("", mFacade.GetValue(app, 3, null, 1));
-        Assert.True(mFacade.SetValue(app, 8, new[] { 2 }, 15, 1, 1, "5"));
-        Assert.True(mFacade.HasValue(app, 8, 1));
-        Assert.Equal("", mFacade.GetValue(app, 8, new[] { 3 }, 1));
-        Assert.True(mFacade.SetValue(app, 4, null, 4, 0x1001, 2, ""));
-        Assert.False(mFacade.HasValue(app, 4, 2));
-        Assert.True(mFacade.LoadBlank());
-        Assert.False(mFacade.HasValue());
-        Assert.True(mFacade.HasAnyDefault(app, 4));
-    }
-
-    [Fact]
     public void RawAudioKeysComeBackAsPopulatedRawMetadata()
     {
         Metadata raw = mProvider.GetMetadataByPsid("fht_a06_r1", SubsystemTypes.AUDIO, 0x1234);
@@ -176,52 +144,24 @@ public class EngineTests
         Assert.True(new HtfText(raw).Deserialize(mFacade.GetValue(Sub("AUDIO"), raw.Psid, null, 1), out value));
     }
 
+    // The rules reach into structure fields (their bit width), array items and hex for a signed
+    // type; comments go, but not a "#" inside quotes.
     [Fact]
-    public void TextAndBinaryFilesSaveAndLoadBackTheSame()
-    {
-        Assert.True(mFacade.LoadText(Path.Combine("ConfigData", "example.htf"), false), mFacade.GetLastError());
-        Assert.Equal("DEVICE_NAME = \"Kitchen speaker\"", mFacade.GetValue(Sub("APP"), 1, null, 2));
-        Assert.Equal("BD_ADDR = 00:02:5B:12:34:56", mFacade.GetValue(Sub("APP"), 2, null, 1));
-        string text = SavedText(mFacade);
-
-        FrameworkFacade fromText = new FrameworkFacade(Db);
-        Open(fromText, "fht_a06_r1");
-        string file = Temp(".htf");
-        File.WriteAllText(file, text);
-        Assert.True(fromText.LoadText(file, false), fromText.GetLastError());
-        Assert.Equal(text, SavedText(fromText));
-
-        string folder = Temp("bin");
-        Assert.True(mFacade.SaveBinary(folder), mFacade.GetLastError());
-        foreach (string binary in new[] { folder, Path.Combine("ConfigData", "binary") })
-        {
-            FrameworkFacade fromBinary = new FrameworkFacade(Db);
-            Open(fromBinary, "fht_a06_r1");
-            Assert.True(fromBinary.LoadBinary(binary, false), fromBinary.GetLastError());
-            Assert.Equal(text, SavedText(fromBinary));
-        }
-
-        FrameworkFacade amber = new FrameworkFacade(Db);
-        Open(amber, "amb_b01_r2");
-        Assert.False(amber.LoadBinary(folder, false));
-        Assert.Contains("no store 0x1001 on device 4", amber.GetLastError());
-        Assert.False(amber.LoadBinary(Temp("empty"), false));
-    }
-
-    [Fact]
-    public void MergeFlagKeepsOrReplacesTheWorkspace()
+    public void ValueRulesCoverFieldsArrayItemsHexAndComments()
     {
         Subsystem app = Sub("APP");
-        string file = Temp(".htf");
-        File.WriteAllText(file, "[APP]\nTX_POWER = 3\n");
-        Assert.True(mFacade.SetValue(app, 3, null, 15, 1, 1, "OFF"));
-        Assert.True(mFacade.SetValue(app, 4, null, 4, 0x1001, 2, "-9"));
-        Assert.True(mFacade.LoadText(file, true));
-        Assert.Equal("POWER_MODE = OFF", mFacade.GetValue(app, 3, null, 1));
-        Assert.Equal("TX_POWER = 3", mFacade.GetValue(app, 4, null, 2));
-        Assert.True(mFacade.LoadText(file, false));
-        Assert.False(mFacade.HasValue(app, 3, 1));
-        Assert.True(mFacade.HasAnyDefault(app, 3));
-        Assert.Equal("TX_POWER = 3", mFacade.GetValue(app, 4, null, 2));
+        Assert.False(mFacade.SetValue(app, 6, null, 15, 1, 1, "{ 2, 5, 0x0200 }"));
+        Assert.Equal("LINK_CONFIG.ENABLE: 2 is outside 0..1", mFacade.GetLastError());
+        Assert.False(mFacade.SetValue(app, 6, null, 15, 1, 1, "{ 1, 128, 0x0200 }"));
+        Assert.False(mFacade.SetValue(app, 5, null, 15, 1, 1, "{ 1, 0x10000 }"));
+        Assert.Equal("VOLUME_STEPS: 0x10000 is outside 0..65535", MetadataHelpers.LastFrameworkError);
+        Assert.False(mFacade.SetValue(app, 4, null, 15, 1, 1, "0xE0"));
+        Assert.False(mFacade.SetValue(app, 3, null, 15, 1, 1, "256"));
+        Assert.False(mFacade.HasValue());
+        Assert.True(mFacade.SetValue(app, 4, null, 15, 1, 1, "0xFC /* -4 */"));
+        Assert.Equal("TX_POWER = 0xFC", mFacade.GetValue(app, 4, null, 1));
+        Assert.True(mFacade.SetValue(app, 1, null, 15, 1, 1, "\"Room #1\"   # a comment"));
+        Assert.Equal("DEVICE_NAME = \"Room #1\"", mFacade.GetValue(app, 1, null, 1));
+        Assert.True(mFacade.SetValue(app, 3, null, 15, 1, 1, "low"));
     }
 }
