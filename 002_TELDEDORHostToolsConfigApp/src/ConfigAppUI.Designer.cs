@@ -664,7 +664,7 @@ namespace TELDEDOR.HostTools.ConfigApp
             this.toolStripCheckBoxKeysWithValues.Name = "toolStripCheckBoxKeysWithValues";
             this.toolStripCheckBoxKeysWithValues.Text = "&Keys with values set";
             this.toolStripCheckBoxKeysWithValues.ToolTipText = "Show only keys that have values present";
-            this.toolStripCheckBoxKeysWithValues.Click += new System.EventHandler(this.toolStripCheckBoxKeysWithValues_Click);
+            this.toolStripCheckBoxKeysWithValues.Control.Click += new System.EventHandler(this.toolStripCheckBoxKeysWithValues_Click);
             // 
             // toolStripButtonClearFilter
             // 

@@ -149,8 +149,8 @@ namespace TELDEDOR.HostTools.ConfigApp
         }
 
         /// <summary>
-        /// buttonOK carries DialogResult.OK from the designer, so on a failed check the result is
-        /// reset to None to keep the dialog open.
+        /// Only this handler sets the result: OK once the ID is valid, else None, which keeps the
+        /// dialog open (under Mono a button carrying a DialogResult closes the dialog whatever this sets).
         /// </summary>
         private void buttonOK_Click(object sender, EventArgs e)
         {
@@ -218,7 +218,6 @@ namespace TELDEDOR.HostTools.ConfigApp
             // buttonOK
             // 
             this.buttonOK.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Right)));
-            this.buttonOK.DialogResult = System.Windows.Forms.DialogResult.OK;
             this.buttonOK.Location = new System.Drawing.Point(168, 94);
             this.buttonOK.Name = "buttonOK";
             this.buttonOK.Size = new System.Drawing.Size(75, 23);

@@ -124,6 +124,63 @@ public class KeyValueTests
     }
 
     [Fact]
+    public void RefusesNumbersOutsideTheKeysRangeAndEnumNamesItLacks()
+    {
+        using (var ui = new Ui())
+        {
+            StartTests.PickSystem(ui, "A06", Path.Combine(ui.Dir, "example.htf"));
+            var node = (NodeData)StartTests.Key(ui, "TX_POWER").Tag;
+            FrameworkFacade facade = ui.Get<FrameworkFacade>("mFrameworkFacade");
+            Select(ui, "TX_POWER");
+            ValueBox(ui).Text = "99";
+            Press(ui, "&Apply");
+            Assert.Equal("TX_POWER: 99 is outside -20..10", Error(ui));
+            Press(ui, "Re&vert");
+            Assert.Equal("TX_POWER = -10", facade.GetValue(node.Subsystem, 4, null, 2));
+
+            string file = Path.Combine(ui.Dir, "mine.htf");
+            ui.Answer = (f, text) => Ui.Choose(f, file);
+            File.WriteAllText(file, "[APP]\nTX_POWER = 3\nPOWER_MODE = MEDIUM\n");
+            ui.Call("menuItemFileLoadText_Click", null, EventArgs.Empty);
+            Assert.Contains("mine.htf, line 3: POWER_MODE: 'MEDIUM' is not one of OFF, LOW, FULL", ui.Seen.Last());
+            File.WriteAllText(file, "[APP]\nCHANNEL_GAIN.1 = -40000\n");
+            ui.Call("menuItemFileLoadText_Click", null, EventArgs.Empty);
+            Assert.Contains("mine.htf, line 2: CHANNEL_GAIN: -40000 is outside -32768..32767", ui.Seen.Last());
+            Assert.Equal("TX_POWER = -10", facade.GetValue(node.Subsystem, 4, null, 2));
+        }
+    }
+
+    [Fact]
+    public void RefusesAValueWhoseStoredTextWouldNotReadBack()
+    {
+        using (var ui = new Ui())
+        {
+            StartTests.PickSystem(ui, "A06");
+            Select(ui, "BD_ADDR");
+            ValueBox(ui).Text = "11:22:33";
+            Press(ui, "&Apply");
+            Assert.StartsWith("'11:22:33' can't be stored for BD_ADDR", Error(ui));
+            Assert.False(ui.Get<FrameworkFacade>("mFrameworkFacade").HasValue());
+        }
+    }
+
+    [Fact]
+    public void ACommentEndingAValueLineIsNotPartOfTheValue()
+    {
+        using (var ui = new Ui())
+        {
+            foreach (string input in new[] { "example.htf", "binary" })
+            {
+                StartTests.PickSystem(ui, "A06", Path.Combine(ui.Dir, input));
+                var node = (NodeData)StartTests.Key(ui, "LINK_CONFIG").Tag;
+                Assert.Equal("LINK_CONFIG = { 1, 5, 0x0200 }", ui.Get<FrameworkFacade>("mFrameworkFacade").GetValue(node.Subsystem, 6, null, 2));
+                Select(ui, "LINK_CONFIG");
+                Assert.Contains("0x05", ValueBox(ui).Text);
+            }
+        }
+    }
+
+    [Fact]
     public void TableIndexesPickTheValueShown()
     {
         using (var ui = new Ui())
@@ -150,7 +207,7 @@ public class KeyValueTests
             ui.Answer = (f, text) =>
             {
                 f.Controls.OfType<TextBox>().Single().Text = "4661";
-                f.Controls.OfType<Button>().Single(b => b.DialogResult == DialogResult.OK).PerformClick();
+                f.Controls.OfType<Button>().Single(b => b.Text == "OK").PerformClick();
                 return null;
             };
             add.PerformClick();
