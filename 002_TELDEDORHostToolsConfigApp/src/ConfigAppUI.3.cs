@@ -152,12 +152,12 @@ namespace TELDEDOR.HostTools.ConfigApp
             // Help is looked for first in Help beside the executable, then in a Help folder three
             // levels up, and finally beside the executable itself. The last path is returned even
             // if the file does not exist there.
-            string helpPath = runFileRoot + @"Help\" + aHelpFile;
+            string helpPath = Path.Combine(runFileRoot, @"Help\" + aHelpFile);
             if (!File.Exists(helpPath))
             {
-                helpPath = runFileRoot + @"..\..\..\Help\" + aHelpFile;
+                helpPath = Path.Combine(runFileRoot, @"..\..\..\Help\" + aHelpFile);
                 if (!File.Exists(helpPath))
-                    helpPath = runFileRoot + aHelpFile;
+                    helpPath = Path.Combine(runFileRoot, aHelpFile);
             }
             MessageHandler.DebugExit(helpPath);
             return helpPath;

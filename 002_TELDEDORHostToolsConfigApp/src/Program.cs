@@ -1,5 +1,7 @@
 using System;
 using System.Windows.Forms;
+using log4net;
+using TELDEDOR.HostTools.Common.EngineFrameworkClr;
 
 namespace TELDEDOR.HostTools.ConfigApp
 {
@@ -8,8 +10,24 @@ namespace TELDEDOR.HostTools.ConfigApp
         [STAThread]
         static void Main()
         {
-            Application.EnableVisualStyles();
-            Application.Run(new ConfigAppUI());
+            // The engine framework's debug and status lines reach its message handlers only; this
+            // one hands them to log4net, which the log viewer (Ctrl+Alt+Shift+D) shows.
+            ILog log = LogManager.GetLogger(typeof(MessageHandler));
+            using (MessageHandler messages = new MessageHandler())
+            {
+                messages.Debug += (sender, e) => log.Debug(e.Message);
+                messages.Status += (sender, e) =>
+                {
+                    switch ((StatusLevel)e.Level)
+                    {
+                        case StatusLevel.Error: log.Error(e.Message); break;
+                        case StatusLevel.Warning: log.Warn(e.Message); break;
+                        default: log.Info(e.Message); break;
+                    }
+                };
+                Application.EnableVisualStyles();
+                Application.Run(new ConfigAppUI());
+            }
         }
     }
 }

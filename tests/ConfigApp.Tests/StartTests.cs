@@ -1,7 +1,13 @@
+using System;
+using System.Diagnostics;
+using System.IO;
 using System.Linq;
+using System.Reflection;
+using System.Threading;
 using System.Windows.Forms;
 using DevComponents.AdvTree;
 using TELDEDOR.HostTools.Common.EngineFrameworkClr;
+using TELDEDOR.HostTools.ConfigApp;
 using TELDEDOR.HostTools.ConfigApp.Controls;
 using Xunit;
 
@@ -127,7 +133,18 @@ public class BrowseAndHelpTests
 
             ui.Get<ToolStripMenuItem>("menuItemHelpAbout").PerformClick();
             Assert.StartsWith("About", ui.Seen[1]);
-            Assert.False(ui.Get<ToolStripMenuItem>("menuItemHelpContents").Available);
+
+            // The help file ships beside the program, so Help Contents is shown and opens it in
+            // the viewer MONO_HELP_VIEWER names (here a script noting what it was given).
+            string viewer = Path.Combine(ui.Dir, "viewer.sh"), opened = Path.Combine(ui.Dir, "opened.txt");
+            File.WriteAllText(viewer, "#!/bin/sh\necho \"$@\" > " + opened + "\n");
+            Process.Start("chmod", "+x " + viewer).WaitForExit();
+            Environment.SetEnvironmentVariable("MONO_HELP_VIEWER", viewer);
+            Assert.True(ui.Get<ToolStripMenuItem>("menuItemHelpContents").Available);
+            ui.Get<ToolStripMenuItem>("menuItemHelpContents").PerformClick();
+            for (int i = 0; i < 50 && !File.Exists(opened); i++)
+                Thread.Sleep(100);
+            Assert.EndsWith("ConfigTools.chm", File.ReadAllText(opened).Trim());
 
             var split = ui.Get<SplitContainer>("splitContainerMetadataKeyEditor");
             Assert.True(split.Panel1Collapsed);
@@ -138,5 +155,42 @@ public class BrowseAndHelpTests
             ui.Call("OnKeyDown", new KeyEventArgs(Keys.D | Keys.Shift | Keys.Control | Keys.Alt));
             Assert.False(ui.Get<Form>("mLogViewer").Visible);
         }
+    }
+}
+
+public class LogViewerTests
+{
+    [Fact]
+    public void TheProgramsStartHandsDebugLinesToTheLogViewer()
+    {
+        Ui.Remember("DefaultMetadataDatabase", Path.Combine(Ui.Examples, "example.sdb"));
+        Ui.Remember("DefaultChipVersionLabel", "");
+        string shown = string.Empty;
+        int ticks = 0;
+        using (var timer = new System.Windows.Forms.Timer { Interval = 100 })
+        {
+            timer.Tick += (s, e) =>
+            {
+                ConfigAppUI form = Application.OpenForms.OfType<ConfigAppUI>().FirstOrDefault(f => f.Visible);
+                FieldInfo viewer = typeof(ConfigAppUI).GetField("mLogViewer", BindingFlags.NonPublic | BindingFlags.Instance);
+                if (form == null)
+                    return;
+                if (viewer.GetValue(form) == null)
+                {
+                    typeof(ConfigAppUI).GetMethod("OnKeyDown", BindingFlags.NonPublic | BindingFlags.Instance)
+                        .Invoke(form, new object[] { new KeyEventArgs(Keys.D | Keys.Shift | Keys.Control | Keys.Alt) });
+                    MessageHandler.SetDebugLevel(DebugLevel.Basic, true, Group.Application);
+                    MessageHandler.DebugBasic("a line for the viewer");
+                    MessageHandler.SetDebugLevel(DebugLevel.All, false, Group.Application);
+                }
+                shown = ((Form)viewer.GetValue(form)).Controls.OfType<TextBox>().Single().Text;
+                if (shown.Contains("a line for the viewer") || ++ticks > 50)
+                    form.Close();
+            };
+            timer.Start();
+            typeof(ConfigAppUI).Assembly.GetType("TELDEDOR.HostTools.ConfigApp.Program")
+                .GetMethod("Main", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, null);
+        }
+        Assert.Contains("DEBUG TELDEDOR.HostTools.Common.EngineFrameworkClr.MessageHandler - a line for the viewer", shown);
     }
 }
