@@ -21,7 +21,7 @@ Namespace TELDEDOR.HostTools.Common.Transport
         Private ReadOnly mPortBox As New ComboBox With {.Location = New Point(90, 42), .Width = 200}
         Private ReadOnly mBaudBox As New ComboBox With {.Location = New Point(90, 72), .Width = 200}
         Private ReadOnly mOptions As New FlowLayoutPanel With {.Location = New Point(12, 102), .Size = New Size(280, 0), .FlowDirection = FlowDirection.TopDown, .AutoSize = True}
-        Private ReadOnly mOk As New Button With {.Text = "OK", .DialogResult = DialogResult.OK, .Size = New Size(75, 23)}
+        Private ReadOnly mOk As New Button With {.Text = "OK", .Size = New Size(75, 23)}
         Private ReadOnly mCancel As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel, .Size = New Size(75, 23)}
         Private ReadOnly mBoolOptions As New Dictionary(Of String, CheckBox)
 
@@ -110,7 +110,6 @@ Namespace TELDEDOR.HostTools.Common.Transport
             Dim baud As UInteger
             If mTypeBox.SelectedItem Is Nothing OrElse mPortBox.Text.Trim() = "" OrElse Not UInteger.TryParse(mBaudBox.Text, baud) Then
                 MessageBox.Show("Choose a transport, a port and a baud rate.", Text)
-                DialogResult = DialogResult.None
                 Return
             End If
             mType = SelectedType()
@@ -123,6 +122,7 @@ Namespace TELDEDOR.HostTools.Common.Transport
                 key.SetValue("TransportPort", lPort)
                 key.SetValue("TransportBaud", mBaudBox.Text)
             End Using
+            DialogResult = DialogResult.OK
         End Sub
 
         Public ReadOnly Property Port As String Implements ITransport.Port
