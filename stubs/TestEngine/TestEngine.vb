@@ -2,7 +2,8 @@
 ' keeps one simulated chip per open handle: NVM tags, PIO registers, the running radio test and its
 ' settings, audio endpoints and operators, queued fault reports, and receive statistics that grow
 ' with the time since the receiver started. Chips are attached to ports through the machine setting
-' TELDEDOR_TRANSPORT_PORTS ("port=chip;..."), chip being bc5, bc7, hydra, cda or cda2.
+' TELDEDOR_TRANSPORT_PORTS ("port=chip;..."), chip being bc02, bc4 (no HQ), bc5, bc7, csra64105,
+' hydra, cda or cda2.
 ' Functions return 1 for success, 0 for failure and 2 for a handle that is not open.
 Imports System.Collections.Generic
 Imports System.Text
@@ -72,8 +73,11 @@ Public NotInheritable Class TestEngine
         If Not TransportDialog.ConfiguredPorts().TryGetValue(port.Trim(), device) Then Return 0
         Dim c As New Chip
         Select Case device.ToLowerInvariant()
+            Case "bc02" : c.Family = 1 : c.ChipId = &H20000UI : c.Name = "BC02" : c.Hq = True
+            Case "bc4" : c.Family = 1 : c.ChipId = &H40000UI : c.Name = "BC4" : c.Hq = False
             Case "bc5" : c.Family = 1 : c.ChipId = &H50000UI : c.Name = "BC5" : c.Hq = True
             Case "bc7" : c.Family = 1 : c.ChipId = &H70000UI : c.Name = "BC7" : c.Hq = True
+            Case "csra64105" : c.Family = 1 : c.ChipId = &H250000UI : c.Name = "CSRA64105" : c.Hq = True
             Case "hydra" : c.Family = 2 : c.ChipId = &H1000000UI : c.Name = "Hydra" : c.Hq = True
             Case "cda" : c.Family = 4 : c.ChipId = &H2100000UI : c.Name = "Crescendo" : c.Hq = True
             Case "cda2" : c.Family = 5 : c.ChipId = &H3100000UI : c.Name = "Corvette" : c.Hq = True
@@ -400,12 +404,12 @@ Public NotInheritable Class TestEngine
         Return 1
     End Function
 
-    ''' <summary>Sets the trim (two's complement, 5 bits for multi chips) and gives back the previous one.</summary>
+    ''' <summary>Sets the trim (a signed 16-bit value) and gives back the previous one.</summary>
     Public Shared Function teMcSetXtalFreqTrim(aHandle As UInteger, aTrim As UShort, ByRef aOriginal As Short) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
         aOriginal = c.XtalTrim
-        c.XtalTrim = If(c.Family <> 1 AndAlso aTrim > 15, CShort(aTrim) - 32S, CShort(aTrim And &H7FFF))
+        c.XtalTrim = BitConverter.ToInt16(BitConverter.GetBytes(aTrim), 0)
         Return 1
     End Function
 
@@ -433,12 +437,16 @@ Public NotInheritable Class TestEngine
         Return 1
     End Function
 
-    ''' <summary>Frequency offset of the crystal in ppm: 2.5 ppm per trim step from a 1.2 ppm error.</summary>
     Public Shared Function refEpGetFreqOffset(aHandle As UInteger, ByRef aPpm As Double, aSamples As UShort) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        aPpm = 1.2 + 2.5 * c.XtalTrim + 0.3 * (CInt(c.XtalLoadCap) - 16)
+        aPpm = XtalPpm(c)
         Return 1
+    End Function
+
+    ''' <summary>Frequency offset of the crystal in ppm: 2.5 ppm per trim step from a 1.2 ppm error.</summary>
+    Private Shared Function XtalPpm(c As Chip) As Double
+        Return 1.2 + 2.5 * c.XtalTrim + 0.3 * (CInt(c.XtalLoadCap) - 16)
     End Function
 #End Region
 
@@ -525,7 +533,7 @@ Public NotInheritable Class TestEngine
 
     Public Shared Function teRadQhsStart(aHandle As UInteger, aMode As Byte, aChannel As Byte, aLen As UShort, aPayload As Byte, aRate As Byte, aPower As Byte, aLimit As UShort, a1 As Byte, a2 As Byte, a3 As Byte, a4 As Byte, aReserved As Object) As Integer
         If aChannel > 39 OrElse aLen > 1023 Then Return 0
-        Return StartRadio(aHandle, If(aMode = 0, "TX QHS", "RX QHS"), "channel", aChannel, "len", aLen, "rate", aRate, "power", aPower, "limit", aLimit)
+        Return StartRadio(aHandle, If(aMode = 2, "TX QHS", "RX QHS"), "channel", aChannel, "len", aLen, "rate", aRate, "power", aPower, "limit", aLimit)
     End Function
 
     Public Shared Function teRadTxEnhanced(aHandle As UInteger, aChannel As Byte, aType As Byte, aLen As UShort, aAclMin As Byte, aUser As UInteger, aSco As Byte, aLt As Byte, aHopEdgeUsage As Byte, aPattern As String, aLimit As UInteger, aGain As Byte, aPower As Byte) As Integer
@@ -622,14 +630,21 @@ Public NotInheritable Class TestEngine
         Return 1
     End Function
 
-    ''' <summary>Radio status words: LO frequency, powers, attenuations and the trims in force.</summary>
+    ''' <summary>
+    ''' Radio status words: internal and external PA, receiver gain, LO level, IQ trim and the image
+    ''' ratio it gives (40 dB at the nominal trim 0x149, less 1 dB per 8 steps off), receiver
+    ''' attenuation, LO amplitude (40 mV per level step), and the crystal's frequency error at
+    ''' 2441 MHz in kHz as sent and as seen on receive.
+    ''' </summary>
     Public Shared Function hqGetRadioStatusArray(aHandle As UInteger, aStatus() As UShort, aTimeout As Integer) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        If Not c.Cfg.ContainsKey("statusRequested") Then Return 0
+        If Not c.Cfg.ContainsKey("statusRequested") OrElse Not c.Hq Then Return 0
         c.Cfg.Remove("statusRequested")
-        Dim v() As Double = {Setting(c, "lo"), Setting(c, "power"), Setting(c, "power2"), Setting(c, "atten"), Setting(c, "hiside"),
-            CfgValue(c, "txtrim"), CfgValue(c, "iqtrim"), CfgValue(c, "lolvl"), CfgValue(c, "txpaatten"), CfgValue(c, "txif"), c.XtalTrim}
+        Dim iqTrim = If(c.Cfg.ContainsKey("iqtrim"), CfgValue(c, "iqtrim"), &H149)
+        Dim txError = XtalPpm(c) * 2.441
+        Dim v() As Double = {Setting(c, "power"), Setting(c, "power2"), Setting(c, "gain"), CfgValue(c, "lolvl"), iqTrim,
+            Math.Max(0, 40 - Math.Abs(iqTrim - &H149) / 8), Setting(c, "atten"), 40 * CfgValue(c, "lolvl"), txError, -txError}
         For i = 0 To Math.Min(aStatus.Length, v.Length) - 1
             aStatus(i) = CUShort(CInt(v(i)) And &HFFFF)
         Next
@@ -701,7 +716,7 @@ Public NotInheritable Class TestEngine
     Public Shared Function hqGetBer(aHandle As UInteger, aTimeout As Integer, aData() As UInteger) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        If Not Rx(c) Then Return 0
+        If Not Rx(c) OrElse Not c.Hq Then Return 0
         Dim pkts = TakePackets(c)
         Dim p = BitErrorRate(c)
         Dim bits = pkts * Setting(c, "len", 27) * 8
@@ -716,7 +731,7 @@ Public NotInheritable Class TestEngine
     Public Shared Function hqGetRxdata(aHandle As UInteger, aTimeout As Integer, aData() As UShort) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        If Not Rx(c) Then Return 0
+        If Not Rx(c) OrElse Not c.Hq Then Return 0
         Dim n = Math.Min(TakePackets(c), UShort.MaxValue)
         Dim p = BitErrorRate(c)
         Dim bad = CLng(Math.Round(n * (1 - Math.Pow(1 - p, 216))))
@@ -731,7 +746,7 @@ Public NotInheritable Class TestEngine
     Public Shared Function hqGetRssi(aHandle As UInteger, aTimeout As Integer, aSamples As UShort, aData() As UShort) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        If Not Rx(c) Then Return 0
+        If Not Rx(c) OrElse Not c.Hq Then Return 0
         ' Raw RSSI units, 4 per dB above the -90 dBm floor.
         For i = 0 To Math.Min(aSamples, aData.Length) - 1
             aData(i) = CUShort(Math.Max(0, (Rssi(c) + 90) * 4 + (i Mod 3) - 1))
@@ -824,7 +839,7 @@ Public NotInheritable Class TestEngine
     Public Shared Function hqGetBleRxPktCount(aHandle As UInteger, aTimeout As Integer, ByRef aCount As UShort) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        If Not c.Cfg.ContainsKey("blerx") Then Return 0
+        If Not c.Cfg.ContainsKey("blerx") OrElse Not c.Hq Then Return 0
         aCount = CUShort(Math.Min(UShort.MaxValue, CfgValue(c, "blerx")))
         Return 1
     End Function
