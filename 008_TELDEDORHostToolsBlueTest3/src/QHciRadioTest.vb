@@ -42,7 +42,6 @@ Public MustInherit Class QHciRadioTest
         <Description("3-DH3")> THREE_DH3 = 43
         <Description("2-DH5")> TWO_DH5 = 46
         <Description("3-DH5")> THREE_DH5 = 47
-        <Description("3-DH5")> DH5_3 = THREE_DH5
         <Description("2-EV3")> TWO_EV3 = 54
         <Description("3-EV3")> THREE_EV3 = 55
         <Description("2-EV5")> TWO_EV5 = 60

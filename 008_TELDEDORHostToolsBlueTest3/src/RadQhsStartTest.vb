@@ -51,7 +51,7 @@ Public Class RadQhsStartTest
     Parameters.Add(New TestParameter("Test mode", CLng(TestMode.TX), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(TestMode)))
     Parameters.Add(New TestParameter($"Channel (0-{CByte(mMaxLeChannel)})", DEFAULT_LE_CHANNEL, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TestParameter($"Payload len (0-{CUShort(MAX_PAYLOAD_LEN)})", CUShort(MAX_PAYLOAD_LEN), TestParameter.DataType.UNSIGNED_SHORT_INTEGER))
-    Parameters.Add(New TestParameter("Payload", CLng(BleRadioTest.BitPattern.PRBS_9), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(BleRadioTest.BitPattern)))
+    Parameters.Add(New TestParameter("Payload", CLng(BleRadioTest.BitPattern.PSEUDO_RANDOM_BIT_SEQ_9), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(BleRadioTest.BitPattern)))
     Parameters.Add(New TestParameter("PHY rate", CLng(PhyRate.QHS2P), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PhyRate)))
     Parameters.Add(New TestParameter($"TX power (0-{mMaxPowerLevel})", mMaxPowerLevel, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TestParameter("TX packet limit", CLng(0), TestParameter.DataType.UNSIGNED_SHORT_INTEGER))

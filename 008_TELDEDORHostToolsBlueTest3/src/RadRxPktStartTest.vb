@@ -33,7 +33,7 @@ Public Class RadRxPktStartTest
     Parameters.Add(New TestParameter($"Channel 4 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TestParameter($"Channel 5 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TestParameter("Payload", 4, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PayloadBitPattern)))
-    Parameters.Add(New TestParameter("Packet Type", CLng(PacketType.DH5_3), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PacketType)))
+    Parameters.Add(New TestParameter("Packet Type", CLng(PacketType.THREE_DH5), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PacketType)))
     Parameters.Add(New TestParameter("BT Address", 10116726529UL, TestParameter.DataType.BLUETOOTH_ADDRESS))
     Parameters.Add(New TestParameter("Hop Channels", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(HopMode)))
     Parameters.Add(New TestParameter("Packet length (bytes)", 339, TestParameter.DataType.UNSIGNED_SHORT_INTEGER))

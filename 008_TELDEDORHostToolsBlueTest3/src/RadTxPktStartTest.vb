@@ -18,7 +18,7 @@ Public Class RadTxPktStartTest
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 4 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 5 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Payload", 4, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PayloadBitPattern)))
-    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Packet Type", CLng(PacketType.DH5_3), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PacketType)))
+    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Packet Type", CLng(PacketType.THREE_DH5), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PacketType)))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Power (0-{mMaxPowerLevel})", mMaxPowerLevel, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     ' The default address is held as a number. PerformTest passes its display string, not the
     ' number.

@@ -372,7 +372,6 @@ Public MustInherit Class BleRadioTest
     ''' </summary>
     Public Enum BitPattern As Byte
         <Description("Pseudo-rdm 9")> PSEUDO_RANDOM_BIT_SEQ_9 = 0
-        <Description("Pseudo-rdm 9")> PRBS_9 = PSEUDO_RANDOM_BIT_SEQ_9
         <Description("Alt. 11110000")> ALTERNATING_NIBBLE_1_FIRST
         <Description("Alt. 10101010")> ALTERNATING_BIT_1_FIRST
         <Description("Pseudo-rdm 15")> PSEUDO_RANDOM_BIT_SEQ_15
