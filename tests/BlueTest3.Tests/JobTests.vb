@@ -1,6 +1,6 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports TELDEDOR.HostTools.BlueTest3
-Imports TELDEDOR.HostTools.Common.Dialogs
 Imports TELDEDOR.HostTools.Common.TestControl
 Imports Xunit
 
@@ -21,10 +21,21 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Start_ARefusedTransportEntryKeepsTheDialogOpenAndTheProgramRunning()
+        Using a As New AppBench("cda")
+            Assert.Equal({"OK on port ''", "Choose a transport, a port and a baud rate.", "OK on port '1'"}, a.Seen)
+            Assert.Equal("CW TX", a.Find(Of ListBox)("ListBoxTests").SelectedItem)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Pick_ShowsDefaults_AndATestInvalidForTheChipCannotRun()
-        Using b As New Bench("bc7")
+        Using b As New Bench("bc4")
             Dim editors = b.Pick("BIT ERR1")
             Assert.Equal({"2441", "False", "0", "10000"}, editors.Select(Function(e) e.Text))
+            Assert.False(b.Find(Of Button)("ButtonExecute").Enabled)
+            Assert.Contains("Test disabled: Transport supporting HQ required", b.Output)
+            b.Pick("TXSTART")
             Assert.True(b.Find(Of Button)("ButtonExecute").Enabled)
             b.Pick("Set Freq. trim")
             Assert.False(b.Find(Of Button)("ButtonExecute").Enabled)
@@ -36,6 +47,7 @@ Public Class JobTests
     <InlineData("cda")>
     <InlineData("hydra")>
     <InlineData("bc7")>
+    <InlineData("bc02")>
     Public Sub Execute_EveryValidTestTheChipOffers_Succeeds(chip As String)
         Using b As New Bench(chip)
             For Each name In b.List.Items.Cast(Of String)().Where(Function(n) Not n.StartsWith("---")).ToList()
@@ -106,20 +118,31 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub AboutHelpAndClose()
-        Using about As New AboutDialog
-            about.Show()
-            Assert.Contains("Version", about.Controls("LabelInfo").Text)
-        End Using
+    Public Sub SetFreqTrims_TakesANegativeTrim()
         Using b As New Bench("cda")
-            b.Control.HelpFilePath = Path.Combine(Path.GetTempPath(), "help", "bluetest3.chm")
-            b.Find(Of Button)("ButtonExecute").PerformClick()
-            Assert.False(b.Find(Of Button)("ButtonHelp").Enabled)
-            Dim closed = False
-            AddHandler b.Control.ButtonCloseClick, Sub() closed = True
-            b.Find(Of Button)("ButtonClose").PerformClick()
-            Assert.True(closed)
-            b.Control.Close()
+            Assert.Contains("Set Freq. Trims successful", b.Run("Set Freq. Trims", "16", "-3"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RadioStatus_ShowsTheCsra64105PowerWordsTheTxTestSent_UnderTheirLabels()
+        Using b As New Bench("csra64105")
+            ' Attenuation 15, magnitude 5, exponent 0: the external word is 0xF5, the internal one 0.
+            b.Run("TXDATA1", Nothing, "15")
+            Dim status = b.Run("RADIO STATUS FULL")
+            Assert.Matches(New Regex("Internal transmission level: +0\r?$", RegexOptions.Multiline), status)
+            Assert.Matches(New Regex("External transmission level: +245\r?$", RegexOptions.Multiline), status)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AboutHelpAndClose()
+        Using a As New AppBench("cda")
+            a.App.ContextMenu.MenuItems.Cast(Of MenuItem)().First(Function(m) m.Text = "About BlueTest3...").PerformClick()
+            Assert.Contains("Version", a.Seen.Last())
+            Assert.True(a.Find(Of Button)("ButtonHelp").Enabled)
+            a.Find(Of Button)("ButtonClose").PerformClick()
+            Assert.True(a.App.IsDisposed)
             Assert.False(TestBase.DeviceControl.Connected)
         End Using
     End Sub
