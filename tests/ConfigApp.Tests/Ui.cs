@@ -37,6 +37,8 @@ sealed class Ui : IDisposable
     public Ui(Action<Ui> beforeShow = null)
     {
         Directory.CreateDirectory(Dir);
+        // Mono's file dialog opens on the desktop folder when the program names none, and stops on a missing one.
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory));
         foreach (string file in Directory.GetFiles(Examples))
             File.Copy(file, Path.Combine(Dir, Path.GetFileName(file)));
         Directory.CreateDirectory(Path.Combine(Dir, "binary"));
