@@ -639,7 +639,7 @@ Public NotInheritable Class TestEngine
     Public Shared Function hqGetRadioStatusArray(aHandle As UInteger, aStatus() As UShort, aTimeout As Integer) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        If Not c.Cfg.ContainsKey("statusRequested") OrElse Not c.Hq Then Return 0
+        If Not c.Cfg.ContainsKey("statusRequested") Then Return 0
         c.Cfg.Remove("statusRequested")
         Dim iqTrim = If(c.Cfg.ContainsKey("iqtrim"), CfgValue(c, "iqtrim"), &H149)
         Dim txError = XtalPpm(c) * 2.441
@@ -716,7 +716,7 @@ Public NotInheritable Class TestEngine
     Public Shared Function hqGetBer(aHandle As UInteger, aTimeout As Integer, aData() As UInteger) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        If Not Rx(c) OrElse Not c.Hq Then Return 0
+        If Not Rx(c) Then Return 0
         Dim pkts = TakePackets(c)
         Dim p = BitErrorRate(c)
         Dim bits = pkts * Setting(c, "len", 27) * 8
@@ -731,7 +731,7 @@ Public NotInheritable Class TestEngine
     Public Shared Function hqGetRxdata(aHandle As UInteger, aTimeout As Integer, aData() As UShort) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        If Not Rx(c) OrElse Not c.Hq Then Return 0
+        If Not Rx(c) Then Return 0
         Dim n = Math.Min(TakePackets(c), UShort.MaxValue)
         Dim p = BitErrorRate(c)
         Dim bad = CLng(Math.Round(n * (1 - Math.Pow(1 - p, 216))))
@@ -746,7 +746,7 @@ Public NotInheritable Class TestEngine
     Public Shared Function hqGetRssi(aHandle As UInteger, aTimeout As Integer, aSamples As UShort, aData() As UShort) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        If Not Rx(c) OrElse Not c.Hq Then Return 0
+        If Not Rx(c) Then Return 0
         ' Raw RSSI units, 4 per dB above the -90 dBm floor.
         For i = 0 To Math.Min(aSamples, aData.Length) - 1
             aData(i) = CUShort(Math.Max(0, (Rssi(c) + 90) * 4 + (i Mod 3) - 1))
@@ -839,7 +839,7 @@ Public NotInheritable Class TestEngine
     Public Shared Function hqGetBleRxPktCount(aHandle As UInteger, aTimeout As Integer, ByRef aCount As UShort) As Integer
         Dim c = GetChip(aHandle)
         If c Is Nothing Then Return BAD_HANDLE
-        If Not c.Cfg.ContainsKey("blerx") OrElse Not c.Hq Then Return 0
+        If Not c.Cfg.ContainsKey("blerx") Then Return 0
         aCount = CUShort(Math.Min(UShort.MaxValue, CfgValue(c, "blerx")))
         Return 1
     End Function
