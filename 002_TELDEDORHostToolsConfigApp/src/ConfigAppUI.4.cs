@@ -111,8 +111,8 @@ namespace TELDEDOR.HostTools.ConfigApp
         {
             MessageHandler.DebugEntry();
             layerFilter1.Visible = !isHidingLayers;
-            buttonAddNewPsKey.Visible = canAddRawKey && isHidingLayers;
-            buttonAddNewPsKey.Enabled = canAddRawKey && isHidingLayers;
+            buttonAddNewPsKey.Visible = canAddRawKey;
+            buttonAddNewPsKey.Enabled = canAddRawKey;
             MessageHandler.DebugExit();
         }
 

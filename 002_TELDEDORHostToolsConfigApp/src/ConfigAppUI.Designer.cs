@@ -705,9 +705,9 @@ namespace TELDEDOR.HostTools.ConfigApp
             // 
             // splitContainerSubsystems.Panel1
             // 
+            this.splitContainerSubsystems.Panel1.Controls.Add(this.buttonAddNewPsKey);
             this.splitContainerSubsystems.Panel1.Controls.Add(this.layerFilter1);
             this.splitContainerSubsystems.Panel1.Controls.Add(this.advTreeKeys);
-            this.splitContainerSubsystems.Panel1.Controls.Add(this.buttonAddNewPsKey);
             this.splitContainerSubsystems.Panel1MinSize = 395;
             // 
             // splitContainerSubsystems.Panel2
@@ -736,8 +736,8 @@ namespace TELDEDOR.HostTools.ConfigApp
             // 
             // buttonAddNewPsKey
             // 
-            this.buttonAddNewPsKey.Anchor = System.Windows.Forms.AnchorStyles.Bottom;
-            this.buttonAddNewPsKey.Location = new System.Drawing.Point(130, 330);
+            this.buttonAddNewPsKey.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Right)));
+            this.buttonAddNewPsKey.Location = new System.Drawing.Point(259, 330);
             this.buttonAddNewPsKey.Name = "buttonAddNewPsKey";
             this.buttonAddNewPsKey.Size = new System.Drawing.Size(130, 23);
             this.buttonAddNewPsKey.TabIndex = 37;

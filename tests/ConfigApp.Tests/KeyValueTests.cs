@@ -195,6 +195,20 @@ public class KeyValueTests
     }
 
     [Fact]
+    public void TheDspIdsSubsystemOffersTheAddKeyButtonBesideTheLayerFilter()
+    {
+        using (var ui = new Ui())
+        {
+            StartTests.PickSystem(ui, "C02");
+            AdvTree keys = ui.Get<AdvTree>("advTreeKeys");
+            keys.SelectedNode = keys.Nodes[0];
+            Ui.Pump();
+            Assert.True(ui.Get<Button>("buttonAddNewPsKey").Visible);
+            Assert.True(ui.Get<LayerFilter>("layerFilter1").Visible);
+        }
+    }
+
+    [Fact]
     public void AddsAPsKeyToTheAudioSubsystemAndGivesItAValue()
     {
         using (var ui = new Ui())
