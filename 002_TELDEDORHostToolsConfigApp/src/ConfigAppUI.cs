@@ -73,6 +73,8 @@ namespace TELDEDOR.HostTools.ConfigApp
                         return "TRANS=PTAP;HIFID=" + this.mTransportStr;
                     case TransportTypes.Transspi_UsbDbg:
                         return "CSRTRANS=SPI SPITRANS=USBDBG " + this.mTransportStr;
+                    case TransportTypes.Transspi_Usb:
+                        return "CSRTRANS=SPI SPITRANS=USB " + this.mTransportStr;
                     default:
                         return "";
                 }

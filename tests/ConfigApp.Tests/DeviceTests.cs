@@ -27,7 +27,7 @@ public class DeviceTests
     }
 
     /// <summary>Answers the transport dialog with the first transport offered, the port and the reset option; other forms as <paramref name="other"/> says, else OK (Yes to a question).</summary>
-    Func<Form, string, DialogResult?> Connect(string port, bool reset = false, Func<Form, DialogResult?> other = null)
+    Func<Form, string, DialogResult?> Connect(string port, bool reset = false, Func<Form, DialogResult?> other = null, int type = 0)
     {
         return (f, text) =>
         {
@@ -35,7 +35,7 @@ public class DeviceTests
                 return other?.Invoke(f) ?? (text.Contains("Continue?") || text.Contains("discard") ? DialogResult.Yes : DialogResult.OK);
             ComboBox[] boxes = f.Controls.OfType<ComboBox>().ToArray();
             mTransports.Add(string.Join(",", boxes[0].Items.Cast<object>()));
-            boxes[0].SelectedIndex = 0;
+            boxes[0].SelectedIndex = type;
             boxes[1].Text = port;
             foreach (CheckBox option in f.Controls.OfType<FlowLayoutPanel>().SelectMany(p => p.Controls.OfType<CheckBox>()))
                 option.Checked = reset;
@@ -145,7 +145,7 @@ public class DeviceTests
             FrameworkFacade facade = ui.Get<FrameworkFacade>("mFrameworkFacade");
             Subsystem core = SubsystemOf(ui, "CLOCK_KHZ");
             Assert.True(facade.SetValue(core, 1, null, 2, 1, 1, "48000"));
-            ui.Answer = Connect("1", reset: true);
+            ui.Answer = Connect("1", reset: true, type: 2);
 
             ui.Call("FileSaveDeviceWithMerge", false);
             Assert.Equal("TransSpi_H5,Transspi_UsbDbg,Transspi_Usb", mTransports.Single());
