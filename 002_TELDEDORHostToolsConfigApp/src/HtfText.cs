@@ -235,6 +235,7 @@ namespace TELDEDOR.HostTools.ConfigApp
             }
             else
             {
+                ok = false;
                 MessageHandler.DebugBasicFormat(CultureInfo.InvariantCulture,
                     "Invalid octet string format\n{0}", parseText);
             }
@@ -986,7 +987,7 @@ namespace TELDEDOR.HostTools.ConfigApp
                 bool ok = true;
                 text = text.Trim();
                 // The text must be exactly one bracketed group. Otherwise value stays null, and ok
-                // is not cleared on that path.
+                // is cleared on that path.
                 if (text.StartsWith(openingBracket, StringComparison.OrdinalIgnoreCase)
                         && text.EndsWith(closingBracket, StringComparison.OrdinalIgnoreCase))
                 {
@@ -1013,6 +1014,7 @@ namespace TELDEDOR.HostTools.ConfigApp
                 }
                 else
                 {
+                    ok = false;
                     MessageHandler.DebugBasicFormat(CultureInfo.InvariantCulture,
                         "Invalid octet string format\n{0}", text);
                 }
@@ -2846,6 +2848,7 @@ namespace TELDEDOR.HostTools.ConfigApp
                 bool rawUintsArray = (value.Value != null) && (mMetadata.IsArray) &&
                     (mMetadata.MetadataType == MetadataTypes.Structure) &&
                     (typeof(object[]) == value.Value.GetType()) &&
+                    (((object[])value.Value).Length > 0) &&
                     (typeof(KeyValuePair<string, object>) == ((object[])value.Value)[0].
                         GetType()) && (typeof(Dictionary<string, object>) !=
                             ((KeyValuePair<string, object>)((object[])value.Value)[0]).Value.
@@ -3003,10 +3006,10 @@ namespace TELDEDOR.HostTools.ConfigApp
                             StringComparison.OrdinalIgnoreCase);
                         if (endRawModeMarker > 0)
                         {
-                            // The character before the closing "%" is dropped, which relies on a
-                            // space there. Example: "0x12 0x34 %" gives end index 10 and text
+                            // The text up to the closing "%" is taken and trimmed, so a space
+                            // before it is optional. Example: "0x12 0x34 %" gives end index 10 and text
                             // "0x12 0x34", so two items are returned as an object[].
-                            string[] octetTexts = text.Substring(0, endRawModeMarker - 1).
+                            string[] octetTexts = text.Substring(0, endRawModeMarker).
                                 Trim().Split(new char[] { ' ' },
                                     StringSplitOptions.RemoveEmptyEntries);
                             List<object> arrayItems =

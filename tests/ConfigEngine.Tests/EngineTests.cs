@@ -91,6 +91,7 @@ public class EngineTests
     [InlineData("VOLUME_STEPS", "{ 1, 0x2 }", "0x0002")]
     [InlineData("LINK_CONFIG", "{ 0, 2, 0x10 }", "0x0010")]
     [InlineData("SERIAL_BLOB", "% [ 01 ] [ 02 03 ] %", "[ 02 03 ]")]
+    [InlineData("LINK_CONFIG", "% 0x0001 0x0310%", "0x0310")]
     public void ValueShapesRoundTripThroughTheWorkspace(string name, string text, string expected)
     {
         Metadata key = Key("APP", name);
@@ -118,6 +119,7 @@ public class EngineTests
         Assert.False(mFacade.HasValue());
         KeyValuePair<string, object> value;
         Assert.False(new HtfText(Key("APP", "TX_POWER")).Deserialize("TX_POWER = minus one", out value));
+        Assert.False(new HtfText(Key("APP", "PAIRING_KEY")).Deserialize("PAIRING_KEY = 0a 0b", out value));
 
         string file = Temp(".htf");
         File.WriteAllText(file, "[APP]\nTX_POWER = 1\nNO_SUCH_KEY = 2\n");
