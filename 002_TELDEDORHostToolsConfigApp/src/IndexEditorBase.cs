@@ -58,11 +58,15 @@ namespace TELDEDOR.HostTools.ConfigApp
                     ParseMetadata(mTableIndex);
                     SetToolTip();
 
-                    // The error icon is set only when parsing reported something; an empty result
-                    // leaves the provider as it was.
+                    // The error icon is set when parsing reported something; an empty result
+                    // clears any icon left from an earlier index.
                     if (!string.IsNullOrEmpty(ValidationErrors))
                     {
                         SetError(EditControl, ValidationErrors);
+                    }
+                    else if (EditControl != null)
+                    {
+                        errorProvider1.SetError(EditControl, string.Empty);
                     }
 
                     //Added index name label at the bottom of the table editor
