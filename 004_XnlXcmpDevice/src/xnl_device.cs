@@ -243,6 +243,13 @@ namespace XnlXcmpDevice
                                 // Schedule a timer to clear next message seq, if data is corrupted.
                                 xnl_config.xnl_schedule_timer(xnl_config.XNL_MSG_PARSE_COMPLETE_TIMER, 250);
                             }
+                            else
+                            {
+                                lock (device.hw_complete_msg)
+                                {
+                                    device.hw_complete_msg.Clear();
+                                }
+                            }
                             break;
                         case device_state_t.WAITING_FOR_XNL_OPCODE_LO:
                             if (xnl_is_valid_opcode(complete_message) == success_failure_t.SUCCESS)
@@ -255,6 +262,10 @@ namespace XnlXcmpDevice
                                 xnl_config.xnl_cancel_timer(xnl_config.XNL_MSG_PARSE_COMPLETE_TIMER);
                                 device.hw_state = device_state_t.WAITING_FOR_XNL_OPCODE_HI;
                                 device.hw_message_size = 0;
+                                lock (device.hw_complete_msg)
+                                {
+                                    device.hw_complete_msg.Clear();
+                                }
                             }
                             break;
                         case device_state_t.WAITING_FOR_XNL_ADDRESSES:
@@ -715,7 +726,7 @@ namespace XnlXcmpDevice
                     case XNL_DEVICE_SYSMAP_BRDCAST_OPCODE_0009:
                         save_sysmap_info();
                         payload_index += payload_size;
-                        return_value = xnl_return_value_t.XNL_SUCCESS;
+                        return_value = (expected_opcode == opcode) ? xnl_return_value_t.XNL_SUCCESS : xnl_return_value_t.XNL_UNUSUAL_REQ;
                         break;
                 }
                 if (payload_index < bytes_to_check)
