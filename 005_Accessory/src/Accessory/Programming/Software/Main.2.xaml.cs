@@ -612,6 +612,11 @@ namespace Accessory.Programming.Software
             {
                 this.statusBarTimerStop = true;
 
+                if (currentDevice != null)
+                {
+                    DisconnectRS232(ref currentDevice);
+                }
+
                 Debug.WriteLine(ex.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ex.StackTrace);
 
                 Dispatcher.Invoke(DispatcherPriority.Background, new Action(() =>
@@ -866,6 +871,12 @@ namespace Accessory.Programming.Software
             catch (Exception ex)
             {
                 this.statusBarTimerStop = true;
+
+                if (currentDevice != null)
+                {
+                    currentDevice.dataReceivedEvent -= new SerialDataReceivedEventHandler(ReadUSBData);
+                    AccyUtils.DisconnectRS232(ref currentDevice);
+                }
 
                 Debug.WriteLine(ex.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ex.StackTrace);
 
