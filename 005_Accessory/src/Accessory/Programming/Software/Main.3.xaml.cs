@@ -514,14 +514,17 @@ namespace Accessory.Programming.Software
                                                                                acmpData);
 
                                     apsInfo.cpWrite = false;
-                                    // Each element is written and waited on separately, so cpWrite
-                                    // afterwards reflects only the last element's acknowledgement.
+                                    // Each element is written and waited on separately. The loop stops at the
+                                    // first element that is not acknowledged, so cpWrite stays false.
                                     writeCP(selNode, acmp_req);
+
+                                    if (!apsInfo.cpWrite)
+                                        break;
                                 }
                             }
                         }                       
 
-                        // The success message appears only when the final write was acknowledged.
+                        // The success message appears only when every write was acknowledged.
                         // Without it nothing is shown, and the finally block disconnects.
                         if (apsInfo.cpWrite)
                         {
