@@ -161,7 +161,7 @@ public class AccessoryJobTests
             Custom(rig, 0xF608, 4, new byte[] { 255, 255, 255, 255 });
             for (int at = 128; at < file.Length; at += 128)
                 Custom(rig, (ushort)(0xF600 + at), (ushort)Math.Min(128, file.Length - at), file.Skip(at).Take(128).ToArray());
-            Custom(rig, 0xF608, 128, file.Skip(8).Take(120).ToArray());
+            Custom(rig, 0xF608, 120, file.Skip(8).Take(120).ToArray());
             Assert.Equal(file.Skip(8), rig.Sim.CustomMemory.Skip(8).Take(292));
             Assert.Equal(0xFF, Audio(rig, 0, sens, 0)[10]);  // Get: custom
             Assert.Equal(12, Audio(rig, 0, sens, 1, 1)[2]);  // Set refused while the custom profile is in use

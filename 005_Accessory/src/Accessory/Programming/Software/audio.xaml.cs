@@ -1852,7 +1852,7 @@ namespace Accessory.Programming.Software
                 dataArr = new byte[firstData.Length - 8 + 5];
                 AccyUtils.writeByte(dataArr, 0, (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM);
                 AccyUtils.writeUInt16(dataArr, 1, 0xF608);
-                AccyUtils.writeUInt16(dataArr, 3, (ushort)firstData.Length);
+                AccyUtils.writeUInt16(dataArr, 3, (ushort)(firstData.Length - 8));
                 AccyUtils.copyByteArr(dataArr, 5, firstData, 8, firstData.Length - 8);
 
                 command = new byte[(dataArr.Length + 9)];
