@@ -32,9 +32,9 @@ namespace TELDEDOR.HostTools.ConfigApp
     }
 }
 
-// ConfigAppUI.3.cs imports this namespace without using a type from it.
+// ConfigAppUI.FilterAndChipSelection.cs imports this namespace without using a type from it.
 namespace TELDEDOR.HostTools.ConfigApp.Dialogs { }
 
-// ConfigAppUI.6.cs imports this namespace without using a type from it. It is declared here, not in
-// the Common library, where a namespace of that name would hide Microsoft.Win32.Registry.
+// ConfigAppUI.FormEvents.cs imports this namespace without using a type from it. It is declared here,
+// not in the Common library, where a namespace of that name would hide Microsoft.Win32.Registry.
 namespace TELDEDOR.HostTools.Common.Registry { }
