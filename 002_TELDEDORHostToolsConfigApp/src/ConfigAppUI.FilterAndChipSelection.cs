@@ -205,10 +205,9 @@ namespace TELDEDOR.HostTools.ConfigApp
             string stringFilter = toolStripTextBoxDynamicFilter.Text.ToUpperInvariant();
             bool bStringFiltering = !string.IsNullOrEmpty(stringFilter);
             bool setFiltering = menuItemViewShowOnlySet.Checked && advTree == advTreeKeys;
-            // Despite its name, this flag is true when the "show internal keys" menu item is
-            // unchecked, so the code below hides internal keys while the item is unchecked and
-            // shows them only when it is checked.
-            bool showInternalKeys = !menuItemViewShowInternalKeys.Checked && advTree == advTreeKeys;
+            // True when the "show internal keys" menu item is unchecked, so the code below hides
+            // internal keys while the item is unchecked and shows them only when it is checked.
+            bool hideInternalKeys = !menuItemViewShowInternalKeys.Checked && advTree == advTreeKeys;
             advTree.BeginUpdate();
             try
             {
@@ -217,7 +216,7 @@ namespace TELDEDOR.HostTools.ConfigApp
                 // When any filter is active, every key is hidden and the tree is repainted first.
                 // The loop below may then leave a key hidden, because the text match only ever
                 // sets Visible to true and never sets it back to false.
-                if (setFiltering || bStringFiltering || showInternalKeys)
+                if (setFiltering || bStringFiltering || hideInternalKeys)
                 {
                     foreach (Node node in advTree.Nodes)
                     {
@@ -243,7 +242,7 @@ namespace TELDEDOR.HostTools.ConfigApp
                         // NodeData carrying values above the default layer. A key with no NodeData
                         // is hidden in that case.
                         visible = setFiltering ? nodeData != null && nodeData.HasValuesAboveDefaultLayer : true;
-                        if (visible && showInternalKeys)
+                        if (visible && hideInternalKeys)
                         {
                             // A key with no NodeData or no Metadata counts as internal here and is
                             // hidden along with the Internal keys.

@@ -346,14 +346,14 @@ namespace TELDEDOR.HostTools.ConfigApp
                     // Layer indexes are offset by one from the store position, so store 0 maps to
                     // layer 1 and the slot below it stays free for BASE_ROM. For example, store 2
                     // becomes layer 3.
-                    LayerIndex t = (LayerIndex)psStoreId + 1;
-                    layerDict.Add(t, new Layer(t, String.Format(deviceNameFormat,
+                    LayerIndex layerIndex = (LayerIndex)psStoreId + 1;
+                    layerDict.Add(layerIndex, new Layer(layerIndex, String.Format(deviceNameFormat,
                         DeviceIdToNameStr(s.DeviceId), s.StoreId), s.DeviceId, s.StoreId, s.StoreSize,
                         s.StoreFreeSize, s.Paired));
                     // Each store with a device gets one bit in editMask at its layer index. For
                     // example, layer 3 sets bit value 8. IsLayerEditable tests the same bit, so
                     // the two must keep the same shift.
-                    editMask |= (uint)1 << (int)t;
+                    editMask |= (uint)1 << (int)layerIndex;
                 }
                 else
                 {

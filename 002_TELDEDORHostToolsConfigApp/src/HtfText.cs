@@ -120,22 +120,22 @@ namespace TELDEDOR.HostTools.ConfigApp
             // Brace depth. It returns to 0 either after the first non-brace character or at the
             // brace that closes the opening one, which ends the first loop. Example: "{1, {2}}, 3"
             // stops after the final "}" of the group.
-            int braceLmt = 0;
+            int braceDepth = 0;
             while (charsExtracted < parserText.Length)
             {
                 string token = parserText[charsExtracted].ToString();
                 if (string.Compare(token, openingBrace,
                         StringComparison.OrdinalIgnoreCase) == 0)
                 {
-                    braceLmt++;
+                    braceDepth++;
                 }
                 else if (string.Compare(token, closingBrace,
                         StringComparison.OrdinalIgnoreCase) == 0)
                 {
-                    braceLmt--;
+                    braceDepth--;
                 }
                 charsExtracted++;
-                if (0 == braceLmt)
+                if (0 == braceDepth)
                 {
                     break;
                 }
@@ -1200,21 +1200,21 @@ namespace TELDEDOR.HostTools.ConfigApp
                 // This flag is passed as Format's hexMode argument. So values print in hex unless
                 // the format names one of the decimal styles below, and any other format string
                 // keeps hex.
-                bool decimalFormat = true;
+                bool hexMode = true;
                 if (!string.IsNullOrEmpty(mMetadata.Format))
                 {
                     switch (mMetadata.Format.ToUpperInvariant())
                     {
                         case "UNSIGNED_DECIMAL":
                         case "SIGNED_DECIMAL":
-                            decimalFormat = false;
+                            hexMode = false;
                             break;
                     }
                 }
 
                 System.Text.StringBuilder formatted =
                     new System.Text.StringBuilder();
-                formatted.Append(Format(value.Value, decimalFormat, mBitWidth));
+                formatted.Append(Format(value.Value, hexMode, mBitWidth));
 
                 if ((commentStyle & CommentStyles.ValueRange) != 0)
                 {
@@ -1232,9 +1232,9 @@ namespace TELDEDOR.HostTools.ConfigApp
                     formatted.Append(space);
                     formatted.Append(openingComment);
                     formatted.Append(space);
-                    formatted.Append(Format(hardwareMinimum, decimalFormat, mBitWidth));
+                    formatted.Append(Format(hardwareMinimum, hexMode, mBitWidth));
                     formatted.Append(range);
-                    formatted.Append(Format(hardwareMaximum, decimalFormat, mBitWidth));
+                    formatted.Append(Format(hardwareMaximum, hexMode, mBitWidth));
                     formatted.Append(space);
                     formatted.Append(closingComment);
                 }
@@ -1409,7 +1409,7 @@ namespace TELDEDOR.HostTools.ConfigApp
                 MessageHandler.DebugEntry();
                 // As in UIntElement, this flag feeds hexMode. Signed output is decimal unless the
                 // format is "HEXADECIMAL", which also makes the range use the unsigned maximum.
-                bool decimalFormat = false;
+                bool hexMode = false;
                 bool unsigned = false;
                 if (!string.IsNullOrEmpty(mMetadata.Format))
                 {
@@ -1423,14 +1423,14 @@ namespace TELDEDOR.HostTools.ConfigApp
                             break;
                         case "HEXADECIMAL":
                             unsigned = true;
-                            decimalFormat = true;
+                            hexMode = true;
                             break;
                     }
                 }
 
                 System.Text.StringBuilder formatted =
                     new System.Text.StringBuilder();
-                formatted.Append(Format(value.Value, decimalFormat, mBitWidth));
+                formatted.Append(Format(value.Value, hexMode, mBitWidth));
 
                 if ((commentStyle & CommentStyles.ValueRange) != 0)
                 {
@@ -1453,9 +1453,9 @@ namespace TELDEDOR.HostTools.ConfigApp
                     formatted.Append(space);
                     formatted.Append(openingComment);
                     formatted.Append(space);
-                    formatted.Append(Format(valueMin, decimalFormat, mBitWidth));
+                    formatted.Append(Format(valueMin, hexMode, mBitWidth));
                     formatted.Append(range);
-                    formatted.Append(Format(valueMax, decimalFormat, mBitWidth));
+                    formatted.Append(Format(valueMax, hexMode, mBitWidth));
                     formatted.Append(space);
                     formatted.Append(closingComment);
                 }
@@ -1847,16 +1847,16 @@ namespace TELDEDOR.HostTools.ConfigApp
                             mIndentLevel++;
                             result.Append(LineContinuation());
                         }
-                        for (int count1 = 0; count1 < count; count1++)
+                        for (int index = 0; index < count; index++)
                         {
                             KeyValuePair<string, object> element = value;
                             if (element.Value != null && typeof(object[]) == value.Value.GetType())
                             {
-                                if (count1 < ((object[])value.Value).GetLength(0))
+                                if (index < ((object[])value.Value).GetLength(0))
                                 {
                                     // Array slots must be KeyValuePair<string, object>. Any other
                                     // element type throws InvalidCastException here.
-                                    element = (KeyValuePair<string, object>)((object[])value.Value)[count1];
+                                    element = (KeyValuePair<string, object>)((object[])value.Value)[index];
                                 }
                                 else
                                 {
@@ -1920,7 +1920,7 @@ namespace TELDEDOR.HostTools.ConfigApp
                                     // do nothing
                                     break;
                             }
-                            if (count1 < count - 1)
+                            if (index < count - 1)
                             {
                                 result.Append(HtfText.comma);
                                 result.Append(HtfText.space);

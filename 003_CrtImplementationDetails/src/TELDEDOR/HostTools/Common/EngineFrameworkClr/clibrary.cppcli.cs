@@ -638,11 +638,11 @@ namespace TELDEDOR.HostTools.Common.EngineFrameworkClr
             }
         }
 
-        public static void StatusErrorFormat(string aFormat, object araArg0g0, object aArg1)
+        public static void StatusErrorFormat(string aFormat, object aArg0, object aArg1)
         {
             if (!mInDesignMode)
             {
-                string lText = string.Format(aFormat, araArg0g0, aArg1);
+                string lText = string.Format(aFormat, aArg0, aArg1);
                 NotifyStatus(StatusLevel.Error, lText);
             }
         }
