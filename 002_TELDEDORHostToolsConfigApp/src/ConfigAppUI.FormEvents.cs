@@ -104,7 +104,7 @@ namespace TELDEDOR.HostTools.ConfigApp
             {
                 // Fall back to using the stored default database if the
                 // command-line option wasn't specified or is invalid:
-                db = mRegistry.GetRegistry(STR_DefaultMetadataDatabase, (string)null);
+                db = mRegistry.GetRegistry(STR_DefaultMetadataDatabase, null);
             }
             // With neither a command-line nor a stored database, metadataLoaded stays false and
             // the user is prompted below.

@@ -1224,11 +1224,11 @@ namespace TELDEDOR.HostTools.ConfigApp
                         (HtfText.BiggestFieldWidthAllowed - mBitWidth);
                     // Min and Max from metadata are cast to ulong here. The printed range is the
                     // overlap of the metadata limits and the bit width.
-                    ulong hardwareMinimum = Math.Max((ulong)mMetadata.Min, (ulong)valueMin);
+                    ulong hardwareMinimum = Math.Max((ulong)mMetadata.Min, valueMin);
                     ulong valueMax = (ulong.MaxValue) >>
                         (HtfText.BiggestFieldWidthAllowed - mBitWidth);
                     ulong hardwareMaximum =
-                        Math.Min((ulong)mMetadata.Max, (ulong)valueMax);
+                        Math.Min((ulong)mMetadata.Max, valueMax);
                     formatted.Append(space);
                     formatted.Append(openingComment);
                     formatted.Append(space);

@@ -122,7 +122,7 @@ namespace CrtImplementationDetails
             base.GetObjectData(info, context);
             Type lType = typeof(Exception);
             Exception lNested = NestedException;
-            info.AddValue("NestedException", (object)lNested, lType);
+            info.AddValue("NestedException", lNested, lType);
             GC.KeepAlive(this);
         }
     }

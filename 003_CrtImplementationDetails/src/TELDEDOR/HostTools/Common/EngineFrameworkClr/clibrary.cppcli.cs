@@ -90,7 +90,7 @@ namespace TELDEDOR.HostTools.Common.EngineFrameworkClr
             if (lpCleanup != null)
             {
                 NativeMethods.DestroyHandlerRoot((void*)((nint)lpCleanup + 4));
-                NativeMethods.Delete((void*)lpCleanup, 8u);
+                NativeMethods.Delete(lpCleanup, 8u);
                 // Nulling the pointer makes a second Dispose a no-op instead of a double free.
                 mpUnmanaged = null;
             }
