@@ -2394,12 +2394,11 @@ namespace TELDEDOR.HostTools.ConfigApp
 
                     if (mMetadata.Details.StructFields != null)
                     {
-                        object valueData = value.Value;
                         // A non-null value must be a Dictionary<string, object> holding every
                         // field name. A missing name throws KeyNotFoundException at the lookup
                         // below.
                         Dictionary<string, object> valueDictionary =
-                            (Dictionary<string, object>)valueData;
+                            (Dictionary<string, object>)value.Value;
 
                         for (int index = 0; index < mMetadata.Details.StructFields.Count;
                                 index++)

@@ -85,8 +85,7 @@ namespace TELDEDOR.HostTools.ConfigApp
             mMinimumValue = (int)tableIndex.Min;
             if (mMinimumValue < minPermissibleValue)
             {
-                int index = (int)tableIndex.Min;
-                string error = string.Format(CultureInfo.InvariantCulture, "Minimum value ({0}) < minimum permissible value for index ({1}).", index, minPermissibleValue);
+                string error = string.Format(CultureInfo.InvariantCulture, "Minimum value ({0}) < minimum permissible value for index ({1}).", mMinimumValue, minPermissibleValue);
                 MessageHandler.DebugEnhancedFormat("Validation error: {0}", error);
                 ValidationErrors += error + "\r";
             }
@@ -95,8 +94,7 @@ namespace TELDEDOR.HostTools.ConfigApp
             mMaximumValue = (int)tableIndex.Max;
             if (mMaximumValue > maxPermissibleValue)
             {
-                int index = (int)tableIndex.Max;
-                string error = string.Format(CultureInfo.InvariantCulture, "Maximum value ({0}) > maximum permissible value for index ({1}).", index, maxPermissibleValue);
+                string error = string.Format(CultureInfo.InvariantCulture, "Maximum value ({0}) > maximum permissible value for index ({1}).", mMaximumValue, maxPermissibleValue);
                 MessageHandler.DebugEnhancedFormat("Validation error: {0}", error);
                 ValidationErrors += error + "\r";
             }

@@ -65,11 +65,9 @@ namespace TELDEDOR.HostTools.ConfigApp
             // A PSAUDIO store is prompted in hex, for example "0x1 to 0xffffff"; other stores in
             // decimal, "1 to 65535".
             string headerStr = IsForPsAudio ? "0x" : string.Empty;
-            string prompt = string.Format("PS Store Key ID ({0} to {1}):",
-                                          headerStr + MinPsId.ToString(formatStr),
-                                          headerStr + MaxPsId.ToString(formatStr));
-
-            labelKeyPsId.Text = prompt;
+            labelKeyPsId.Text = string.Format("PS Store Key ID ({0} to {1}):",
+                                              headerStr + MinPsId.ToString(formatStr),
+                                              headerStr + MaxPsId.ToString(formatStr));
             // The text box starts at the minimum ID in the same notation, "0x1" or "1".
             textBoxKeyPsId.Text = headerStr + MinPsId.ToString(formatStr);
         }

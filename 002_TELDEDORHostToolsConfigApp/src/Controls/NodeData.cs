@@ -123,10 +123,8 @@ namespace TELDEDOR.HostTools.ConfigApp.Controls
         {
             MessageHandler.DebugEntry();
 
-            string errorMessage = MetadataHelpers.LastFrameworkError;
-
             StringBuilder builder = new StringBuilder();
-            builder.Append(errorMessage);
+            builder.Append(MetadataHelpers.LastFrameworkError);
 
             if (!string.IsNullOrEmpty(additionalText))
             {

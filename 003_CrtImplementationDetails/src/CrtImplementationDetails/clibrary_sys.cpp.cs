@@ -46,11 +46,9 @@ namespace CrtImplementationDetails
 
         protected ModuleLoadExceptionHandlerException(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context)
         {
-            Type lType = typeof(Exception);
-            string lName = "NestedException";
             // Restores the nested exception under the same "NestedException" key that
             // GetObjectData writes. If the key is renamed on one side, deserialization throws.
-            NestedException = (Exception)info.GetValue(lName, lType);
+            NestedException = (Exception)info.GetValue("NestedException", typeof(Exception));
             GC.KeepAlive(this);
         }
 
@@ -120,9 +118,7 @@ namespace CrtImplementationDetails
             // The base data is written first so that the deserialization constructor can rebuild
             // the base before reading NestedException.
             base.GetObjectData(info, context);
-            Type lType = typeof(Exception);
-            Exception lNested = NestedException;
-            info.AddValue("NestedException", lNested, lType);
+            info.AddValue("NestedException", NestedException, typeof(Exception));
             GC.KeepAlive(this);
         }
     }
