@@ -575,7 +575,7 @@ namespace TELDEDOR.HostTools.ConfigApp
                     RefreshSubsystemKeys();
                     mSkipHighlightRecalc = false;
 
-                    InitDynamicMenus(advTreeKeys, 0, eSortDirection.Ascending);                    // Setup the sort and filter menus
+                    InitDynamicMenus(advTreeKeys, (int)KeyColumn.ProgId, eSortDirection.Ascending);                    // Setup the sort and filter menus
                 }
             }
             catch (Exception ex)

@@ -234,7 +234,7 @@ namespace TELDEDOR.HostTools.ConfigApp
 
             switch (e.KeyData)
             {
-                case (Keys.D | Keys.Shift | Keys.Control | Keys.Alt):   // Ctrl+Alt+Shift+D
+                case Hotkey_Debug:   // Ctrl+Alt+Shift+D
                     // A new viewer is created if none exists or the previous one was disposed,
                     // because a disposed form cannot be shown again.
                     if ((mLogViewer == null) || mLogViewer.IsDisposed)
@@ -244,7 +244,7 @@ namespace TELDEDOR.HostTools.ConfigApp
                     e.Handled = true;
                     break;
 
-                case (Keys.M | Keys.Shift | Keys.Control | Keys.Alt):   // Ctrl+Alt+Shift+M
+                case Hotkey_Metadata:   // Ctrl+Alt+Shift+M
                     splitContainerMetadataKeyEditor.Panel1Collapsed = !splitContainerMetadataKeyEditor.Panel1Collapsed;
                     e.Handled = true;
                     break;

@@ -327,7 +327,7 @@ namespace TELDEDOR.HostTools.ConfigApp
 
             // At most 15 stores are turned into layers, or fewer if GetStores returns a shorter
             // list.
-            int maxPsStoreId = 15;
+            int maxPsStoreId = (int)LayerIndex.Highest;
 
             List<Store> stores = mFrameworkFacade.GetStores();
 
@@ -577,7 +577,7 @@ namespace TELDEDOR.HostTools.ConfigApp
 
                 // The chip list is sorted on column 2, descending. The key tree is sorted on
                 // column 0, ascending.
-                InitDynamicMenus(advTreeChips, 2, eSortDirection.Descending);
+                InitDynamicMenus(advTreeChips, (int)ChipColumn.DateReleased, eSortDirection.Descending);
 
                 // In chip mode, pressing Enter selects the highlighted chip. Subsystem mode
                 // removes the accept button so Enter stays with the editors.
@@ -607,7 +607,7 @@ namespace TELDEDOR.HostTools.ConfigApp
                 panelChipSelector.Visible = false;
                 panelSubsystemEditor.Visible = true;
 
-                InitDynamicMenus(advTreeKeys, 0, eSortDirection.Ascending);
+                InitDynamicMenus(advTreeKeys, (int)KeyColumn.ProgId, eSortDirection.Ascending);
 
                 this.AcceptButton = null;
 

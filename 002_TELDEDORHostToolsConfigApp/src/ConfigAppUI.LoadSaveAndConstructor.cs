@@ -605,7 +605,7 @@ namespace TELDEDOR.HostTools.ConfigApp
             // Set before InitializeComponent, so the designer code and any event handlers it wires
             // up see these defaults.
             HydEepromSizeExp = HydDefaultEepromSizeExp;     // default to 4096 length eeprom
-            HydEepromI2cMask = 0;
+            HydEepromI2cMask = HydDefaultEepromI2cMask;
 
             InitializeComponent();
 

@@ -369,9 +369,9 @@ namespace TELDEDOR.HostTools.NvsApp
                 {
                     mExcludeRegions.Add(new ExclusionInfo(
                         Convert.ToBoolean(row.Cells[0].Value),
-                        row.Cells[1].Value.ToString(),
-                        Convert.ToUInt32(row.Cells[2].Value.ToString(), 16),
-                        Convert.ToUInt32(row.Cells[3].Value.ToString(), 16)));
+                        row.Cells[EXCLUDE_COLUMN_INDEX_NAME].Value.ToString(),
+                        Convert.ToUInt32(row.Cells[EXCLUDE_COLUMN_INDEX_START_ADDRESS].Value.ToString(), 16),
+                        Convert.ToUInt32(row.Cells[EXCLUDE_COLUMN_INDEX_NUM_OCTETS].Value.ToString(), 16)));
                 }
 
 
@@ -479,8 +479,8 @@ namespace TELDEDOR.HostTools.NvsApp
             // is at most 0xFFFFFFFE and cannot wrap. The region end may reach 0x80000000 but not
             // pass it: start 0x7FFFF000 with length 0x1000 passes, and with length 0x1002 it is
             // rejected.
-            if (Convert.ToUInt32(dataGridExclusions.Rows[e.RowIndex].Cells[2].Value.ToString(), 16)
-                + Convert.ToUInt32(dataGridExclusions.Rows[e.RowIndex].Cells[3].Value.ToString(), 16) > 0x80000000)
+            if (Convert.ToUInt32(dataGridExclusions.Rows[e.RowIndex].Cells[EXCLUDE_COLUMN_INDEX_START_ADDRESS].Value.ToString(), 16)
+                + Convert.ToUInt32(dataGridExclusions.Rows[e.RowIndex].Cells[EXCLUDE_COLUMN_INDEX_NUM_OCTETS].Value.ToString(), 16) > 0x80000000)
             {
                 dataGridExclusions.Rows[e.RowIndex].ErrorText =
                     string.Format("Start address + length must be <= 0x{0:X}", 0x80000000);
