@@ -35,8 +35,8 @@ namespace XnlXcmpDevice
                 }
 
                 /* Update XNL header */
-                hdr.opcode = (ushort)xnl_device.XNL_DATA_MSG_OPCODE_000B;                  /* Opcode */
-                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XCMP;     /* Protocol ID */
+                hdr.opcode = xnl_device.XNL_DATA_MSG_OPCODE_000B;                  /* Opcode */
+                hdr.protocol_id = xnl_device.XNL_PROTO_XCMP;     /* Protocol ID */
      
                 /* Tx flag reset if it exceeded 7 */
                 if (xnl_device.device.tx_flag > 7)
@@ -152,8 +152,8 @@ namespace XnlXcmpDevice
                 }
 
                 /* Update XNL header */
-                hdr.opcode = (ushort)xnl_device.XNL_DATA_MSG_OPCODE_000B;                  /* Opcode */
-                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XCMP;     /* Protocol ID */
+                hdr.opcode = xnl_device.XNL_DATA_MSG_OPCODE_000B;                  /* Opcode */
+                hdr.protocol_id = xnl_device.XNL_PROTO_XCMP;     /* Protocol ID */
 
                 /* Tx flag reset if it exceeded 7 */
                 if (xnl_device.device.tx_flag > 7)

@@ -17,8 +17,8 @@ namespace XnlXcmpDevice
             {
                 /* Update XNL header */
                 xnl_header_t hdr = new xnl_header_t();
-                hdr.opcode = (ushort)xnl_device.XNL_DATA_MSG_ACK_OPCODE_000C;          /* Opcode */
-                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XCMP; /* Protocol ID */
+                hdr.opcode = xnl_device.XNL_DATA_MSG_ACK_OPCODE_000C;          /* Opcode */
+                hdr.protocol_id = xnl_device.XNL_PROTO_XCMP; /* Protocol ID */
                 hdr.xnl_flags = xnl_device.device.rx_flag;                          /* Flags */
 
                 hdr.destination_address = xnl_device.device.master_address;         /* Destination address */

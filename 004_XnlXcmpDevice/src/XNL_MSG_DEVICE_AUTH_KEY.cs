@@ -17,9 +17,9 @@ namespace XnlXcmpDevice
             {
                 /* Update XNL header */
                 xnl_header_t hdr = new xnl_header_t();
-                hdr.opcode = (ushort)xnl_device.XNL_DEVICE_AUTH_KEY_REQUEST_OPCODE_0004;       /* Opcode */
+                hdr.opcode = xnl_device.XNL_DEVICE_AUTH_KEY_REQUEST_OPCODE_0004;       /* Opcode */
                 // This is a link-layer XNL message, not XCMP-over-XNL.
-                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XNL_CTRL;                   /* Protocol ID */
+                hdr.protocol_id = xnl_device.XNL_PROTO_XNL_CTRL;                   /* Protocol ID */
                 hdr.xnl_flags = 0;                                                          /* Flags */
                 // The master address must already be known from the master status broadcast.
                 hdr.destination_address = xnl_device.device.master_address;                 /* Destination address */

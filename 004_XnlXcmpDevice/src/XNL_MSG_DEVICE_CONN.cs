@@ -26,8 +26,8 @@ namespace XnlXcmpDevice
                 UInt32 addend_3 = 0xBD5ECD5B;
 
                 // Reads the two words from the shared global array.
-                encrypt_value_0 = (uint)xnl_device.unencrypted_auth_value_array_glb[0];
-                encrypt_value_1 = (uint)xnl_device.unencrypted_auth_value_array_glb[1];
+                encrypt_value_0 = xnl_device.unencrypted_auth_value_array_glb[0];
+                encrypt_value_1 = xnl_device.unencrypted_auth_value_array_glb[1];
 
                 while (max_cycle_count-- != 0)
                 {
@@ -78,8 +78,8 @@ namespace XnlXcmpDevice
 
                 xnl_encrypt_auth_key(encrypted_value);
 
-                hdr.opcode = (ushort)xnl_device.XNL_DEVICE_CONN_REQUEST_OPCODE_0006;               /* Opcode */
-                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XNL_CTRL;                   /* Protocol ID */
+                hdr.opcode = xnl_device.XNL_DEVICE_CONN_REQUEST_OPCODE_0006;               /* Opcode */
+                hdr.protocol_id = xnl_device.XNL_PROTO_XNL_CTRL;                   /* Protocol ID */
                 hdr.xnl_flags = 8;                                                          /* Flags */
                 hdr.destination_address = xnl_device.device.master_address;                 /* Destination address */
                 // Uses the temporary address, because the final device address is only assigned

@@ -16,8 +16,8 @@ namespace XnlXcmpDevice
             {
                 /* Update XNL header */
                 xnl_header_t hdr = new xnl_header_t();
-                hdr.opcode = (ushort)xnl_device.XNL_DEVICE_MASTER_QUERY_OPCODE_0003;    /* Opcode */
-                hdr.protocol_id = (byte)xnl_device.XNL_PROTO_XNL_CTRL;                   /* Protocol ID */
+                hdr.opcode = xnl_device.XNL_DEVICE_MASTER_QUERY_OPCODE_0003;    /* Opcode */
+                hdr.protocol_id = xnl_device.XNL_PROTO_XNL_CTRL;                   /* Protocol ID */
                 hdr.xnl_flags = 0;                                                          /* Flags */
                 hdr.destination_address = 0;                                                /* Destination address */
                 hdr.source_address = 0;                                                     /* Source address */

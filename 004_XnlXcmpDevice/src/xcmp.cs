@@ -133,7 +133,7 @@ namespace XnlXcmpDevice
                                     // four bytes. On an exception inside the reader it is 0, which
                                     // is neither COMPLETE nor UPDATE, so the message counts as a
                                     // failure.
-                                    if (status_type == (byte)xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_TYPE_COMPLETE)
+                                    if (status_type == xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_TYPE_COMPLETE)
                                     {
                                         /* Success - we're now ready to move on! */
                                         status = xcmp_return_value_t.XCMP_SUCCESS;
@@ -144,7 +144,7 @@ namespace XnlXcmpDevice
                                         // device sends COMPLETE.
                                         xnl_device.device.is_xcmp_authentication_complete = true;
                                     }
-                                    else if (status_type == (byte)xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_TYPE_UPDATE)
+                                    else if (status_type == xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_TYPE_UPDATE)
                                     {
                                         /* ignoring updates */
                                         status = xcmp_return_value_t.XCMP_SUCCESS;

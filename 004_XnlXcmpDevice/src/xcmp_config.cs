@@ -329,7 +329,7 @@ namespace XnlXcmpDevice
                 if (audio_filt_rep.result == (byte)xcmp_reply_result_t.REPLY_SUCCESS)
                 {
                     /* Check to see if the type response reply is for requested DINC */
-                    if (audio_filt_rep.type == (byte)xcmp_msg_audio_filter.AUDIO_FILTER_TYPE_DINC)
+                    if (audio_filt_rep.type == xcmp_msg_audio_filter.AUDIO_FILTER_TYPE_DINC)
                     {
                         /* Note : Increment profile msg returned by XCMP_AUDIO_FILTER by 1
                         Profile B (5V/5V) - Return 1 in MAIN App, Send back 1 to XNL App
@@ -355,7 +355,7 @@ namespace XnlXcmpDevice
             try
             {
                 /* Check to see if the type of XCMP_AUDIO_FILTER broadcast is for DINC */
-                if (audio_filt_bcast.type == (byte)xcmp_msg_audio_filter.AUDIO_FILTER_TYPE_DINC)
+                if (audio_filt_bcast.type == xcmp_msg_audio_filter.AUDIO_FILTER_TYPE_DINC)
                 {
                     /* Note : Increment profile msg returned by XCMP_AUDIO_FILTER by 1
                        Profile B (5V/5V) - Return 1 in MAIN App, Send back 1 to XNL App
@@ -394,7 +394,7 @@ namespace XnlXcmpDevice
 
                     // Any other type gets an INVALID result with no data.
                     default:
-                        xcmp_msg_ver_info.xcmp_msg_tx_version_info_reply((byte)xcmp.INVALID_MSG_REPLY_RESULT_CODE, null, (byte)0);
+                        xcmp_msg_ver_info.xcmp_msg_tx_version_info_reply(xcmp.INVALID_MSG_REPLY_RESULT_CODE, null, (byte)0);
                         break;
                 }
             }
@@ -420,7 +420,7 @@ namespace XnlXcmpDevice
                     {
                         // && binds tighter than ||, so this reads as value[1]=='0' OR
                         // (value[1]=='1' AND value[2]=='0').
-                        if (ver_info_rep.value[1] == (char)'0' || ver_info_rep.value[1] == (char)'1' && ver_info_rep.value[2] == (char)'0')
+                        if (ver_info_rep.value[1] == '0' || ver_info_rep.value[1] == '1' && ver_info_rep.value[2] == '0')
                         {
                         }
                     }

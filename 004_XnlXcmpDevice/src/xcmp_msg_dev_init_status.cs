@@ -208,7 +208,7 @@ namespace XnlXcmpDevice
                 xcmp_config.xcmp_discard_buffer_bytes(4);
                 init_sts_type = xcmp_config.xcmp_get_1byte();
 
-                if (init_sts_type == (byte)xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_TYPE_STATUS)
+                if (init_sts_type == xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_TYPE_STATUS)
                 {
                     device_status_info_t dev_status_info = new device_status_info_t();
                     // Field order follows the wire: device type(1), status(2, big-endian),
@@ -259,7 +259,7 @@ namespace XnlXcmpDevice
                 init_sts_type = xcmp_config.xcmp_get_1byte();
 
                 /* If this is an update message, save the payload info */
-                if (init_sts_type == (byte)xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_TYPE_UPDATE)
+                if (init_sts_type == xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_TYPE_UPDATE)
                 {
                     device_status_info_t dev_status_info = new device_status_info_t();
                     dev_status_info.device_type = xcmp_config.xcmp_get_1byte();

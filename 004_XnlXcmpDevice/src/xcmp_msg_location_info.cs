@@ -54,7 +54,7 @@ namespace XnlXcmpDevice {
 
 				// ToByteArray always returns 9 bytes. Only the first xcmp_msg_size of them are
 				// meant to go out.
-				status = xnl_msg_data_msg.xnl_tx_data_msg((byte)xnl_device.XNL_DATA_MSG_BRDCST, xcmpLocInfo.ToByteArray(), xcmp_msg_size);
+				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_DATA_MSG_BRDCST, xcmpLocInfo.ToByteArray(), xcmp_msg_size);
 			}
 			catch (Exception ee) {
 				xnl_device.writeLog(ee.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ee.StackTrace);

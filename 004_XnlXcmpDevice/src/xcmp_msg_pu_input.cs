@@ -72,7 +72,7 @@ namespace XnlXcmpDevice {
 
 				// The size is fixed at 9, matching the layout: opcode(2), source, type, id(2),
 				// state, min and max.
-				status = xnl_msg_data_msg.xnl_tx_data_msg((byte)xnl_device.XNL_DATA_MSG_BRDCST, xcmpPUI.ToByteArray(), xcmp_msg_size);
+				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_DATA_MSG_BRDCST, xcmpPUI.ToByteArray(), xcmp_msg_size);
 			}
 			catch (Exception ee) {
 				xnl_device.writeLog(ee.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ee.StackTrace);

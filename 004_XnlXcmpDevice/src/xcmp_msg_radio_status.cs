@@ -27,7 +27,7 @@ namespace XnlXcmpDevice {
 				xcmpRadioStatus.opcode = XCMP_MSG_OPCODE_REQUEST_RADIO_STATUS;
 				xcmpRadioStatus.condition = condition;
 
-				status = xnl_msg_data_msg.xnl_tx_data_msg((byte)xnl_device.XNL_DATA_MSG_REQUEST, xcmpRadioStatus.ToByteArray(), xcmp_msg_size);
+				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_DATA_MSG_REQUEST, xcmpRadioStatus.ToByteArray(), xcmp_msg_size);
 			}
 			catch (Exception ee) {
 				xnl_device.writeLog(ee.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ee.StackTrace);

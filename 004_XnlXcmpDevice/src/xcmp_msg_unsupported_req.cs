@@ -21,8 +21,8 @@ namespace XnlXcmpDevice
 				// The opcode is written high byte first.
 				payload[0] = (byte)(unsupported_xcmp_opcode >> 8);
 				payload[1] = (byte)(unsupported_xcmp_opcode);
-				payload[2] = (byte)xcmp.UNSUPPORTED_MSG_REPLY_RESULT_CODE;
-				status = xnl_msg_data_msg.xnl_tx_data_msg((byte)xnl_device.XNL_UNSUPPORTED_REQ, payload, 0x03);
+				payload[2] = xcmp.UNSUPPORTED_MSG_REPLY_RESULT_CODE;
+				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_UNSUPPORTED_REQ, payload, 0x03);
 			}
 			catch (Exception ee) {
 				xnl_device.writeLog(ee.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ee.StackTrace);
@@ -44,8 +44,8 @@ namespace XnlXcmpDevice
 				invalid_xcmp_parameter |= (unchecked((ushort)0x8000)); /* changing Request Opcode to Reply */
 				payload[0] = (byte)(invalid_xcmp_parameter >> 8);
 				payload[1] = (byte)(invalid_xcmp_parameter);
-				payload[2] = (byte)xcmp.INVALID_MSG_REPLY_RESULT_CODE;
-				status = xnl_msg_data_msg.xnl_tx_data_msg((byte)xnl_device.XNL_UNSUPPORTED_REQ, payload, 0x03);
+				payload[2] = xcmp.INVALID_MSG_REPLY_RESULT_CODE;
+				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_UNSUPPORTED_REQ, payload, 0x03);
 			}
 			catch (Exception ee) {
 				xnl_device.writeLog(ee.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ee.StackTrace);

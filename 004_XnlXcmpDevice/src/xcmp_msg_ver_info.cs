@@ -71,7 +71,7 @@ namespace XnlXcmpDevice
 					xcmpVersionInfo.value[xcmp_msg_size++ - MIN_VER_INFO_MSG_SIZE] = XCMP_MSG_VERSION_INFO_REPLY_SPACE;
 					xcmpVersionInfo.value[xcmp_msg_size++ - MIN_VER_INFO_MSG_SIZE] = XCMP_MSG_VERSION_INFO_REPLY_NUL;
 				}
-				status = xnl_msg_data_msg.xnl_tx_data_msg((byte)(xnl_device.XNL_DATA_MSG_REPLY), xcmpVersionInfo.ToByteArray(), xcmp_msg_size);
+				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_DATA_MSG_REPLY, xcmpVersionInfo.ToByteArray(), xcmp_msg_size);
 			}
 			catch (Exception ee) {
 				xnl_device.writeLog(ee.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ee.StackTrace);
@@ -127,7 +127,7 @@ namespace XnlXcmpDevice
 
 				xcmpVersionInfo.opcode = XCMP_MSG_OPCODE_REQUEST_VERSION_INFO;
 				xcmpVersionInfo.type = type;
-				status = xnl_msg_data_msg.xnl_tx_data_msg((byte)xnl_device.XNL_DATA_MSG_REQUEST, xcmpVersionInfo.ToByteArray(), xcmp_msg_size);
+				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_DATA_MSG_REQUEST, xcmpVersionInfo.ToByteArray(), xcmp_msg_size);
 			}
 			catch (Exception ee) {
 				xnl_device.writeLog(ee.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ee.StackTrace);

@@ -645,11 +645,11 @@ namespace XnlXcmpDevice
                                 if (device.is_xcmp_authentication_complete)
                                 {
                                     // If init is already completed, redirect to RX XCMP queue
-                                    xcmp.xcmp_process_message(temp_queue, (ushort)payload_size);
+                                    xcmp.xcmp_process_message(temp_queue, payload_size);
                                 }
                                 else
                                 {
-                                    if (xcmp.xcmp_process_init(temp_queue, (ushort)payload_size) != 0)
+                                    if (xcmp.xcmp_process_init(temp_queue, payload_size) != 0)
                                     {
                                         if (device.is_xcmp_authentication_complete)
                                         {
