@@ -39,7 +39,7 @@ namespace XnlXcmpDevice
                 hdr.protocol_id = xnl_device.XNL_PROTO_XCMP;     /* Protocol ID */
      
                 /* Tx flag reset if it exceeded 7 */
-                if (xnl_device.device.tx_flag > 7)
+                if (xnl_device.device.tx_flag > xnl_device.XNL_MAX_FLAG_COUNT)
                 {
                     // The flag cycles 0..7. After a message is sent with flag 7, tx_flag reads 8
                     // and is wrapped to 0 here on the next call.
@@ -48,7 +48,7 @@ namespace XnlXcmpDevice
 
                 // Type 3 reuses the flag of the last received message instead of taking a new one,
                 // so it does not advance tx_flag.
-                if (3 == msg_type)
+                if (xnl_device.XNL_UNSUPPORTED_REQ == msg_type)
                 {
                     hdr.xnl_flags = xnl_device.device.rx_flag;                          /* Flags */
                 }
@@ -112,7 +112,7 @@ namespace XnlXcmpDevice
                         // Cancelling first restarts the wait from this send rather than from an
                         // older schedule.
                         xnl_config.xnl_cancel_timer(xnl_config.XNL_MSG_ACK_TIMER);
-                        xnl_config.xnl_schedule_timer(xnl_config.XNL_MSG_ACK_TIMER, 500);
+                        xnl_config.xnl_schedule_timer(xnl_config.XNL_MSG_ACK_TIMER, xnl_config.XNL_MSG_ACK_TIMER_VALUE);
                     }
                 }
 
@@ -156,12 +156,12 @@ namespace XnlXcmpDevice
                 hdr.protocol_id = xnl_device.XNL_PROTO_XCMP;     /* Protocol ID */
 
                 /* Tx flag reset if it exceeded 7 */
-                if (xnl_device.device.tx_flag > 7)
+                if (xnl_device.device.tx_flag > xnl_device.XNL_MAX_FLAG_COUNT)
                 {
                     xnl_device.device.tx_flag = 0;
                 }
 
-                if (3 == msg_type)
+                if (xnl_device.XNL_UNSUPPORTED_REQ == msg_type)
                 {
                     hdr.xnl_flags = xnl_device.device.rx_flag;                          /* Flags */
                 }
@@ -211,7 +211,7 @@ namespace XnlXcmpDevice
                                             (ushort)(xnl_device.XNL_HEADER_SIZE + payload_length));
 
                         xnl_config.xnl_cancel_timer(xnl_config.XNL_MSG_ACK_TIMER);
-                        xnl_config.xnl_schedule_timer(xnl_config.XNL_MSG_ACK_TIMER, 500);
+                        xnl_config.xnl_schedule_timer(xnl_config.XNL_MSG_ACK_TIMER, xnl_config.XNL_MSG_ACK_TIMER_VALUE);
                     }
                 }
 

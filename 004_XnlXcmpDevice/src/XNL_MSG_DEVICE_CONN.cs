@@ -72,7 +72,7 @@ namespace XnlXcmpDevice
                 ushort[] encrypted_value = new ushort[4];
                 // The payload is a 4-byte prefix followed by 8 bytes of encrypted value, which
                 // matches payload_length 12.
-                byte[] encrypted_payload = new byte[12];
+                byte[] encrypted_payload = new byte[xnl_device.XNL_DEVICE_CONN_REQUEST_PAYLOAD];
                 /* Update XNL header */
                 xnl_header_t hdr = new xnl_header_t();
 
@@ -86,7 +86,7 @@ namespace XnlXcmpDevice
                 // after the connection succeeds.
                 hdr.source_address = xnl_device.temp_xnl_dev_address;                       /* Source address */
                 hdr.transaction_id = 0;                                                     /* Transaction ID */
-                hdr.payload_length = 12;                                                    /* Payload length */
+                hdr.payload_length = xnl_device.XNL_DEVICE_CONN_REQUEST_PAYLOAD;           /* Payload length */
 
                 /* Update the connect request payload with the encrypted authentication value */
                 encrypted_payload[0] = (byte)0x00;

@@ -117,7 +117,7 @@ namespace XnlXcmpDevice
             {
                 // The array length must match XCMP_MSG_DEVICE_INIT_STATUS_DESCRIPTOR_SIZE, which
                 // is passed below as the descriptor size.
-                byte[] dev_descriptor = new byte[6];
+                byte[] dev_descriptor = new byte[XCMP_MSG_DEVICE_INIT_STATUS_DESCRIPTOR_SIZE];
 
                 dev_descriptor[0] = xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_DESCRIPTOR_DEVICE_ATTRIB_SPEAKER;    /* Attribute ID, */
                 dev_descriptor[1] = xcmp_msg_dev_init_status.XCMP_MSG_DEVICE_INIT_STATUS_DESCRIPTOR_DEVICE_VALUE_SPEAKER_NONE;  /* Attribute Value, */
@@ -158,7 +158,7 @@ namespace XnlXcmpDevice
                         case xcmp_msg_vol_cntrl.XCMP_MSG_VOL_CTRL_FUNC_REPLY_VOLUME:
                             // A GET_VOLUME reply carries its volume only when the payload is at
                             // least 7 bytes long.
-                            if (payload_length >= 7)
+                            if (payload_length >= xcmp_msg_vol_cntrl.INCLUDE_VOLUME_DATA_SIZE)
                             {
                             }
                             break;

@@ -18,7 +18,7 @@ namespace XnlXcmpDevice
 
         public byte[] ToByteArray()
         {
-            byte[] bytes = new byte[4];
+            byte[] bytes = new byte[message_size];
             AccyUtils.writeUInt16(bytes, 0, this.opcode);
             AccyUtils.writeByte(bytes, 2, this.function);
             AccyUtils.writeByte(bytes, 3, this.type);
@@ -42,7 +42,7 @@ namespace XnlXcmpDevice
 
         public byte[] ToByteArray()
         {
-            byte[] bytes = new byte[6];
+            byte[] bytes = new byte[message_size];
             AccyUtils.writeUInt16(bytes, 0, this.opcode);
             AccyUtils.writeByte(bytes, 2, this.result);
             AccyUtils.writeByte(bytes, 3, this.function);
@@ -65,7 +65,7 @@ namespace XnlXcmpDevice
 
         public byte[] ToByteArray()
         {
-            byte[] bytes = new byte[4];
+            byte[] bytes = new byte[message_size];
             AccyUtils.writeUInt16(bytes, 0, this.opcode);
             AccyUtils.writeByte(bytes, 2, this.type);
             AccyUtils.writeByte(bytes, 3, this.value);
@@ -186,7 +186,7 @@ namespace XnlXcmpDevice
             {
                 xcmp_msg_audio_filter_request_t xcmp_msg_audio_filter_request = new xcmp_msg_audio_filter_request_t();
                 // The request size is fixed at 4, matching the ToByteArray length.
-                byte msg_payload_size = 4;
+                byte msg_payload_size = xcmp_msg_audio_filter_request_t.message_size;
 
                 /* Fill the structure with the proper information */
                 xcmp_msg_audio_filter_request.opcode = XCMP_MSG_OPCODE_REQUEST_AUDIO_FILTER;
@@ -195,7 +195,7 @@ namespace XnlXcmpDevice
 
 
                 /* Send the XCMP message */
-                call_status = xnl_msg_data_msg.xnl_tx_data_msg(1, xcmp_msg_audio_filter_request.ToByteArray(), msg_payload_size);
+                call_status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_DATA_MSG_REQUEST, xcmp_msg_audio_filter_request.ToByteArray(), msg_payload_size);
             }
             catch (Exception ex)
             {

@@ -16,7 +16,7 @@ namespace XnlXcmpDevice
 
         public byte[] ToByteArray()
         {
-            byte[] bytes = new byte[2];
+            byte[] bytes = new byte[message_size];
             AccyUtils.writeByte(bytes, 0, this.attribute_id);
             AccyUtils.writeByte(bytes, 1, this.attribute_value);
             return bytes;
@@ -41,13 +41,13 @@ namespace XnlXcmpDevice
         /// Sized to DEVINIT_MSG_DEV_DESCRIPTOR_MAX_DATA. The sender rejects descriptors that are
         /// longer.
         /// </summary>
-        public byte[] dev_descriptor_data = new byte[10];
+        public byte[] dev_descriptor_data = new byte[xcmp_msg_dev_init_status.DEVINIT_MSG_DEV_DESCRIPTOR_MAX_DATA];
 
         public byte[] ToByteArray()
         {
             // Layout: opcode at 0, version at 2 to 5, type at 6, device type at 7, status at 8 and
             // 9, descriptor size at 10, descriptor from 11.
-            byte[] bytes = new byte[21];
+            byte[] bytes = new byte[message_size];
             AccyUtils.writeUInt16(bytes, 0, this.opcode);
             AccyUtils.writeUInt32(bytes, 2, this.version);
             AccyUtils.writeByte(bytes, 6, this.init_type);
@@ -183,7 +183,7 @@ namespace XnlXcmpDevice
                 }
 
                 /* Send the XCMP message */
-                status = xnl_msg_data_msg.xnl_tx_data_msg(0, xcmp_msg_device_init_status_bcast.ToByteArray(), msg_payload_size);
+                status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_DATA_MSG_BRDCST, xcmp_msg_device_init_status_bcast.ToByteArray(), msg_payload_size);
             }
             catch (Exception ex)
             {

@@ -13,10 +13,10 @@ namespace XnlXcmpDevice {
 		public byte unit_id { get; set; }
 		public byte loc_response_type { get; set; }
 		public byte payload_type { get; set; }
-		public byte[] payload = new byte[4];
+		public byte[] payload = new byte[xcmp_msg_location_info.LOC_INFO_MAX_DATA];
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[9];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			accyUtils.AccyUtils.writeByte(temp_Array, 2, unit_id);
@@ -42,7 +42,7 @@ namespace XnlXcmpDevice {
 		public byte mic_cntrl_gain_factor { get; set; }
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[6];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			accyUtils.AccyUtils.writeByte(temp_Array, 2, mic_cntrl_mic_type);
@@ -63,7 +63,7 @@ namespace XnlXcmpDevice {
 		public radio_mic_type_t radio_mic_type { get; set; }
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[2];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeByte(temp_Array, 0, (byte)radio_mic_state);
 			accyUtils.AccyUtils.writeByte(temp_Array, 1, (byte)radio_mic_type);
@@ -87,7 +87,7 @@ namespace XnlXcmpDevice {
 		public byte state_max { get; set; }
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[9];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			accyUtils.AccyUtils.writeByte(temp_Array, 2, source);
@@ -108,7 +108,7 @@ namespace XnlXcmpDevice {
 		public byte condition { get; set; }
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[3];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			accyUtils.AccyUtils.writeByte(temp_Array, 2, condition);
@@ -128,7 +128,7 @@ namespace XnlXcmpDevice {
 		public byte status { get; set; }
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[5];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			accyUtils.AccyUtils.writeByte(temp_Array, 2, result);
@@ -148,10 +148,10 @@ namespace XnlXcmpDevice {
 		public byte tone_ctrl { get; set; }
 		public ushort tone_id { get; set; }
 		public byte tone_vol_ctrl { get; set; }
-		public byte[] tone_specs = new byte[8];
+		public byte[] tone_specs = new byte[xcmp_msg_tone_ctrl.SPECIFIC_TONE_ARRAY_LENGTH];
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[14];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			accyUtils.AccyUtils.writeByte(temp_Array, 2, tone_ctrl);
@@ -175,7 +175,7 @@ namespace XnlXcmpDevice {
 		public ushort duration { get; set; }
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[7];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			accyUtils.AccyUtils.writeByte(temp_Array, 2, result);
@@ -195,10 +195,10 @@ namespace XnlXcmpDevice {
 		public byte tone_ctrl { get; set; }
 		public ushort tone_id { get; set; }
 		public byte tone_vol_ctrl { get; set; }
-		public byte[] tone_specs = new byte[8];
+		public byte[] tone_specs = new byte[xcmp_msg_tone_ctrl.SPECIFIC_TONE_ARRAY_LENGTH];
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[14];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			accyUtils.AccyUtils.writeByte(temp_Array, 2, tone_ctrl);

@@ -22,7 +22,7 @@ namespace XnlXcmpDevice {
 			try {
 				var xcmpRadioStatus = new xcmp_msg_radio_status_request_t();
 				// The size is opcode(2) plus condition(1).
-				byte xcmp_msg_size = 0x03; /* Radio status request has only 1 data field */
+				byte xcmp_msg_size = xcmp_msg_radio_status_request_t.message_size; /* Radio status request has only 1 data field */
 
 				xcmpRadioStatus.opcode = XCMP_MSG_OPCODE_REQUEST_RADIO_STATUS;
 				xcmpRadioStatus.condition = condition;

@@ -14,15 +14,15 @@ namespace XnlXcmpDevice
 			success_failure_t status = success_failure_t.FAILURE; /* return variable */
 
 			try {
-				byte[] payload = new byte[3];
+				byte[] payload = new byte[xcmp.UNSUPPORTED_MSG_REPLY_XCMP_PAYLOAD];
 				// Setting the top bit turns a request opcode into its reply form. For example,
 				// 0x040B becomes 0x840B.
-				unsupported_xcmp_opcode |= (unchecked((ushort)0x8000)); /* changing Request Opcode to Reply */
+				unsupported_xcmp_opcode |= xcmp.XCMP_MSG_OPCODE_REPLY; /* changing Request Opcode to Reply */
 				// The opcode is written high byte first.
 				payload[0] = (byte)(unsupported_xcmp_opcode >> 8);
 				payload[1] = (byte)(unsupported_xcmp_opcode);
 				payload[2] = xcmp.UNSUPPORTED_MSG_REPLY_RESULT_CODE;
-				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_UNSUPPORTED_REQ, payload, 0x03);
+				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_UNSUPPORTED_REQ, payload, xcmp.UNSUPPORTED_MSG_REPLY_XCMP_PAYLOAD);
 			}
 			catch (Exception ee) {
 				xnl_device.writeLog(ee.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ee.StackTrace);
@@ -40,12 +40,12 @@ namespace XnlXcmpDevice
 			success_failure_t status = success_failure_t.FAILURE; /* return variable */
 
 			try {
-				byte[] payload = new byte[3];
-				invalid_xcmp_parameter |= (unchecked((ushort)0x8000)); /* changing Request Opcode to Reply */
+				byte[] payload = new byte[xcmp.INVALID_MSG_REPLY_XCMP_PAYLOAD];
+				invalid_xcmp_parameter |= xcmp.XCMP_MSG_OPCODE_REPLY; /* changing Request Opcode to Reply */
 				payload[0] = (byte)(invalid_xcmp_parameter >> 8);
 				payload[1] = (byte)(invalid_xcmp_parameter);
 				payload[2] = xcmp.INVALID_MSG_REPLY_RESULT_CODE;
-				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_UNSUPPORTED_REQ, payload, 0x03);
+				status = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_UNSUPPORTED_REQ, payload, xcmp.INVALID_MSG_REPLY_XCMP_PAYLOAD);
 			}
 			catch (Exception ee) {
 				xnl_device.writeLog(ee.Message + Environment.NewLine + Environment.NewLine + "Stack Trace:" + Environment.NewLine + ee.StackTrace);

@@ -8,7 +8,7 @@ namespace XnlXcmpDevice
 		public byte type { get; set; }
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[3];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			accyUtils.AccyUtils.writeByte(temp_Array, 2, type);
@@ -26,10 +26,10 @@ namespace XnlXcmpDevice
 		public const byte message_size = 18;
 		public ushort opcode { get; set; }
 		public byte result { get; set; }
-		public byte[] value = new byte[15];
+		public byte[] value = new byte[xcmp_msg_ver_info.VER_INFO_MAX_DATA];
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[18];
+			var temp_Array = new byte[message_size];
 
 			accyUtils.AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			accyUtils.AccyUtils.writeByte(temp_Array, 2, result);

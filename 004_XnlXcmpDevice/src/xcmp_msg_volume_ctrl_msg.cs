@@ -15,7 +15,7 @@ namespace XnlXcmpDevice {
 		public const byte message_size = 6;
 
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[6];
+			var temp_Array = new byte[message_size];
 
 			AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			AccyUtils.writeUInt16(temp_Array, 2, attenuator_no);
@@ -41,7 +41,7 @@ namespace XnlXcmpDevice {
 
 		public const byte message_size = 7;
 		public byte[] ToByteArray() {
-			var temp_Array = new byte[7];
+			var temp_Array = new byte[message_size];
 
 			AccyUtils.writeUInt16(temp_Array, 0, opcode);
 			AccyUtils.writeByte(temp_Array, 2, result);

@@ -119,7 +119,7 @@ namespace XnlXcmpDevice
                 temp_xnl_dev_address = XNL_ADDRESS_NOT_ASSIGNED;
                 if (sendMasterQueryBroadcast)
                 {
-                    xnl_config.xnl_schedule_timer(xnl_config.XNL_DEVICE_MASTER_STATUS_QUERY_TIMER, 500);
+                    xnl_config.xnl_schedule_timer(xnl_config.XNL_DEVICE_MASTER_STATUS_QUERY_TIMER, xnl_config.XNL_DEVICE_MASTER_STATUS_QUERY_TIMER_VALUE);
                 }
             }
             catch (Exception ex)
@@ -241,7 +241,7 @@ namespace XnlXcmpDevice
                                 device.hw_message_size = 1;
 
                                 // Schedule a timer to clear next message seq, if data is corrupted.
-                                xnl_config.xnl_schedule_timer(xnl_config.XNL_MSG_PARSE_COMPLETE_TIMER, 250);
+                                xnl_config.xnl_schedule_timer(xnl_config.XNL_MSG_PARSE_COMPLETE_TIMER, xnl_config.XNL_MSG_PARSE_COMPLETE_TIMER_VALUE);
                             }
                             else
                             {
@@ -419,7 +419,7 @@ namespace XnlXcmpDevice
                             xnl_config.xnl_cancel_timer(xnl_config.XNL_MSG_PARSE_COMPLETE_TIMER);
 
                             // Schedule device enumeration
-                            xnl_config.xnl_schedule_timer(xnl_config.XNL_ENUM_COMPLETE_TIMER, 7000);
+                            xnl_config.xnl_schedule_timer(xnl_config.XNL_ENUM_COMPLETE_TIMER, xnl_config.XNL_ENUM_COMPLETE_TIMER_VALUE);
 
                             xnl_msg_device_auth_key.xnl_tx_device_auth_key_request_msg();
                             device.state = xnl_states_t.WAITING_FOR_DEVICE_KEY_REPLY_MSG;
@@ -485,7 +485,7 @@ namespace XnlXcmpDevice
                         if (!device.is_xnl_authentication_complete)
                         {
                             xnl_config.xnl_cancel_timer(xnl_config.XNL_MSG_PARSE_COMPLETE_TIMER);
-                            xnl_config.xnl_schedule_timer(xnl_config.XNL_ENUM_COMPLETE_TIMER, 7000);
+                            xnl_config.xnl_schedule_timer(xnl_config.XNL_ENUM_COMPLETE_TIMER, xnl_config.XNL_ENUM_COMPLETE_TIMER_VALUE);
                             xnl_reauthentication();
                         }
                     }
@@ -510,7 +510,7 @@ namespace XnlXcmpDevice
             ushort payload_size;
             byte flags;
             ushort transaction_id;
-            ushort payload_index = 12; // xnl header length
+            ushort payload_index = XNL_HEADER_SIZE; // xnl header length
             byte temp_byte;
             Queue<byte> temp_queue = new Queue<byte>();
             xnl_return_value_t return_value = xnl_return_value_t.XNL_FAILURE;
@@ -700,7 +700,7 @@ namespace XnlXcmpDevice
                     case XNL_DATA_MSG_ACK_OPCODE_000C:
                         if (device.is_xnl_authentication_complete)
                         {
-                            if (src_address == device.master_address && data_msg_type == XNL_DATA_MSG_REPLY && dest_address == device.address && payload_size == 0)
+                            if (src_address == device.master_address && data_msg_type == XNL_DATA_MSG_REPLY && dest_address == device.address && payload_size == XNL_NO_PAYLOAD)
                             {
                                 if (device.is_ack_feature_enabled && device.is_ack_pending)
                                 {
@@ -834,7 +834,7 @@ namespace XnlXcmpDevice
 
                     // Re-schedule ACK timeout
                     xnl_config.xnl_cancel_timer(xnl_config.XNL_MSG_ACK_TIMER);
-                    xnl_config.xnl_schedule_timer(xnl_config.XNL_MSG_ACK_TIMER, 500);
+                    xnl_config.xnl_schedule_timer(xnl_config.XNL_MSG_ACK_TIMER, xnl_config.XNL_MSG_ACK_TIMER_VALUE);
                 }
                 else
                 {
@@ -860,7 +860,7 @@ namespace XnlXcmpDevice
                 {
                     xnl_config.xnl_buffer_init();
                     xnl_msg_device_master_query.xnl_tx_device_master_query_msg();
-                    xnl_config.xnl_schedule_timer(xnl_config.XNL_DEVICE_MASTER_STATUS_QUERY_TIMER, 500);
+                    xnl_config.xnl_schedule_timer(xnl_config.XNL_DEVICE_MASTER_STATUS_QUERY_TIMER, xnl_config.XNL_DEVICE_MASTER_STATUS_QUERY_TIMER_VALUE);
                 }
             }
             catch (Exception ex)

@@ -43,7 +43,7 @@ namespace XnlXcmpDevice
         /// <summary>
         /// Holds sizes for up to five received messages.
         /// </summary>
-        public ushort[] received_message_size = new ushort[5];
+        public ushort[] received_message_size = new ushort[xnl_device.MAX_EXPECTED_NUMBER_OF_MESSAGES];
         public Queue<Queue<byte>> received_messages = null;
         public Queue<byte> retry_buffer_ptr = null;
 
@@ -93,7 +93,7 @@ namespace XnlXcmpDevice
 
         public byte[] ToByteArray()
         {
-            byte[] returnval = new byte[12];
+            byte[] returnval = new byte[xnl_device.XNL_HEADER_SIZE];
 
             AccyUtils.writeUInt16(returnval, 0, opcode);
             AccyUtils.writeByte(returnval, (uint)2, protocol_id);

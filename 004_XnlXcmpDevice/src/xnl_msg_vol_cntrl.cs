@@ -100,7 +100,7 @@ namespace XnlXcmpDevice
                 xcmp_msg_volume_ctrl_request_msg_t xcmp_msg = new xcmp_msg_volume_ctrl_request_msg_t();
                 // The payload sent is 6 bytes whatever the function; it must match the request
                 // message's serialized length.
-                byte xcmp_msg_size = 6;
+                byte xcmp_msg_size = xcmp_msg_volume_ctrl_request_msg_t.message_size;
 
                 xcmp_msg.opcode = XCMP_MSG_OPCODE_REQUEST_VOL_CNTRL;
                 xcmp_msg.attenuator_no = ACCY_VOLUME_ATTENUATOR_NUMBER;
@@ -122,7 +122,7 @@ namespace XnlXcmpDevice
 
                 // The result is FAILURE unless this call completes; an exception before it is
                 // logged and FAILURE is returned.
-                returnval = xnl_msg_data_msg.xnl_tx_data_msg(1, xcmp_msg.ToByteArray(), xcmp_msg_size);
+                returnval = xnl_msg_data_msg.xnl_tx_data_msg(xnl_device.XNL_DATA_MSG_REQUEST, xcmp_msg.ToByteArray(), xcmp_msg_size);
             
             }
             catch (Exception ex)
