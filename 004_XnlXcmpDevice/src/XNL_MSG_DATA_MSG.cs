@@ -61,8 +61,8 @@ namespace XnlXcmpDevice
                 hdr.source_address = xnl_device.device.address;                         /* Source address */
 
                 /* Update Transaction ID */
-                if ((byte)sig_type_t.SIG_TYPE_ANALOG == msg_type
-                    ||(byte)sig_type_t.SIG_TYPE_DIGITAL == msg_type)
+                if (xnl_device.XNL_DATA_MSG_BRDCST == msg_type
+                    ||xnl_device.XNL_DATA_MSG_REQUEST == msg_type)
                 {
                     // New transactions put the base in the high byte and a running counter in the
                     // low byte. For example, base 0x12 and counter 0x05 give 0x1205, and the
@@ -175,8 +175,8 @@ namespace XnlXcmpDevice
                 hdr.source_address = xnl_device.device.address;                         /* Source address */
 
                 /* Update Transaction ID */
-                if ((byte)sig_type_t.SIG_TYPE_ANALOG == msg_type
-                   || (byte)sig_type_t.SIG_TYPE_DIGITAL == msg_type)
+                if (xnl_device.XNL_DATA_MSG_BRDCST == msg_type
+                   || xnl_device.XNL_DATA_MSG_REQUEST == msg_type)
                 {
                     hdr.transaction_id = (ushort)((xnl_device.device.tx_transaction_id_base << 8)
                                                     | xnl_device.device.transaction_id_counter++);

@@ -175,8 +175,7 @@ namespace XnlXcmpDevice
     }
 
     /// <summary>
-    /// In the data message senders, the msg_type values 0 and 1 take a fresh transaction id; every
-    /// other value reuses the received one.
+    /// Signal type byte of a mic control broadcast.
     /// </summary>
     public enum sig_type_t
     {
