@@ -273,14 +273,12 @@ namespace XnlXcmpDevice
                         mic_control.radio_mic_type = radio_mic_type_t.RADIO_MIC_CTRL_MIC_TYPE_EXTERNAL;
                         break;
 
-                    /* Start of PROPOSED as a result of defect #C82DG 087868 */
                     case mic_type_bitfield_t.MIC_INTERNAL:
                     case mic_type_bitfield_t.MIC_OPTION_BOARD:
                     case mic_type_bitfield_t.MIC_TYPE_INVALID:
                     default:
                         mic_control.radio_mic_type = radio_mic_type_t.RADIO_MIC_CTRL_MIC_TYPE_INTERNAL;
                         break;
-                    /* End of PROPOSED as a result of defect #C82DG 087868 */
                 }
 
 
