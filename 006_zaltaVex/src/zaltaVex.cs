@@ -212,7 +212,7 @@ namespace zaltaVex
 			{
 				// Returns null when the dialog is cancelled, and callers must check for that
 				// before calling BluetoothConnect.
-				return (BluetoothAddress)frm.SelectedDevice.DeviceAddress;
+				return frm.SelectedDevice.DeviceAddress;
 			}
 			else
 				return null;
