@@ -44,10 +44,10 @@ namespace accyUtils
                 device.closeDevice();
         }
 
-        static void SendCommand(rs232Device device, byte a, params byte[] payload)
+        static void SendCommand(rs232Device device, byte group, params byte[] payload)
         {
             byte[] request = new byte[9 + payload.Length];
-            ConstructACMPRequest(request, a, 0, 0, payload);
+            ConstructACMPRequest(request, group, 0, 0, payload);
             device.writeData(request);
         }
 

@@ -1,5 +1,5 @@
 // Request framing, CRC, buffer readers and the hex/string helpers of the accessory serial protocol.
-// Host request: F8 00 | a | b | c | len u16 | payload | CRC16 u16 (9 bytes + payload).
+// Host request: F8 00 | group | kind | version | len u16 | payload | CRC16 u16 (9 bytes + payload).
 // Device reply: F8 00 | type | origin | opcode u16 | len u16 | payload | CRC16 u16.
 // All big-endian; the CRC (CCITT polynomial 0x1021, seed 0xFFFF) covers everything before it.
 using System;
@@ -25,13 +25,13 @@ namespace accyUtils
         }
 
         /// <summary>Fills request (9 + payload bytes): start, the three header bytes, payload length, payload, CRC.</summary>
-        public static void ConstructACMPRequest(byte[] request, byte a, byte b, byte c, byte[] payload)
+        public static void ConstructACMPRequest(byte[] request, byte group, byte kind, byte version, byte[] payload)
         {
             writeByte(request, 0, FRAME_START);
             writeByte(request, 1, 0);
-            writeByte(request, 2, a);
-            writeByte(request, 3, b);
-            writeByte(request, 4, c);
+            writeByte(request, 2, group);
+            writeByte(request, 3, kind);
+            writeByte(request, 4, version);
             writeUInt16(request, 5, (ushort)payload.Length);
             copyByteArr(request, 7, payload, 0, payload.Length);
             writeUInt16(request, 7 + payload.Length, CalculateCRC(request, 7 + payload.Length, 0xFFFF));
