@@ -101,7 +101,7 @@ namespace Accessory.Programming.Software
                                                 // checkbox was already updated earlier in this same
                                                 // pass over the dictionary. The key is built from
                                                 // the label prefix plus the product number.
-                                                if (codeplug.cpDict.TryGetValue("TALK_PERMIT_TONE_" + apsInfo.product.ToString(), out Element element6) && ((CheckBox)element6.control).IsChecked == true)
+                                                if (codeplug.cpDict.TryGetValue("TALK_PERMIT_TONE_" + apsInfo.product.ToString(), out Element talkPermitTone) && ((CheckBox)talkPermitTone.control).IsChecked == true)
                                                 {
                                                     cbx.IsEnabled = true;
                                                 }
@@ -687,15 +687,15 @@ namespace Accessory.Programming.Software
                     {
                         if (apsInfo.product == (byte)ProductType.APS_MTP_850 || apsInfo.product == (byte)ProductType.APS_MTP_3000)
                         {
-                            if (codeplug.cpDict.TryGetValue("TALK_PERMIT_TONE_DELAY_TIME_" + apsInfo.product.ToString(), out Element element7))
+                            if (codeplug.cpDict.TryGetValue("TALK_PERMIT_TONE_DELAY_TIME_" + apsInfo.product.ToString(), out Element talkPermitToneDelay))
                             {
                                 if (cb.IsChecked == true)
                                 {
-                                    ((ComboBox)element7.control).IsEnabled = true;
+                                    ((ComboBox)talkPermitToneDelay.control).IsEnabled = true;
                                 }
                                 else
                                 {
-                                    ((ComboBox)element7.control).IsEnabled = false;
+                                    ((ComboBox)talkPermitToneDelay.control).IsEnabled = false;
                                 }
                             }
                         }

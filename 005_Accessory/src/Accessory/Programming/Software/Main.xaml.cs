@@ -179,16 +179,16 @@ namespace Accessory.Programming.Software
                 helpGB.EndPoint = new Point(0, 0.5);
 
                 GradientStopCollection gsc = new GradientStopCollection(2);
-                GradientStop a = new GradientStop();
-                a.Color = (Color)ColorConverter.ConvertFromString("#FF66CCFF");
-                a.Offset = 0;
+                GradientStop startStop = new GradientStop();
+                startStop.Color = (Color)ColorConverter.ConvertFromString("#FF66CCFF");
+                startStop.Offset = 0;
 
-                GradientStop b = new GradientStop();
-                b.Color = (Color)ColorConverter.ConvertFromString("#FFCCFFFF");
-                b.Offset = 1;
+                GradientStop endStop = new GradientStop();
+                endStop.Color = (Color)ColorConverter.ConvertFromString("#FFCCFFFF");
+                endStop.Offset = 1;
 
-                gsc.Add(a);
-                gsc.Add(b);
+                gsc.Add(startStop);
+                gsc.Add(endStop);
                 helpGB.GradientStops = gsc;
 
                 helpBorder.Background = helpGB;

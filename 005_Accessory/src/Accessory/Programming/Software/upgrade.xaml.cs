@@ -654,10 +654,10 @@ namespace Accessory.Programming.Software
                     allChildrenHandles = AccyUtils.GetAllChildrenWindowHandles(hParentWnd, 100);
                     if (allChildrenHandles != null && allChildrenHandles.Count > 0)
                     {
-                        List<IntPtr> allChildrenHandles2 = AccyUtils.GetAllChildrenWindowHandles(allChildrenHandles[0], 100);
-                        if (allChildrenHandles2 != null && allChildrenHandles2.Count > 0)
+                        List<IntPtr> grandChildrenHandles = AccyUtils.GetAllChildrenWindowHandles(allChildrenHandles[0], 100);
+                        if (grandChildrenHandles != null && grandChildrenHandles.Count > 0)
                         {
-                            windowText = AccyUtils.GetControlText(allChildrenHandles2[allChildrenHandles2.Count - 1]);
+                            windowText = AccyUtils.GetControlText(grandChildrenHandles[grandChildrenHandles.Count - 1]);
                             if (windowText.Contains("Attempting to return to run-time mode."))
                             {
                                 ((Timer)sender).Stop();
