@@ -660,7 +660,7 @@ namespace Accessory.Programming.Software
                         string errorDetail = Marshal.PtrToStringAnsi(HidDfuAPI.HidDfu_BlueSuite4_0_11.hidDfuGetLastError());
                         this.Dispatcher.Invoke(DispatcherPriority.Background, new Action(() =>
                         {
-                            CustomMessageBox.Show(MainHandler.WPFHandler, "Unable to connect to device for version read." + (errorDetail != null ? "\n" + (string)errorDetail : ""), "APS", MessageBoxButton.OK, MessageBoxImage.Error);
+                            CustomMessageBox.Show(MainHandler.WPFHandler, "Unable to connect to device for version read." + (errorDetail != null ? "\n" + errorDetail : ""), "APS", MessageBoxButton.OK, MessageBoxImage.Error);
                         }));
                         UpdateTreeView();
                         EnableControls();

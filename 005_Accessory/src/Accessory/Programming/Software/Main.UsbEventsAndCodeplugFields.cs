@@ -388,7 +388,7 @@ namespace Accessory.Programming.Software
                                                         case 0x03:
                                                         case 0x04:
                                                         case 0x05:
-                                                            rt_model = (byte)data[9];
+                                                            rt_model = data[9];
                                                             if (data[10] == 0x00)
                                                             {
                                                                 channel_knob_support = 0x00;
