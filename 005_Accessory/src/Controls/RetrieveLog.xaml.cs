@@ -116,7 +116,7 @@ namespace Accessory.Programming.Software
             progressTimer.Start();
             try
             {
-                if (AccyUtils.ConnectRS232(ref logDevice, device.PortName, 115200, 8, Parity.None, StopBits.One))
+                if (AccyUtils.ConnectRS232(ref logDevice, device.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One))
                 {
                     if (Main.configInfo[device.Product.ProductID].sendFactoryTest)
                     {

@@ -50,7 +50,7 @@ namespace Accessory.Programming.Software
                     bool rc = false;
                     // The link is fixed at 115200 baud, 8 data bits, no parity and one stop bit.
                     // The same settings are used in writeMain.
-                    rc = AccyUtils.ConnectRS232(ref currentDevice, selNode.PortName, 115200, 8, Parity.None, StopBits.One);
+                    rc = AccyUtils.ConnectRS232(ref currentDevice, selNode.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
                     if (rc)
                     {
                         // The receive handler is attached before any request is sent, so a fast
@@ -406,7 +406,7 @@ namespace Accessory.Programming.Software
                 {
                     bool rc = false;
 
-                    rc = AccyUtils.ConnectRS232(ref currentDevice, selNode.PortName, 115200, 8, Parity.None, StopBits.One);
+                    rc = AccyUtils.ConnectRS232(ref currentDevice, selNode.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
                     if (rc)
                     {
                         currentDevice.dataReceivedEvent += new SerialDataReceivedEventHandler(ReadUSBData);

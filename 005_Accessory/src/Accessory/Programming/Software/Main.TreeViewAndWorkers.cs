@@ -309,7 +309,7 @@ namespace Accessory.Programming.Software
                     // DFU mode, and resets it with the DFU-Reset command so that BlueCore/NXP images will be recognized (as they won't stay
                     // in ATMEL DFU).
                     if (AccyUtils.IsDeviceInAtmelDFUMode())
-                        AccyUtils.ResetAtmel(15000);
+                        AccyUtils.ResetAtmel(AppConstants.ATMEL_RESET_TIMEOUT);
 
                     this.DeviceTypeList.Clear();
 
@@ -351,7 +351,7 @@ namespace Accessory.Programming.Software
 
                             if (currentDevice != null)
                             {
-                                bool res = ConnectRS232(ref currentDevice, portName, 115200, 8, Parity.None, StopBits.One);
+                                bool res = ConnectRS232(ref currentDevice, portName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
                                 if (res)
                                 {
                                     AccyUtils.EnterAtmelTestMode(currentDevice);
@@ -584,7 +584,7 @@ namespace Accessory.Programming.Software
 
                 bool res;
 
-                res = ConnectRS232(ref currentDevice, item.PortName, 115200, 8, Parity.None, StopBits.One);
+                res = ConnectRS232(ref currentDevice, item.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
 
                 if (res)
                 {
@@ -694,7 +694,7 @@ namespace Accessory.Programming.Software
                     return;
                 }
 
-                res = ConnectRS232(ref currentDevice, item.PortName, 115200, 8, Parity.None, StopBits.One);
+                res = ConnectRS232(ref currentDevice, item.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
 
                 if (res)
                 {
@@ -839,7 +839,7 @@ namespace Accessory.Programming.Software
                                 }
                                 version += ")";
                             }
-                            AccyUtils.ExitCSRMode(AppConstants.DEFAULT_INSTALL_DIR, 10000);
+                            AccyUtils.ExitCSRMode(AppConstants.DEFAULT_INSTALL_DIR, AppConstants.CSR_EXIT_TIMEOUT);
                         }
                     }
 

@@ -463,7 +463,7 @@ namespace Accessory.Programming.Software
 					foreach(DeviceNode devNode in devList)
 					{
 						bool bOpenned = false;
-						bOpenned = accyUtils.AccyUtils.ConnectRS232(ref currentDevice, devNode.PortName, 115200, 8, Parity.None, StopBits.One);
+						bOpenned = accyUtils.AccyUtils.ConnectRS232(ref currentDevice, devNode.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
 						if(bOpenned)
 						{
 							currentDevice.dataReceivedEvent += new System.IO.Ports.SerialDataReceivedEventHandler(ReadUSBData);
@@ -546,7 +546,7 @@ namespace Accessory.Programming.Software
 				this.Dispatcher.Invoke(DispatcherPriority.Background, new Action(() =>
 				{
 					bool bOpenned = false;
-					bOpenned = accyUtils.AccyUtils.ConnectRS232(ref currentDevice, devNode.PortName, 115200, 8, Parity.None, StopBits.One);
+					bOpenned = accyUtils.AccyUtils.ConnectRS232(ref currentDevice, devNode.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
 					if(bOpenned)
 					{
 						// Nothing is done for products without csrManualReset except opening the
@@ -573,7 +573,7 @@ namespace Accessory.Programming.Software
 							{
 								bool result = accyUtils.AccyUtils.SetHostInterfaceToUart(currentDevice, AppConstants.DEFAULT_INSTALL_DIR, 10000);
 								System.Threading.Thread.Sleep(1000);
-								accyUtils.AccyUtils.ExitCSRMode(AppConstants.DEFAULT_INSTALL_DIR, 10000);
+								accyUtils.AccyUtils.ExitCSRMode(AppConstants.DEFAULT_INSTALL_DIR, AppConstants.CSR_EXIT_TIMEOUT);
 							}
 							statusBarTimerStop = true;
 							// Shown whether or not CSR mode was reached and whatever

@@ -909,8 +909,8 @@ namespace Accessory.Programming.Software
                             return;
                         }
 
-                        bool status = AccyUtils.ConnectRS232(ref rs232Device, usbNode.PortName, 115200,
-                            8, Parity.None, StopBits.One);
+                        bool status = AccyUtils.ConnectRS232(ref rs232Device, usbNode.PortName, AppConstants.BAUD_RATE,
+                            AppConstants.DATA_BITS, Parity.None, StopBits.One);
 
                         if (status == true)
                         {

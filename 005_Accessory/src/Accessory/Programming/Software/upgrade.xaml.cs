@@ -1079,7 +1079,7 @@ namespace Accessory.Programming.Software
                                 // Every serial connection uses 115200 baud, 8 data bits, no parity
                                 // and one stop bit, followed by a 2 s pause before the port is
                                 // used.
-                                connected = AccyUtils.ConnectRS232(ref upgradeDevice, device.PortName, 115200, 8, Parity.None, StopBits.One);
+                                connected = AccyUtils.ConnectRS232(ref upgradeDevice, device.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
                                 Thread.Sleep(2000);
                                 if (connected)
                                 {
@@ -1390,7 +1390,7 @@ namespace Accessory.Programming.Software
                             {
                                 upgradeDevice = null;
 
-                                connected = AccyUtils.ConnectRS232(ref upgradeDevice, device.PortName, 115200, 8, Parity.None, StopBits.One);
+                                connected = AccyUtils.ConnectRS232(ref upgradeDevice, device.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
                                 Thread.Sleep(2000);
                                 if (connected)
                                 {
@@ -2047,7 +2047,7 @@ namespace Accessory.Programming.Software
                             /* Begin DSP flashing */
                             if (Main.configInfo[productNode.ProductID].dsp)
                             {
-                                connected = AccyUtils.ConnectRS232(ref upgradeDevice, device.PortName, 115200, 8, Parity.None, StopBits.One);
+                                connected = AccyUtils.ConnectRS232(ref upgradeDevice, device.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
                                 Thread.Sleep(2000);
                                 if (connected)
                                 {
@@ -2404,7 +2404,7 @@ namespace Accessory.Programming.Software
                                 // Cleared so the CSR result alone decides, even if an earlier
                                 // phase set the flag.
                                 device.IsDeviceUpgraded = false;
-                                connected = AccyUtils.ConnectRS232(ref upgradeDevice, device.PortName, 115200, 8, Parity.None, StopBits.One);
+                                connected = AccyUtils.ConnectRS232(ref upgradeDevice, device.PortName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
                                 Thread.Sleep(2000);
                                 if (connected && upgradeDevice != null)
                                 {
@@ -2675,7 +2675,7 @@ namespace Accessory.Programming.Software
                                                             {
                                                                 AccyUtils.DisconnectRS232(ref upgradeDevice);
 
-                                                                connected = AccyUtils.ConnectRS232(ref upgradeDevice, portName, 115200, 8, Parity.None, StopBits.One);
+                                                                connected = AccyUtils.ConnectRS232(ref upgradeDevice, portName, AppConstants.BAUD_RATE, AppConstants.DATA_BITS, Parity.None, StopBits.One);
 
                                                                 if (connected)
                                                                 {
