@@ -1267,12 +1267,12 @@ namespace Accessory.Programming.Software
                     // custom profile being in use.
                     if ((deviceInfo != null) && (deviceInfo.Length == 13))
                     {
-                        if ((deviceInfo[2] == 0) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
+                        if ((deviceInfo[2] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
                         {
                             CustomMessageBox.Show(Main.MainHandler.WPFHandler, "The audio profile is set successfully.",
                                 "APS", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Information);
                         }
-                        else if ((deviceInfo[2] == 12) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
+                        else if ((deviceInfo[2] == (byte)AccyUtils.TestCommands.Commands.GET_AUDIO_PROFILE) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
                         {
                             CustomMessageBox.Show(Main.MainHandler.WPFHandler, "The audio profile can not be set because the custom audio profile is being used.",
                                 "APS", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error);
@@ -1295,12 +1295,12 @@ namespace Accessory.Programming.Software
                     // sit at [20] and [26], and the length is 31.
                     if ((deviceInfo != null) && (deviceInfo.Length == 31))
                     {
-                        if ((deviceInfo[20] == 0) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
+                        if ((deviceInfo[20] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
                         {
                             CustomMessageBox.Show(Main.MainHandler.WPFHandler, "The audio profile is set successfully.",
                                 "APS", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Information);
                         }
-                        else if ((deviceInfo[20] == 12) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
+                        else if ((deviceInfo[20] == (byte)AccyUtils.TestCommands.Commands.GET_AUDIO_PROFILE) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
                         {
                             CustomMessageBox.Show(Main.MainHandler.WPFHandler, "The audio profile can not be set because the custom audio profile is being used.",
                                 "APS", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error);
@@ -1457,7 +1457,7 @@ namespace Accessory.Programming.Software
                 if (connectionType == AccyUtils.ConnectionType.USB)
                 {
                     if ((deviceInfo != null) && (deviceInfo.Length == 13) &&
-                        (deviceInfo[2] == 0) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
+                        (deviceInfo[2] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
                     {
                         // Byte [10] (or [28] over Bluetooth) holds the profile. 0xFF means custom,
                         // and 0–6 index the seven combo items.
@@ -1488,7 +1488,7 @@ namespace Accessory.Programming.Software
                 else
                 {
                     if ((deviceInfo != null) && (deviceInfo.Length == 31) &&
-                        (deviceInfo[20] == 0) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
+                        (deviceInfo[20] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_SENS))
                     {
                         if (deviceInfo[28] == 0xFF)
                         {
@@ -1724,7 +1724,7 @@ namespace Accessory.Programming.Software
                 if (connectionType == AccyUtils.ConnectionType.USB)
                 {
                     if (!((deviceInfo != null) && (deviceInfo.Length == 15) &&
-                    (deviceInfo[2] == 0) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
+                    (deviceInfo[2] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
                     {
                         CustomMessageBox.Show(Main.MainHandler.WPFHandler, "Error uploading custom audio profile!!!",
                             "APS", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error);
@@ -1736,7 +1736,7 @@ namespace Accessory.Programming.Software
                 else
                 {
                     if (!((deviceInfo != null) && (deviceInfo.Length == 33) &&
-                        (deviceInfo[20] == 0) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
+                        (deviceInfo[20] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
                     {
                         CustomMessageBox.Show(Main.MainHandler.WPFHandler, "Error uploading custom audio profile!!!",
                             "APS", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error);
@@ -1809,7 +1809,7 @@ namespace Accessory.Programming.Software
                     if (connectionType == AccyUtils.ConnectionType.USB)
                     {
                         if (!((deviceInfo != null) && (deviceInfo.Length == 15) &&
-                       (deviceInfo[2] == 0) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
+                       (deviceInfo[2] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
                         {
                             CustomMessageBox.Show(Main.MainHandler.WPFHandler, "Error uploading custom audio profile!!!",
                                 "APS", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error);
@@ -1822,7 +1822,7 @@ namespace Accessory.Programming.Software
                     else
                     {
                         if (!((deviceInfo != null) && (deviceInfo.Length == 33) &&
-                            (deviceInfo[20] == 0) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
+                            (deviceInfo[20] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
                         {
                             CustomMessageBox.Show(Main.MainHandler.WPFHandler, "Error uploading custom audio profile!!!",
                                 "APS", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error);
@@ -1900,7 +1900,7 @@ namespace Accessory.Programming.Software
                 if (connectionType == AccyUtils.ConnectionType.USB)
                 {
                     if (!((deviceInfo != null) && (deviceInfo.Length == 15) &&
-                    (deviceInfo[2] == 0) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
+                    (deviceInfo[2] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
                     {
                         CustomMessageBox.Show(Main.MainHandler.WPFHandler, "Error uploading custom audio profile!!!",
                             "APS", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error);
@@ -1912,7 +1912,7 @@ namespace Accessory.Programming.Software
                 else
                 {
                     if (!((deviceInfo != null) && (deviceInfo.Length == 33) &&
-                    (deviceInfo[20] == 0) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
+                    (deviceInfo[20] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
                     {
                         CustomMessageBox.Show(Main.MainHandler.WPFHandler, "Error uploading custom audio profile!!!",
                             "APS", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error);
@@ -2085,7 +2085,7 @@ namespace Accessory.Programming.Software
 
                     if (connectionType == AccyUtils.ConnectionType.USB)
                     {
-                        if (!((deviceInfo != null) && (deviceInfo.Length == 15) && (deviceInfo[2] == 0) && 
+                        if (!((deviceInfo != null) && (deviceInfo.Length == 15) && (deviceInfo[2] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && 
                             (deviceInfo[8] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
                         {
                             CustomMessageBox.Show(Main.MainHandler.WPFHandler, "Error erasing custom audio profile!!!",
@@ -2097,7 +2097,7 @@ namespace Accessory.Programming.Software
                     }
                     else
                     {
-                        if (!((deviceInfo != null) && (deviceInfo.Length == 33) && (deviceInfo[20] == 0) && 
+                        if (!((deviceInfo != null) && (deviceInfo.Length == 33) && (deviceInfo[20] == (byte)AccyUtils.TestCommands.Commands.ENABLE_ACCESS_COMMAND) && 
                         (deviceInfo[26] == (byte)AccyUtils.TestCommands.AudioSetting.AUDIO_CUSTOM)))
                         {
                             CustomMessageBox.Show(Main.MainHandler.WPFHandler, "Error erasing custom audio profile!!!",
