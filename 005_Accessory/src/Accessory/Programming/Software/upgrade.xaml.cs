@@ -726,7 +726,7 @@ namespace Accessory.Programming.Software
                         delegate
                         {
                             apsUtils.CustomMessageBox.Show((Window)Main.MainHandler.WPFHandler, "Atmel Flip is not installed. \nPlease rerun the installation to install Atmel Flip and try again.", "APS", MessageBoxButton.OK, MessageBoxImage.Error);
-                            selectedDevice.ErrorNumber = 1000;
+                            selectedDevice.ErrorNumber = (int)Errors.FLIP_NOT_INSTALLED;
                             selectedDevice.ImagePath = "Images\\Error.png";
                             selectedDevice.StatusMessage = "Error #" + selectedDevice.ErrorNumber.ToString() +
                             System.Environment.NewLine +
@@ -752,7 +752,7 @@ namespace Accessory.Programming.Software
                         delegate
                         {
                             apsUtils.CustomMessageBox.Show((Window)Main.MainHandler.WPFHandler, "Atmel Flip is not installed. \nPlease rerun the installation to install Atmel Flip and try again.", "APS", MessageBoxButton.OK, MessageBoxImage.Error);
-                            selectedDevice.ErrorNumber = 1000;
+                            selectedDevice.ErrorNumber = (int)Errors.FLIP_NOT_INSTALLED;
                             selectedDevice.ImagePath = "Images\\Error.png";
                             selectedDevice.StatusMessage = "Error #" + selectedDevice.ErrorNumber.ToString() +
                             System.Environment.NewLine +
@@ -802,7 +802,7 @@ namespace Accessory.Programming.Software
                                                                     delegate
                                                                     {
                                                                         apsUtils.CustomMessageBox.Show((Window)Main.MainHandler.WPFHandler, "Selected upgrade package contains invalid files!!!\nPlease reinstall the upgrade package, restart the application, and try again.", "APS", MessageBoxButton.OK, MessageBoxImage.Error);
-                                                                        selectedDevice.ErrorNumber = 1002;
+                                                                        selectedDevice.ErrorNumber = (int)Errors.UPGRADE_PACKAGE_NOT_VALID;
                                                                         selectedDevice.StatusMessage = "Error #" + selectedDevice.ErrorNumber.ToString() +
                                                                         System.Environment.NewLine +
                                                                         "Selected upgrade package was not found!!!\nPlease reinstall the upgrade package, restart the application, and try again.";
@@ -839,7 +839,7 @@ namespace Accessory.Programming.Software
                                                                     delegate
                                                                     {
                                                                         apsUtils.CustomMessageBox.Show((Window)Main.MainHandler.WPFHandler, "Firmware file is either corrupted or in the wrong format!!!\nPlease reinstall the upgrade package, restart the application, and try again.", "APS", MessageBoxButton.OK, MessageBoxImage.Error);
-                                                                        selectedDevice.ErrorNumber = 1004;
+                                                                        selectedDevice.ErrorNumber = (int)Errors.ATMEL_FIRMWARE_INVALID;
                                                                         selectedDevice.StatusMessage = "Error #" + selectedDevice.ErrorNumber.ToString() +
                                                                         System.Environment.NewLine +
                                                                         "Firmware file is either corrupted or in the wrong format!!!\nPlease reinstall the upgrade package, restart the application, and try again.";
@@ -875,7 +875,7 @@ namespace Accessory.Programming.Software
                                                                     delegate
                                                                     {
                                                                         apsUtils.CustomMessageBox.Show((Window)Main.MainHandler.WPFHandler, "Selected upgrade package contains invalid files!!!\nPlease reinstall the upgrade package, restart the application, and try again.", "APS", MessageBoxButton.OK, MessageBoxImage.Error);
-                                                                        selectedDevice.ErrorNumber = 1002;
+                                                                        selectedDevice.ErrorNumber = (int)Errors.UPGRADE_PACKAGE_NOT_VALID;
                                                                         selectedDevice.StatusMessage = "Error #" + selectedDevice.ErrorNumber.ToString() +
                                                                         System.Environment.NewLine +
                                                                         "Selected upgrade package was not found!!!\nPlease reinstall the upgrade package, restart the application, and try again.";
@@ -900,7 +900,7 @@ namespace Accessory.Programming.Software
                                                                     delegate
                                                                     {
                                                                         apsUtils.CustomMessageBox.Show((Window)Main.MainHandler.WPFHandler, "Selected upgrade package contains invalid files!!!\nPlease reinstall the upgrade package, restart the application, and try again.", "APS", MessageBoxButton.OK, MessageBoxImage.Error);
-                                                                        selectedDevice.ErrorNumber = 1002;
+                                                                        selectedDevice.ErrorNumber = (int)Errors.UPGRADE_PACKAGE_NOT_VALID;
                                                                         selectedDevice.StatusMessage = "Error #" + selectedDevice.ErrorNumber.ToString() +
                                                                         System.Environment.NewLine +
                                                                         "Selected upgrade package was not found!!!\nPlease reinstall the upgrade package, restart the application, and try again.";
@@ -946,7 +946,7 @@ namespace Accessory.Programming.Software
                                                                     delegate
                                                                     {
                                                                         apsUtils.CustomMessageBox.Show((Window)Main.MainHandler.WPFHandler, "Selected upgrade package contains invalid files!!!\nPlease reinstall the upgrade package, restart the application, and try again.", "APS", MessageBoxButton.OK, MessageBoxImage.Error);
-                                                                        selectedDevice.ErrorNumber = 1002;
+                                                                        selectedDevice.ErrorNumber = (int)Errors.UPGRADE_PACKAGE_NOT_VALID;
                                                                         selectedDevice.StatusMessage = "Error #" + selectedDevice.ErrorNumber.ToString() +
                                                                         System.Environment.NewLine +
                                                                         "Selected upgrade package was not found!!!\nPlease reinstall the upgrade package, restart the application, and try again.";
@@ -1123,7 +1123,7 @@ namespace Accessory.Programming.Software
 
                                             device.IsDeviceUpgrading = false;
                                             device.ImagePath = "Images\\Error.png";
-                                            device.ErrorNumber = 1023;
+                                            device.ErrorNumber = (int)Errors.NOT_IN_NXP_KU84_DFU_MODE;
                                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                             System.Environment.NewLine +
                                             "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -1187,7 +1187,7 @@ namespace Accessory.Programming.Software
 
                                             device.IsDeviceUpgrading = false;
                                             device.ImagePath = "Images\\Error.png";
-                                            device.ErrorNumber = 1021;
+                                            device.ErrorNumber = (int)Errors.NXP_KU84_NOT_SUCCESSFULLY_UPGRADED;
                                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                             System.Environment.NewLine +
                                             "The device failed to upgrade!!!\n" +
@@ -1226,7 +1226,7 @@ namespace Accessory.Programming.Software
 
                                     device.IsDeviceUpgrading = false;
                                     device.ImagePath = "Images\\Error.png";
-                                    device.ErrorNumber = 1022;
+                                    device.ErrorNumber = (int)Errors.UNABLE_TO_CONNECT_FOR_NXP_KU84_UPGRADE;
                                     device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                     System.Environment.NewLine +
                                     "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -1288,7 +1288,7 @@ namespace Accessory.Programming.Software
 
                                     device.IsDeviceUpgrading = false;
                                     device.ImagePath = "Images\\Error.png";
-                                    device.ErrorNumber = 1027;
+                                    device.ErrorNumber = (int)Errors.QCC3095_HID_CONNECT_FAILED;
                                     device.StatusMessage = "Error #" + device.ErrorNumber.ToString() + System.Environment.NewLine + "Fail to connect for DFU.\nPlease disconnect and reconnect the USB cable for this device and try again.";
                                     continue;
                                 }
@@ -1309,7 +1309,7 @@ namespace Accessory.Programming.Software
 
                                     device.IsDeviceUpgrading = false;
                                     device.ImagePath = "Images\\Error.png";
-                                    device.ErrorNumber = 1024;
+                                    device.ErrorNumber = (int)Errors.QCC3095_NOT_SUCCESSFULLY_UPGRADED;
                                     device.StatusMessage = "Error #" + device.ErrorNumber.ToString() + System.Environment.NewLine + "Fail to update.\nPlease disconnect and reconnect the USB cable for this device and try again.";
                                     continue;
                                 }
@@ -1348,7 +1348,7 @@ namespace Accessory.Programming.Software
 
                                             device.IsDeviceUpgrading = false;
                                             device.ImagePath = "Images\\Error.png";
-                                            device.ErrorNumber = 1024;
+                                            device.ErrorNumber = (int)Errors.QCC3095_NOT_SUCCESSFULLY_UPGRADED;
                                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() + System.Environment.NewLine + "Fail to get update result.\nPlease disconnect and reconnect the USB cable for this device and try again.";
                                         }
                                         break;
@@ -1371,7 +1371,7 @@ namespace Accessory.Programming.Software
 
                                             device.IsDeviceUpgrading = false;
                                             device.ImagePath = "Images\\Error.png";
-                                            device.ErrorNumber = 1028;
+                                            device.ErrorNumber = (int)Errors.QCC3095_UPGRADE_TIMED_OUT;
                                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() + System.Environment.NewLine + "Update timeout.\nPlease disconnect and reconnect the USB cable for this device and try again.";
                                             break;
                                         }
@@ -1427,7 +1427,7 @@ namespace Accessory.Programming.Software
 
                                             device.IsDeviceUpgrading = false;
                                             device.ImagePath = "Images\\Error.png";
-                                            device.ErrorNumber = 1016;
+                                            device.ErrorNumber = (int)Errors.UNABLE_TO_DETERMINE_CHECKSUM;
                                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                             System.Environment.NewLine +
                                             "The device failed to upgrade!!!\nThe upgrade package is not supported for this device.\nPlease obtain a new upgrade package for this device and try again.";
@@ -1463,7 +1463,7 @@ namespace Accessory.Programming.Software
 
                                             device.IsDeviceUpgrading = false;
                                             device.ImagePath = "Images\\Error.png";
-                                            device.ErrorNumber = 1016;
+                                            device.ErrorNumber = (int)Errors.UNABLE_TO_DETERMINE_CHECKSUM;
                                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                             System.Environment.NewLine +
                                             "The device failed to upgrade!!!\nThe upgrade package is not supported for this device.\nPlease obtain a new upgrade package for this device and try again.";
@@ -1515,7 +1515,7 @@ namespace Accessory.Programming.Software
 
                                             device.IsDeviceUpgrading = false;
                                             device.ImagePath = "Images\\Error.png";
-                                            device.ErrorNumber = 1011;
+                                            device.ErrorNumber = (int)Errors.NOT_IN_ATMEL_DFU_MODE;
                                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                             System.Environment.NewLine +
                                             "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -1637,7 +1637,7 @@ namespace Accessory.Programming.Software
 
                                             device.IsDeviceUpgrading = false;
                                             device.ImagePath = "Images\\Error.png";
-                                            device.ErrorNumber = 1013;
+                                            device.ErrorNumber = (int)Errors.ATMEL_NOT_SUCCESSFULLY_UPGRADED;
                                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                             System.Environment.NewLine +
                                             "The device failed to upgrade!!!\n" +
@@ -1967,7 +1967,7 @@ namespace Accessory.Programming.Software
 
                                             device.IsDeviceUpgrading = false;
                                             device.ImagePath = "Images\\Error.png";
-                                            device.ErrorNumber = 1013;
+                                            device.ErrorNumber = (int)Errors.ATMEL_NOT_SUCCESSFULLY_UPGRADED;
                                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                                       System.Environment.NewLine +
                                                       "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2014,7 +2014,7 @@ namespace Accessory.Programming.Software
 
                                             device.IsDeviceUpgrading = false;
                                             device.ImagePath = "Images\\Error.png";
-                                            device.ErrorNumber = 1013;
+                                            device.ErrorNumber = (int)Errors.ATMEL_NOT_SUCCESSFULLY_UPGRADED;
                                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                                       System.Environment.NewLine +
                                                       "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2031,7 +2031,7 @@ namespace Accessory.Programming.Software
 
                                     device.IsDeviceUpgrading = false;
                                     device.ImagePath = "Images\\Error.png";
-                                    device.ErrorNumber = 1006;
+                                    device.ErrorNumber = (int)Errors.UNABLE_TO_CONNECT_FOR_ATMEL_UPGRADE;
                                     device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                     System.Environment.NewLine +
                                     "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2061,7 +2061,7 @@ namespace Accessory.Programming.Software
 
                                         device.IsDeviceUpgrading = false;
                                         device.ImagePath = "Images\\Error.png";
-                                        device.ErrorNumber = 1016;
+                                        device.ErrorNumber = (int)Errors.UNABLE_TO_DETERMINE_CHECKSUM;
                                         device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                         System.Environment.NewLine +
                                         "The device failed to upgrade!!!\nThe upgrade package is not supported for this device.\nPlease obtain a new upgrade package for this device and try again.";
@@ -2104,7 +2104,7 @@ namespace Accessory.Programming.Software
 
                                         device.IsDeviceUpgrading = false;
                                         device.ImagePath = "Images\\Error.png";
-                                        device.ErrorNumber = 1018;
+                                        device.ErrorNumber = (int)Errors.NOT_IN_DSP_DFU_MODE;
                                         device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                         System.Environment.NewLine +
                                         "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2150,7 +2150,7 @@ namespace Accessory.Programming.Software
 
                                         device.IsDeviceUpgrading = false;
                                         device.ImagePath = "Images\\Error.png";
-                                        device.ErrorNumber = 1019;
+                                        device.ErrorNumber = (int)Errors.DSP_NOT_SUCCESSFULLY_UPGRADED;
                                         device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                         System.Environment.NewLine +
                                         "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2229,7 +2229,7 @@ namespace Accessory.Programming.Software
 
                                                 device.IsDeviceUpgrading = false;
                                                 device.ImagePath = "Images\\Error.png";
-                                                device.ErrorNumber = 1019;
+                                                device.ErrorNumber = (int)Errors.DSP_NOT_SUCCESSFULLY_UPGRADED;
                                                 device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                                 System.Environment.NewLine +
                                                 "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2276,7 +2276,7 @@ namespace Accessory.Programming.Software
 
                                                     device.IsDeviceUpgrading = false;
                                                     device.ImagePath = "Images\\Error.png";
-                                                    device.ErrorNumber = 1019;
+                                                    device.ErrorNumber = (int)Errors.DSP_NOT_SUCCESSFULLY_UPGRADED;
                                                     device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                                     System.Environment.NewLine +
                                                     "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2323,7 +2323,7 @@ namespace Accessory.Programming.Software
 
                                         device.IsDeviceUpgrading = false;
                                         device.ImagePath = "Images\\Error.png";
-                                        device.ErrorNumber = 1019;
+                                        device.ErrorNumber = (int)Errors.DSP_NOT_SUCCESSFULLY_UPGRADED;
                                         device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                         System.Environment.NewLine +
                                         "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2372,7 +2372,7 @@ namespace Accessory.Programming.Software
 
                                         device.IsDeviceUpgrading = false;
                                         device.ImagePath = "Images\\Error.png";
-                                        device.ErrorNumber = 1019;
+                                        device.ErrorNumber = (int)Errors.DSP_NOT_SUCCESSFULLY_UPGRADED;
                                         device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                         System.Environment.NewLine +
                                         "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2458,7 +2458,7 @@ namespace Accessory.Programming.Software
 
                                         device.IsDeviceUpgrading = false;
                                         device.ImagePath = "Images\\Error.png";
-                                        device.ErrorNumber = 1007;
+                                        device.ErrorNumber = (int)Errors.NOT_IN_CSR_MODE;
                                         device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                         System.Environment.NewLine +
                                         "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2563,7 +2563,7 @@ namespace Accessory.Programming.Software
 
                                         device.IsDeviceUpgrading = false;
                                         device.ImagePath = "Images\\Error.png";
-                                        device.ErrorNumber = 1012;
+                                        device.ErrorNumber = (int)Errors.CSR_NOT_SUCCESSFULLY_UPGRADED;
                                         device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                         System.Environment.NewLine +
                                         "The device failed to upgrade!!!\n" +
@@ -2579,7 +2579,7 @@ namespace Accessory.Programming.Software
 
                                     device.IsDeviceUpgrading = false;
                                     device.ImagePath = "Images\\Error.png";
-                                    device.ErrorNumber = 1005;
+                                    device.ErrorNumber = (int)Errors.UNABLE_TO_CONNECT_FOR_CSR_UPGRADE;
                                     device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                     System.Environment.NewLine +
                                     "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2611,7 +2611,7 @@ namespace Accessory.Programming.Software
                             upgradeTimer.Stop();
 
                             device.ImagePath = "Images\\Error.png";
-                            device.ErrorNumber = 1008;
+                            device.ErrorNumber = (int)Errors.NOT_IN_CDC_MODE_INITIALLY;
                             device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                             System.Environment.NewLine +
                             "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.";
@@ -2627,7 +2627,7 @@ namespace Accessory.Programming.Software
                         upgradeTimer.Stop();
 
                         device.ImagePath = "Images\\Error.png";
-                        device.ErrorNumber = 1015;
+                        device.ErrorNumber = (int)Errors.EXCEPTION;
                         device.StatusMessage = "Error #" + device.ErrorNumber.ToString() +
                                           System.Environment.NewLine +
                                           "The device failed to upgrade!!!\nPlease disconnect and reconnect the USB cable for this device and try again.\n" +
