@@ -225,8 +225,8 @@ namespace Accessory.Programming.Software
 		{
 			try
 			{
-				AboutDialog pw = new AboutDialog();
-				pw.ShowDialog();
+				AboutDialog aboutDialog = new AboutDialog();
+				aboutDialog.ShowDialog();
 			}
 			catch(Exception ex)
 			{
