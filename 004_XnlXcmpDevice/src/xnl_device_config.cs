@@ -323,9 +323,7 @@ namespace XnlXcmpDevice
 
         public static byte xnl_get_xcmp_msg_type()
         {
-            byte msg_type = 0;
-            
-            return msg_type;
+            return 0;
         }
 
         public static void xnl_buffer_init()

@@ -508,8 +508,7 @@ namespace Accessory.Programming.Software
 							// deviceInfo is assumed to hold text whose first underscore-separated
 							// field is the version; an empty result here would make the [0] index
 							// throw and land in the catch below.
-							string deviceVersion = accyUtils.AccyUtils.ByteArrayToString(deviceInfo).Split("_".ToCharArray(),StringSplitOptions.RemoveEmptyEntries)[0];
-							devNode.Version = deviceVersion;
+							devNode.Version = accyUtils.AccyUtils.ByteArrayToString(deviceInfo).Split("_".ToCharArray(),StringSplitOptions.RemoveEmptyEntries)[0];
 
 							if(currentDevice != null)
 							{

@@ -1247,8 +1247,7 @@ namespace Accessory.Programming.Software
                     {
                         foreach (Queue<byte> msg in xnl_device.device.hw_tx_buffer)
                         {
-                            byte[] newMsg = msg.ToArray();
-                            zaltaVex.SendBluetoothMessage(newMsg);
+                            zaltaVex.SendBluetoothMessage(msg.ToArray());
                         }
                         xnl_device.device.hw_tx_buffer.Clear();
                     }
@@ -1441,8 +1440,7 @@ namespace Accessory.Programming.Software
                     {
                         foreach (Queue<byte> msg in xnl_device.device.hw_tx_buffer)
                         {
-                            byte[] newMsg = msg.ToArray();
-                            zaltaVex.SendBluetoothMessage(newMsg);
+                            zaltaVex.SendBluetoothMessage(msg.ToArray());
                         }
                         xnl_device.device.hw_tx_buffer.Clear();
                     }
@@ -1704,8 +1702,7 @@ namespace Accessory.Programming.Software
                     {
                         foreach (Queue<byte> msg in xnl_device.device.hw_tx_buffer)
                         {
-                            byte[] newMsg = msg.ToArray();
-                            zaltaVex.SendBluetoothMessage(newMsg);
+                            zaltaVex.SendBluetoothMessage(msg.ToArray());
                         }
                         xnl_device.device.hw_tx_buffer.Clear();
                     }
@@ -1791,8 +1788,7 @@ namespace Accessory.Programming.Software
                         {
                             foreach (Queue<byte> msg in xnl_device.device.hw_tx_buffer)
                             {
-                                byte[] newMsg = msg.ToArray();
-                                zaltaVex.SendBluetoothMessage(newMsg);
+                                zaltaVex.SendBluetoothMessage(msg.ToArray());
                             }
                             xnl_device.device.hw_tx_buffer.Clear();
                         }
@@ -1884,8 +1880,7 @@ namespace Accessory.Programming.Software
                     {
                         foreach (Queue<byte> msg in xnl_device.device.hw_tx_buffer)
                         {
-                            byte[] newMsg = msg.ToArray();
-                            zaltaVex.SendBluetoothMessage(newMsg);
+                            zaltaVex.SendBluetoothMessage(msg.ToArray());
                         }
                         xnl_device.device.hw_tx_buffer.Clear();
                     }
@@ -2066,8 +2061,7 @@ namespace Accessory.Programming.Software
                         {
                             foreach (Queue<byte> msg in xnl_device.device.hw_tx_buffer)
                             {
-                                byte[] newMsg = msg.ToArray();
-                                zaltaVex.SendBluetoothMessage(newMsg);
+                                zaltaVex.SendBluetoothMessage(msg.ToArray());
                             }
                             xnl_device.device.hw_tx_buffer.Clear();
                         }
@@ -2190,8 +2184,7 @@ namespace Accessory.Programming.Software
                 {
                     foreach (Queue<byte> msg in xnl_device.device.hw_tx_buffer)
                     {
-                        byte[] newMsg = msg.ToArray();
-                        zaltaVex.SendBluetoothMessage(newMsg);
+                        zaltaVex.SendBluetoothMessage(msg.ToArray());
                     }
                     xnl_device.device.hw_tx_buffer.Clear();
                 }
