@@ -4,7 +4,7 @@ Imports TELDEDOR.HostTools.BlueTest3
 Imports TELDEDOR.HostTools.Common.TestControl
 Imports Xunit
 
-''' <summary>The jobs of issue 3, each run from the control as the program joins it.</summary>
+''' <summary>BlueTest3's jobs (start, pick, execute, continuous run, reset, display and log, faults, about, help, close), each run from the control as the program joins it.</summary>
 Public Class JobTests
 
     <Fact>

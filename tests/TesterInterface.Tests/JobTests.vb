@@ -3,7 +3,7 @@ Imports TELDEDOR.HostTools.Common.TesterInterface
 Imports TELDEDOR.HostTools.Common.TesterInterface.LeTesterInterface
 Imports Xunit
 
-''' <summary>The jobs of issue 4 from BlueTest3's start, and the tester command reader's error paths.</summary>
+''' <summary>The LE tester interface jobs from BlueTest3's start (configure, open, tester commands, test mode, closing), and the tester command reader's error paths.</summary>
 Public Class JobTests
 
     Private Shared Function Hex(aBytes As Byte()) As String
