@@ -275,11 +275,11 @@ Public Class BlueTest3Control
     ''' reordering changes the layout.
     ''' </summary>
     Protected Overrides Sub DefineTests()
-        Dim aman As Boolean = False
+        Dim isFamily4Or5 As Boolean = False
 
         Select Case TestEngine.ChipFamily
             Case 4, 5
-                aman = True
+                isFamily4Or5 = True
 
             Case Else
                 'Other chip types assumed not to use these functions 
@@ -403,9 +403,9 @@ Public Class BlueTest3Control
                 AddTest(New NfcTest())   'BC7
             End If
 
-            ' aman is true for families 4 and 5, but family 5 never reaches here, so in effect
+            ' isFamily4Or5 is true for families 4 and 5, but family 5 never reaches here, so in effect
             ' this excludes family 4.
-            If (aman = False) Then AddTest(New ProvokeFaultTest())
+            If (isFamily4Or5 = False) Then AddTest(New ProvokeFaultTest())
         End If
 
         If TestEngine.ChipIsMulti Then

@@ -275,7 +275,7 @@ Public Class RadRxEnhancedTest
         Dim strPayloadBitPattern As String = Me.Parameters(10).DisplayForm()(0)
         mPacketLimit = CUInt(Me.Parameters(11).Value)
         Dim byteRadGain As Byte = CByte(Me.Parameters(12).Value)
-        Dim bytePower As Byte = CByte(Me.Parameters(13).Value)
+        Dim byteRxSwGain As Byte = CByte(Me.Parameters(13).Value)
         mReportIntervalSecs = CByte(Me.Parameters(14).Value)
 
         Dim bLePacketType As Boolean = If(bytePacketType >= EnhPacketType.LE1M, True, False)
@@ -298,7 +298,7 @@ Public Class RadRxEnhancedTest
             ElseIf byteLtAddress > 7 Then
                 TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: LT Address must be <= {0}", 7))
                 iReturn = 0 ' fail
-            ElseIf bytePower > 5 Then
+            ElseIf byteRxSwGain > 5 Then
                 TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: RX SW Gain must be <= {0}", 5))
                 iReturn = 0
             End If
@@ -311,7 +311,7 @@ Public Class RadRxEnhancedTest
         If iReturn = 1 Then
             iReturn = Global.TestEngine.teRadRxEnhanced(Test.TestEngine.TestEngineHandle, mChannel, bytePacketType, mPayloadBytes,
                 byteSweepGap, byteSlotsToWait, CByte(mReceiveType), byteLtAddress, byteHopOffsetEdgeChannelUsage,
-                strPayloadBitPattern, mPacketLimit, byteRadGain, bytePower)
+                strPayloadBitPattern, mPacketLimit, byteRadGain, byteRxSwGain)
             If iReturn = 1 Then
                 ' Periodic polling runs only for bursting receive. Continuous receive starts
                 ' the radio but never collects stats.

@@ -119,13 +119,13 @@ Public Class RadTxContStartTest
     Dim lPattern As UInt32 = Parameters(4).Value
 
     ' Is this type an LE test mode?
-    Dim lIsHqMode As Boolean = ((CInt(lType) >= CInt(TransmitType.LE_CW)) AndAlso (CInt(lType) <= CInt(TransmitType.LE2M_PATTERN)))
+    Dim lIsLeMode As Boolean = ((CInt(lType) >= CInt(TransmitType.LE_CW)) AndAlso (CInt(lType) <= CInt(TransmitType.LE2M_PATTERN)))
 
     If (lResult = Test.Passed) Then
 
       ' QHS types lie above LE2M_PATTERN, so they fall through to the BR/EDR channel limit, as the
       ' second message states.
-      If (lIsHqMode AndAlso (lChannel > mMaxLeChannel)) Then
+      If (lIsLeMode AndAlso (lChannel > mMaxLeChannel)) Then
 
         mReporter.Report(IReporter.ReportWindows.TEST_WINDOW, $"ERROR: Channel must be <= {CInt(mMaxLeChannel)} for LE TX")
         lResult = Test.Failed
@@ -158,7 +158,7 @@ Public Class RadTxContStartTest
 
         ' QHS types are not in the LE range, so their frequency is reported with BR/EDR channel
         ' numbering.
-        If (lIsHqMode) Then
+        If (lIsLeMode) Then
           ReportLeChannelFrequency(lChannel)
         Else
           ReportBrEdrChannelFrequency(lChannel)

@@ -6,18 +6,18 @@ Public Class ReadAdcTest
   Public Sub New()
     MyBase.New("Read ADC")
 
-    Dim maxAdcNumber As Long = 0
+    Dim defaultAdcNumber As Long = 0
 
     ' The default ADC number is 24 on multi-chip CT_BC7P17, 9 on other multi chips and 0
     ' otherwise.
     If TestEngine.ChipIsMulti Then
       If TestEngine.ChipType = XapHelperClr.XapHelper.ChipTypes.CT_BC7P17 Then
-        maxAdcNumber = 24
+        defaultAdcNumber = 24
       Else
-        maxAdcNumber = 9
+        defaultAdcNumber = 9
       End If
     End If
-    Parameters.Add(New TestParameter("ADC number", maxAdcNumber, TestParameter.DataType.Integer))
+    Parameters.Add(New TestParameter("ADC number", defaultAdcNumber, TestParameter.DataType.Integer))
     ' Delay and extra flag exist only for chip family 4, so parameter indices 1 and 2 are valid
     ' only there.
     If TestEngine.ChipFamily = 4 Then
