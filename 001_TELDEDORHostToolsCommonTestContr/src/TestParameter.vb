@@ -130,10 +130,10 @@ Public Class TestParameter
         If mEnumType IsNot Nothing Then  'Display Description attribute if available, otherwise value name as text
 
             Dim VALUE_NAME As String = System.Enum.GetName(mEnumType, Me.mValue)
-            Dim TT() As System.ComponentModel.DescriptionAttribute =
+            Dim Descriptions() As System.ComponentModel.DescriptionAttribute =
                 CType(mEnumType.GetField(VALUE_NAME).GetCustomAttributes(GetType(System.ComponentModel.DescriptionAttribute), False), System.ComponentModel.DescriptionAttribute())
-            If TT IsNot Nothing AndAlso TT.Length > 0 AndAlso Not String.IsNullOrEmpty(TT(0).Description) Then
-                DisplayStrings(0) = TT(0).Description
+            If Descriptions IsNot Nothing AndAlso Descriptions.Length > 0 AndAlso Not String.IsNullOrEmpty(Descriptions(0).Description) Then
+                DisplayStrings(0) = Descriptions(0).Description
             Else
                 DisplayStrings(0) = VALUE_NAME.ToString() 'Default to constant name
             End If

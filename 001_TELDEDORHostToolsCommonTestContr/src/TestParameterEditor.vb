@@ -91,11 +91,11 @@ Public Class TestParameterEditor
                         ' the selection by text.
                         Dim fields() As FieldInfo = Me.mTestParameter.EnumType.GetFields(BindingFlags.Public Or BindingFlags.Static)
                         For Each fi As FieldInfo In fields
-                            Dim TT() As System.ComponentModel.DescriptionAttribute = CType(fi.GetCustomAttributes(GetType(System.ComponentModel.DescriptionAttribute), False), System.ComponentModel.DescriptionAttribute())
+                            Dim descriptions() As System.ComponentModel.DescriptionAttribute = CType(fi.GetCustomAttributes(GetType(System.ComponentModel.DescriptionAttribute), False), System.ComponentModel.DescriptionAttribute())
                             Dim displayName As String
-                            If TT IsNot Nothing AndAlso TT.Length > 0 AndAlso Not String.IsNullOrEmpty(TT(0).Description) Then
+                            If descriptions IsNot Nothing AndAlso descriptions.Length > 0 AndAlso Not String.IsNullOrEmpty(descriptions(0).Description) Then
 
-                                displayName = TT(0).Description
+                                displayName = descriptions(0).Description
 
                             Else
                                 displayName = fi.Name 'Default to constant name
@@ -170,11 +170,11 @@ Public Class TestParameterEditor
                 IsValid = False
                 Dim fields() As FieldInfo = Me.mTestParameter.EnumType.GetFields(BindingFlags.Public Or BindingFlags.Static)
                 For Each fi As FieldInfo In fields
-                    Dim TT() As System.ComponentModel.DescriptionAttribute = CType(fi.GetCustomAttributes(GetType(System.ComponentModel.DescriptionAttribute), False), System.ComponentModel.DescriptionAttribute())
+                    Dim descriptions() As System.ComponentModel.DescriptionAttribute = CType(fi.GetCustomAttributes(GetType(System.ComponentModel.DescriptionAttribute), False), System.ComponentModel.DescriptionAttribute())
                     Dim displayName As String
-                    If TT IsNot Nothing AndAlso TT.Length > 0 AndAlso Not String.IsNullOrEmpty(TT(0).Description) Then
+                    If descriptions IsNot Nothing AndAlso descriptions.Length > 0 AndAlso Not String.IsNullOrEmpty(descriptions(0).Description) Then
 
-                        displayName = TT(0).Description
+                        displayName = descriptions(0).Description
 
                     Else
                         displayName = fi.Name 'Default to constant name
