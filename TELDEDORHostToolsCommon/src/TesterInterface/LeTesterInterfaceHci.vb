@@ -37,8 +37,8 @@ Namespace TELDEDOR.HostTools.Common.TesterInterface
 
         Protected Overrides Sub Execute(aCommand As Byte())
             Dim lOpcode As Integer = aCommand(1) Or CInt(aCommand(2)) << 8
-            Dim p As Byte() = New Byte(aCommand.Length - 5) {}
-            Array.Copy(aCommand, 4, p, 0, p.Length)
+            Dim lParams As Byte() = New Byte(aCommand.Length - 5) {}
+            Array.Copy(aCommand, 4, lParams, 0, lParams.Length)
             Dim lOk As Boolean
             Dim lReturn As Byte() = {}
             Dim lNeeded As Integer
@@ -61,7 +61,7 @@ Namespace TELDEDOR.HostTools.Common.TesterInterface
                     CommandComplete(lOpcode, STATUS_UNKNOWN_COMMAND, lReturn)
                     Return
             End Select
-            If p.Length < lNeeded Then
+            If lParams.Length < lNeeded Then
                 Report(String.Format("Tester: HCI command 0x{0:X4} too short", lOpcode))
                 CommandComplete(lOpcode, STATUS_INVALID_PARAMETERS, lReturn)
                 Return
@@ -84,20 +84,20 @@ Namespace TELDEDOR.HostTools.Common.TesterInterface
                     lOk = mDut.Lerlsf(lFeatures)
                     lReturn = BitConverter.GetBytes(lFeatures)
                 Case HCI_LE_RECEIVER_TEST
-                    Report(String.Format("Tester: HCI_LE_Receiver_Test, channel {0}", p(0)))
-                    lOk = mDut.Lert(p(0))
+                    Report(String.Format("Tester: HCI_LE_Receiver_Test, channel {0}", lParams(0)))
+                    lOk = mDut.Lert(lParams(0))
                     mRxRunning = lOk
                 Case HCI_LE_ENHANCED_RECEIVER_TEST
-                    Report(String.Format("Tester: HCI_LE_Receiver_Test [v2], channel {0}, PHY {1}, modulation index {2}", p(0), p(1), p(2)))
-                    lOk = mDut.Leert(p(0), p(1), p(2))
+                    Report(String.Format("Tester: HCI_LE_Receiver_Test [v2], channel {0}, PHY {1}, modulation index {2}", lParams(0), lParams(1), lParams(2)))
+                    lOk = mDut.Leert(lParams(0), lParams(1), lParams(2))
                     mRxRunning = lOk
                 Case HCI_LE_TRANSMITTER_TEST
-                    Report(String.Format("Tester: HCI_LE_Transmitter_Test, channel {0}, length {1}, payload {2}", p(0), p(1), p(2)))
-                    lOk = mDut.Lett(p(0), p(1), p(2))
+                    Report(String.Format("Tester: HCI_LE_Transmitter_Test, channel {0}, length {1}, payload {2}", lParams(0), lParams(1), lParams(2)))
+                    lOk = mDut.Lett(lParams(0), lParams(1), lParams(2))
                     mRxRunning = False
                 Case HCI_LE_ENHANCED_TRANSMITTER_TEST
-                    Report(String.Format("Tester: HCI_LE_Transmitter_Test [v2], channel {0}, length {1}, payload {2}, PHY {3}", p(0), p(1), p(2), p(3)))
-                    lOk = mDut.Leett(p(0), p(1), p(2), p(3))
+                    Report(String.Format("Tester: HCI_LE_Transmitter_Test [v2], channel {0}, length {1}, payload {2}, PHY {3}", lParams(0), lParams(1), lParams(2), lParams(3)))
+                    lOk = mDut.Leett(lParams(0), lParams(1), lParams(2), lParams(3))
                     mRxRunning = False
                 Case HCI_LE_TEST_END
                     Report("Tester: HCI_LE_Test_End")
