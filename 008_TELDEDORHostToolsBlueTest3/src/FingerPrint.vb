@@ -440,7 +440,7 @@ Public Class StartAudioToneTest
         If testReturn = PASS Then
             ' The CODEC rate key is used whatever sink device was chosen, and the rate is the
             ' 8K constant, not the 48K used for loopback.
-            testReturn = teAudioConfigure(TestEngine.TestEngineHandle, mSinkId, OUTPUT_RATE_KEYS.Item(CType(StreamDevice.CODEC, UInt16)), QCOM_SAMPLE_RATE_8K)
+            testReturn = teAudioConfigure(TestEngine.TestEngineHandle, mSinkId, OUTPUT_RATE_KEYS.Item(StreamDevice.CODEC), QCOM_SAMPLE_RATE_8K)
 
             'Let the test return handler do the reporting if it failed on last call
             If Not testReturn = PASS Then

@@ -307,7 +307,7 @@ Public MustInherit Class QHciRadioTest
                             ' Packet length is in bytes, so each packet carries packetLen * 8
                             ' bits. For example, 216 bit errors over 100 packets of 27 bytes gives
                             ' 216 / 21600 * 100 = 1.00 %.
-                            berDiffChs(0) = String.Format("{0:f2}", CDbl(bitErrsTotal / Convert.ToDouble(packetLen * 8 * pktsRdTotal) * 100))
+                            berDiffChs(0) = String.Format("{0:f2}", bitErrsTotal / Convert.ToDouble(packetLen * 8 * pktsRdTotal) * 100)
                         Else
                             berDiffChs(0) = "NAN"
                         End If
@@ -316,7 +316,7 @@ Public MustInherit Class QHciRadioTest
                             If (pktsRd(i) > 0) Then
                                 ' This is the per-slot BER using the same bits-per-packet formula.
                                 ' A slot with no packets shows "NAN" instead of dividing by zero.
-                                berDiffChs(i) = String.Format("{0:f2}", CDbl(bitErrs(i) / (packetLen * 8 * pktsRd(i)) * 100))
+                                berDiffChs(i) = String.Format("{0:f2}", bitErrs(i) / (packetLen * 8 * pktsRd(i)) * 100)
                             Else
                                 berDiffChs(i) = "NAN"
                             End If
@@ -747,7 +747,7 @@ Public Class RadRxContStartTest
     Public Overrides Function GetContinuousTestPeriod() As Integer
         ' Seconds are converted to the milliseconds the scheduler expects, so 1 becomes 1000. The
         ' multiply is done in Integer, so 255 gives 255000 without overflow.
-        Return CInt(mReportIntervalSecs * 1000)
+        Return mReportIntervalSecs * 1000
     End Function
 
     Public Overrides Function PerformContinuousTest() As Integer

@@ -49,8 +49,8 @@ Public Class RadQhsStartTest
     MyBase.New("QHS")
 
     Parameters.Add(New TestParameter("Test mode", CLng(TestMode.TX), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(TestMode)))
-    Parameters.Add(New TestParameter($"Channel (0-{CByte(mMaxLeChannel)})", DEFAULT_LE_CHANNEL, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TestParameter($"Payload len (0-{CUShort(MAX_PAYLOAD_LEN)})", CUShort(MAX_PAYLOAD_LEN), TestParameter.DataType.UNSIGNED_SHORT_INTEGER))
+    Parameters.Add(New TestParameter($"Channel (0-{mMaxLeChannel})", DEFAULT_LE_CHANNEL, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TestParameter($"Payload len (0-{MAX_PAYLOAD_LEN})", MAX_PAYLOAD_LEN, TestParameter.DataType.UNSIGNED_SHORT_INTEGER))
     Parameters.Add(New TestParameter("Payload", CLng(BleRadioTest.BitPattern.PSEUDO_RANDOM_BIT_SEQ_9), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(BleRadioTest.BitPattern)))
     Parameters.Add(New TestParameter("PHY rate", CLng(PhyRate.QHS2P), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PhyRate)))
     Parameters.Add(New TestParameter($"TX power (0-{mMaxPowerLevel})", mMaxPowerLevel, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
@@ -110,7 +110,7 @@ Public Class RadQhsStartTest
 
       ElseIf (lPayloadLen > MAX_PAYLOAD_LEN) Then
 
-        mReporter.Report(IReporter.ReportWindows.TEST_WINDOW, $"ERROR: Payload length must be <= {CUShort(MAX_PAYLOAD_LEN)}")
+        mReporter.Report(IReporter.ReportWindows.TEST_WINDOW, $"ERROR: Payload length must be <= {MAX_PAYLOAD_LEN}")
         lResult = Test.Failed
 
       ElseIf (lPowerLvl > mMaxPowerLevel) Then

@@ -27,11 +27,11 @@ Public Class RadRxPktStartTest
     ' enable continuous reading of test
     ContinuousEnabled = True
 
-    Parameters.Add(New TestParameter($"Channel 1 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TestParameter($"Channel 2 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TestParameter($"Channel 3 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TestParameter($"Channel 4 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TestParameter($"Channel 5 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TestParameter($"Channel 1 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TestParameter($"Channel 2 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TestParameter($"Channel 3 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TestParameter($"Channel 4 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TestParameter($"Channel 5 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TestParameter("Payload", 4, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PayloadBitPattern)))
     Parameters.Add(New TestParameter("Packet Type", CLng(PacketType.THREE_DH5), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PacketType)))
     Parameters.Add(New TestParameter("BT Address", 10116726529UL, TestParameter.DataType.BLUETOOTH_ADDRESS))
@@ -61,7 +61,7 @@ Public Class RadRxPktStartTest
 
     Dim lPayload As Byte = Parameters(5).Value
     Dim lPacketType As PacketType = Parameters(6).Value
-    Dim lBtAddress As String = CType(Parameters(7), TestParameter).DisplayForm(0)
+    Dim lBtAddress As String = Parameters(7).DisplayForm(0)
     mHopMode = Parameters(8).Value
     Dim lPayloadLength As UInt16 = Parameters(9).Value
     Dim lLtAddr As Byte = Parameters(10).Value
@@ -75,7 +75,7 @@ Public Class RadRxPktStartTest
 
     If (lResult = Test.Passed) Then
 
-      If (Not ValidatePktPayloadLen(CType(Parameters(6), TestParameter).DisplayForm(0), lPacketType, lPayloadLength)) Then
+      If (Not ValidatePktPayloadLen(Parameters(6).DisplayForm(0), lPacketType, lPayloadLength)) Then
 
         lResult = Test.Failed
 

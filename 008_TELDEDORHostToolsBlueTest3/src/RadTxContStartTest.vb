@@ -90,7 +90,7 @@ Public Class RadTxContStartTest
 
     ' "/" gives a Double, and CByte rounds half to even. A maximum of 79 gives 39.5, which becomes
     ' a default of 40.
-    Parameters.Add(New TestParameter($"Channel (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TestParameter($"Channel (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
 
     Parameters.Add(New TestParameter($"Power (0-{mMaxPowerLevel})", mMaxPowerLevel, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
 

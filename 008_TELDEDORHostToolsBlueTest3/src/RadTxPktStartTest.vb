@@ -12,11 +12,11 @@ Public Class RadTxPktStartTest
 
     ' PerformTest reads parameters by index. The five channels must stay at 0-4, and the order of
     ' the rest must match the indexes used there.
-    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 1 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 2 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 3 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 4 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 5 (0-{CByte(mMaxBredrChannel)})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 1 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 2 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 3 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 4 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 5 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Payload", 4, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PayloadBitPattern)))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Packet Type", CLng(PacketType.THREE_DH5), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PacketType)))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Power (0-{mMaxPowerLevel})", mMaxPowerLevel, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
@@ -69,7 +69,7 @@ Public Class RadTxPktStartTest
         mReporter.Report(IReporter.ReportWindows.TEST_WINDOW, $"ERROR: Power must be <= {mMaxPowerLevel}")
         lResult = Test.Failed
 
-      ElseIf (Not ValidatePktPayloadLen(CType(Parameters(6), TestParameter).DisplayForm(0), lType, lPayloadLength)) Then
+      ElseIf (Not ValidatePktPayloadLen(Parameters(6).DisplayForm(0), lType, lPayloadLength)) Then
 
         lResult = Test.Failed
 
