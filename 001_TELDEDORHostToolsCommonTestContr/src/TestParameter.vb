@@ -321,16 +321,13 @@ Public Class TestParameter
                         ' Out-of-range text raises OverflowException, caught below. ub takes 0 to
                         ' 255, ui 0 to 2147483647 since negatives were rejected, us 0 to 65535, ss
                         ' -32768 to 32767.
-                        Dim Temp As Byte = CByte(aText(0))
-                        Me.Value = Temp
+                        Me.Value = CByte(aText(0))
                     Case DataType.ui
                         Me.Value = CInt(aText(0))
                     Case DataType.us
-                        Dim Temp As UInt16 = CUShort(aText(0))
-                        Me.Value = Temp
+                        Me.Value = CUShort(aText(0))
                     Case DataType.ss
-                        Dim Temp As Int16 = CShort(aText(0))
-                        Me.Value = Temp
+                        Me.Value = CShort(aText(0))
                     Case DataType.d
                         Me.mValueDouble = CDbl(aText(0))
                     Case DataType.ml

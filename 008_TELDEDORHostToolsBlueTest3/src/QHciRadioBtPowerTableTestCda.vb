@@ -143,8 +143,7 @@ Public Class RadPowerTableSetTestCda
                readData(idx + 3) = 0
 
                'Write back only those power levels read back earlier
-               Dim writeDataLen As Byte = readDataLen
-               result = WritePowerTable(writeDataLen, readData)
+               result = WritePowerTable(readDataLen, readData)
             End If
          End If
 
@@ -371,8 +370,7 @@ Public Class RadPowerTableSetTestCda2
                readData(idx + 8) = finePwr
 
                'Write back only those power levels read back earlier
-               Dim writeDataLen As UInt16 = readDataLen
-               result = WritePowerTable(writeDataLen, readData)
+               result = WritePowerTable(readDataLen, readData)
             End If
          End If
 

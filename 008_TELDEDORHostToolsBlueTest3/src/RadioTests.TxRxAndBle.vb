@@ -119,8 +119,7 @@ Public MustInherit Class RxDataTest
         ReturnVal = Global.TestEngine.hqGetRxdata(Test.TestEngine.TestEngineHandle, 1000, mDataArrayUS)
 
         If ReturnVal = 1 Then
-            Dim VarString As String = String.Format("RXPKTSTATS: NP: {0}, NGP: {1}, NCP: {2}, RSSI: {3},{4}.", mDataArrayUS(0), mDataArrayUS(1), mDataArrayUS(2), mDataArrayUS(3), mDataArrayUS(4))
-            mReporter.Report(IReporter.ReportWindows.Main, VarString)
+            mReporter.Report(IReporter.ReportWindows.Main, String.Format("RXPKTSTATS: NP: {0}, NGP: {1}, NCP: {2}, RSSI: {3},{4}.", mDataArrayUS(0), mDataArrayUS(1), mDataArrayUS(2), mDataArrayUS(3), mDataArrayUS(4)))
         End If
 
         Return ReturnVal
@@ -235,8 +234,7 @@ Public Class RxStart2Test
 
         If ReturnVal = 1 Then
             For Counter = 0 To (RSSI_SAMPLES - 1)
-                Dim VarString As String = String.Format("RSSI: {0}.", mDataArrayUS(Counter))
-                mReporter.Report(IReporter.ReportWindows.Main, VarString)
+                mReporter.Report(IReporter.ReportWindows.Main, String.Format("RSSI: {0}.", mDataArrayUS(Counter)))
             Next Counter
         End If
 
