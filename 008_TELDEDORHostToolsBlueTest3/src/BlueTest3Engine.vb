@@ -148,11 +148,11 @@ Public Class RadTxEnhancedTest
         If iReturn = 1 Then
             ' The LE limit is tested first. An LE channel that passes it still passes the
             ' BR/EDR limit below, so each packet family gets only its own bound.
-            If bLePacketType AndAlso ByteChannel > 39 Then
-                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Channel must be <= {0} for LE/QHS TX", 39))
+            If bLePacketType AndAlso ByteChannel > MAX_LE_CHANNEL Then
+                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Channel must be <= {0} for LE/QHS TX", MAX_LE_CHANNEL))
                 iReturn = 0 ' fail
-            ElseIf ByteChannel > 78 Then
-                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Channel must be <= {0} for BR/EDR TX", 78))
+            ElseIf ByteChannel > MAX_BREDR_CHANNEL Then
+                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Channel must be <= {0} for BR/EDR TX", MAX_BREDR_CHANNEL))
                 iReturn = 0 ' fail
             ElseIf Not ValidatePktPayloadLen(Me.Parameters(1).DisplayForm()(0), bytePacketType, ushortPayloadLen) Then
                 iReturn = 0 ' fail
@@ -162,8 +162,8 @@ Public Class RadTxEnhancedTest
             ElseIf byteNumEdgeChannels > MAX_EDGE_CHANNELS Then
                 TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Edge channels to remove must be <= {0}", MAX_EDGE_CHANNELS))
                 iReturn = 0
-            ElseIf byteLtAddress > 7 Then
-                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: LT Address must be <= {0}", 7))
+            ElseIf byteLtAddress > MAX_LTADDR Then
+                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: LT Address must be <= {0}", MAX_LTADDR))
                 iReturn = 0 ' fail
             ElseIf bytePower > mMaxPowerLevel Then
                 TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Power must be <= {0}", mMaxPowerLevel))
@@ -281,11 +281,11 @@ Public Class RadRxEnhancedTest
         Dim bLePacketType As Boolean = If(bytePacketType >= EnhPacketType.LE1M, True, False)
 
         If iReturn = 1 Then
-            If bLePacketType AndAlso mChannel > 39 Then
-                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Channel must be <= {0} for LE/QHS TX", 39))
+            If bLePacketType AndAlso mChannel > MAX_LE_CHANNEL Then
+                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Channel must be <= {0} for LE/QHS TX", MAX_LE_CHANNEL))
                 iReturn = 0 ' fail
-            ElseIf mChannel > 78 Then
-                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Channel must be <= {0} for BR/EDR TX", 78))
+            ElseIf mChannel > MAX_BREDR_CHANNEL Then
+                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Channel must be <= {0} for BR/EDR TX", MAX_BREDR_CHANNEL))
                 iReturn = 0 ' fail
             ElseIf Not ValidatePktPayloadLen(Me.Parameters(1).DisplayForm()(0), bytePacketType, mPayloadBytes) Then
                 iReturn = 0 ' fail
@@ -295,11 +295,11 @@ Public Class RadRxEnhancedTest
             ElseIf mNumEdgeChannels > MAX_EDGE_CHANNELS Then
                 TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: Edge channels to remove must be <= {0}", MAX_EDGE_CHANNELS))
                 iReturn = 0
-            ElseIf byteLtAddress > 7 Then
-                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: LT Address must be <= {0}", 7))
+            ElseIf byteLtAddress > MAX_LTADDR Then
+                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: LT Address must be <= {0}", MAX_LTADDR))
                 iReturn = 0 ' fail
-            ElseIf byteRxSwGain > 5 Then
-                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: RX SW Gain must be <= {0}", 5))
+            ElseIf byteRxSwGain > MAX_RX_SW_GAIN Then
+                TestBase.mReporter.Report(IReporter.ReportWindows.ALERTS, String.Format("ERROR: RX SW Gain must be <= {0}", MAX_RX_SW_GAIN))
                 iReturn = 0
             End If
         End If

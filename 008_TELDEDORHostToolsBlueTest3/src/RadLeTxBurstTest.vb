@@ -74,13 +74,13 @@ Public Class RadLeTxBurstTest
         mReporter.Report(IReporter.ReportWindows.TEST_WINDOW, $"ERROR: Power must be <= {mMaxPowerLevel}")
         lResult = Test.Failed
 
-      ElseIf (lType >= PacketType.QHS_P2) AndAlso (lByteCount > 1023) Then
+      ElseIf (lType >= PacketType.QHS_P2) AndAlso (lByteCount > MAX_QHS_PAYLOAD_LEN) Then
 
         ' QHS types accept up to 1023 bytes.
         mReporter.Report(IReporter.ReportWindows.TEST_WINDOW, "ERROR: Payload length for QHS packets must be <= 1023")
         lResult = Test.Failed
 
-      ElseIf (lType < PacketType.QHS_P2) AndAlso (lByteCount > 255) Then
+      ElseIf (lType < PacketType.QHS_P2) AndAlso (lByteCount > MAX_LE_PAYLOAD_LEN) Then
 
         ' Non-QHS LE types accept up to 255 bytes.
         mReporter.Report(IReporter.ReportWindows.TEST_WINDOW, "ERROR: Payload length for LE packets must be <= 255")
