@@ -32,12 +32,12 @@ Public Class RadRxPktStartTest
     Parameters.Add(New TestParameter($"Channel 3 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TestParameter($"Channel 4 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TestParameter($"Channel 5 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TestParameter("Payload", 4, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PayloadBitPattern)))
+    Parameters.Add(New TestParameter("Payload", CLng(PayloadBitPattern.PSEUDO_RANDOM), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PayloadBitPattern)))
     Parameters.Add(New TestParameter("Packet Type", CLng(PacketType.THREE_DH5), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PacketType)))
     Parameters.Add(New TestParameter("BT Address", 10116726529UL, TestParameter.DataType.BLUETOOTH_ADDRESS))
-    Parameters.Add(New TestParameter("Hop Channels", 0, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(HopMode)))
+    Parameters.Add(New TestParameter("Hop Channels", CLng(HopMode.SPECIFIED_CHANNELS), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(HopMode)))
     Parameters.Add(New TestParameter("Packet length (bytes)", 339, TestParameter.DataType.UNSIGNED_SHORT_INTEGER))
-    Parameters.Add(New TestParameter($"LT Address (0-{mMaxLtAddr})", 1, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TestParameter($"LT Address (0-{mMaxLtAddr})", DEFAULT_LTADDR, TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     ' Zero keeps reception running until it is stopped from outside this test.
     Parameters.Add(New TestParameter("Packet count", 0, TestParameter.DataType.UNSIGNED_SHORT_INTEGER))
     Parameters.Add(New TestParameter("Report interval (s)", CUInt(1), TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
@@ -146,7 +146,7 @@ Public Class RadRxPktStartTest
 
     Else
 
-      If (mHopMode = 0) Then
+      If (mHopMode = HopMode.SPECIFIED_CHANNELS) Then
 
         lStatsMode = StatsMode.SPECIFIED_HOP_CHANNELS_DIFFERENT
 

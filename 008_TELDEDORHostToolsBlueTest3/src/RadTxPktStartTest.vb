@@ -17,15 +17,15 @@ Public Class RadTxPktStartTest
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 3 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 4 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Channel 5 (0-{mMaxBredrChannel})", CByte(mMaxBredrChannel / 2), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
-    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Payload", 4, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PayloadBitPattern)))
+    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Payload", CLng(PayloadBitPattern.PSEUDO_RANDOM), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PayloadBitPattern)))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Packet Type", CLng(PacketType.THREE_DH5), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(PacketType)))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"Power (0-{mMaxPowerLevel})", mMaxPowerLevel, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
     ' The default address is held as a number. PerformTest passes its display string, not the
     ' number.
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("BT Address", 10116726529UL, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.BLUETOOTH_ADDRESS))
-    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Hop Channels", 0, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(HopMode)))
+    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Hop Channels", CLng(HopMode.SPECIFIED_CHANNELS), TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX, GetType(HopMode)))
     Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter("Packet length (bytes)", 339, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_SHORT_INTEGER))
-    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"LT Address (0-{mMaxLtAddr})", 1, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
+    Parameters.Add(New TELDEDOR.HostTools.Common.TestControl.TestParameter($"LT Address (0-{mMaxLtAddr})", DEFAULT_LTADDR, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.UNSIGNED_INTEGER_LIST_BOX))
 
   End Sub
 
@@ -55,7 +55,7 @@ Public Class RadTxPktStartTest
 
     ' With hop mode 1 the radio changes channel, so no single frequency is reported even if all
     ' five channels match.
-    If (lHopMode = 1) Then
+    If (lHopMode = HopMode.ALL_CHANNELS) Then
 
       lSameChannel = False
 
