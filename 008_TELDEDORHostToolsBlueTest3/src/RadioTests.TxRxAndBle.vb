@@ -39,7 +39,7 @@ Public Class LoopBackTest
 
     Public Sub New()
         MyBase.New("LOOP BACK")
-        Parameters.Add(New TestParameter("LO Freq. (MHz)", 2441, TestParameter.DataType.u16))
+        Parameters.Add(New TestParameter("LO Freq. (MHz)", DEFAULT_LO_FREQ, TestParameter.DataType.u16))
         AddPowerParamsPktTx()
     End Sub
 
@@ -131,7 +131,7 @@ Public Class RxData1Test
 
     Public Sub New()
         MyBase.New("RXDATA1")
-        Parameters.Add(New TestParameter("LO Freq. (MHz)", 2441, TestParameter.DataType.u16))
+        Parameters.Add(New TestParameter("LO Freq. (MHz)", DEFAULT_LO_FREQ, TestParameter.DataType.u16))
         Parameters.Add(New TestParameter("hi-side", False))
         Parameters.Add(New TestParameter("RX Attenuation", 0, TestParameter.DataType.u16))
     End Sub
@@ -165,7 +165,7 @@ Public MustInherit Class RxStartTest
     ''' </summary>
     Public Sub New(ByVal aName As String)
         MyBase.New(aName)
-        Parameters.Add(New TestParameter("LO Freq. (MHz)", 2441, TestParameter.DataType.u16))
+        Parameters.Add(New TestParameter("LO Freq. (MHz)", DEFAULT_LO_FREQ, TestParameter.DataType.u16))
         Parameters.Add(New TestParameter("hi-side", False))
         Parameters.Add(New TestParameter("RX Attenuation", 0, TestParameter.DataType.u16))
         Parameters.Add(New TestParameter("RX Mix Attn", 0, TestParameter.DataType.u16))
@@ -248,7 +248,7 @@ Public Class TxData1Test
 
     Public Sub New()
         MyBase.New("TXDATA1")
-        Parameters.Add(New TestParameter("LO Freq. (MHz)", 2441, TestParameter.DataType.u16))
+        Parameters.Add(New TestParameter("LO Freq. (MHz)", DEFAULT_LO_FREQ, TestParameter.DataType.u16))
         AddPowerParamsPktTx()
     End Sub
 
@@ -276,7 +276,7 @@ Public Class TxData3Test
 
     Public Sub New()
         MyBase.New("TXDATA3")
-        Parameters.Add(New TestParameter("LO Freq. (MHz)", 2441, TestParameter.DataType.u16))
+        Parameters.Add(New TestParameter("LO Freq. (MHz)", DEFAULT_LO_FREQ, TestParameter.DataType.u16))
         AddPowerParamsPktTx()
     End Sub
 
@@ -290,7 +290,7 @@ Public Class TxData4Test
 
     Public Sub New()
         MyBase.New("TXDATA4")
-        Parameters.Add(New TestParameter("LO Freq. (MHz)", 2441, TestParameter.DataType.u16))
+        Parameters.Add(New TestParameter("LO Freq. (MHz)", DEFAULT_LO_FREQ, TestParameter.DataType.u16))
         AddPowerParamsPktTx()
     End Sub
 
@@ -304,7 +304,7 @@ Public Class TxStartTest
 
     Public Sub New()
         MyBase.New("TXSTART")
-        Parameters.Add(New TestParameter("LO Freq. (MHz)", 2441, TestParameter.DataType.u16))
+        Parameters.Add(New TestParameter("LO Freq. (MHz)", DEFAULT_LO_FREQ, TestParameter.DataType.u16))
         ' The shape of the power parameter depends on the mode read here: a single value in
         ' attenuation mode, otherwise a two-element array of external then internal power.
         ' PerformTest reads the mode again and picks Value or ValueArray to match, so the mode
@@ -495,7 +495,7 @@ Public Class BleRadioTxTestBasic
         MyBase.New(BleRadioTest.TX_TEST_NAME)
         Parameters.Add(New TestParameter("Channel (0-39)", 0, TestParameter.DataType.u8))
         Parameters.Add(New TestParameter("Length (0-255)", 37, TestParameter.DataType.u8))
-        Parameters.Add(New TestParameter("Bit pattern", 0, TestParameter.DataType.u8, GetType(BleRadioTest.BitPattern)))
+        Parameters.Add(New TestParameter("Bit pattern", CLng(BleRadioTest.BitPattern.PSEUDO_RANDOM_BIT_SEQ_9), TestParameter.DataType.u8, GetType(BleRadioTest.BitPattern)))
     End Sub
 
     Public Overrides Function PerformTest() As Integer
@@ -656,8 +656,8 @@ Public Class BleRadioTxTestEnhanced
         MyBase.New(BleRadioTest.TX_TEST_NAME)
         Parameters.Add(New TestParameter("Channel (0-39)", 0, TestParameter.DataType.u8))
         Parameters.Add(New TestParameter("Length (0-255)", 37, TestParameter.DataType.u8))
-        Parameters.Add(New TestParameter("Bit pattern", 0, TestParameter.DataType.u8, GetType(BleRadioTest.BitPattern)))
-        Parameters.Add(New TestParameter("PHY", 1, TestParameter.DataType.u8, GetType(TxPhy)))
+        Parameters.Add(New TestParameter("Bit pattern", CLng(BleRadioTest.BitPattern.PSEUDO_RANDOM_BIT_SEQ_9), TestParameter.DataType.u8, GetType(BleRadioTest.BitPattern)))
+        Parameters.Add(New TestParameter("PHY", CLng(TxPhy.PHY_1M), TestParameter.DataType.u8, GetType(TxPhy)))
     End Sub
 
     Public Overrides Function PerformTest() As Integer
@@ -712,8 +712,8 @@ Public Class BleRadioRxTestEnhanced
         MyBase.New(BleRadioTest.RX_TEST_NAME)
         ContinuousEnabled = True
         Parameters.Add(New TestParameter("Channel (0-39)", 0, TestParameter.DataType.u8))
-        Parameters.Add(New TestParameter("PHY", 1, TestParameter.DataType.u8, GetType(RxPhy)))
-        Parameters.Add(New TestParameter("Mod. Index", 0, TestParameter.DataType.u8, GetType(ModIndex)))
+        Parameters.Add(New TestParameter("PHY", CLng(RxPhy.PHY_1M), TestParameter.DataType.u8, GetType(RxPhy)))
+        Parameters.Add(New TestParameter("Mod. Index", CLng(ModIndex.STANDARD), TestParameter.DataType.u8, GetType(ModIndex)))
         Parameters.Add(New TestParameter("Report Int (s)", 0, TestParameter.DataType.u32))
     End Sub
 

@@ -540,11 +540,11 @@ Public Class CfgHoppingSeqTest
     MyBase.New("CFG HOPPING SEQ")
     ' Five 16-bit masks cover 79 channels. The last mask has only 15 bits, which is why its
     ' default is 0x7FFF rather than 0xFFFF.
-    Parameters.Add(New TestParameter("Channels 15-0", CType(&HFFFF, Long), CType(2, TestParameter.DataType)))
-    Parameters.Add(New TestParameter("Channels 31-16", CType(&HFFFF, Long), CType(2, TestParameter.DataType)))
-    Parameters.Add(New TestParameter("Channels 47-32", CType(&HFFFF, Long), CType(2, TestParameter.DataType)))
-    Parameters.Add(New TestParameter("Channels 63-48", CType(&HFFFF, Long), CType(2, TestParameter.DataType)))
-    Parameters.Add(New TestParameter("Channels 78-64", CType(&H7FFF, Long), CType(2, TestParameter.DataType)))
+    Parameters.Add(New TestParameter("Channels 15-0", CType(&HFFFF, Long), TestParameter.DataType.bin))
+    Parameters.Add(New TestParameter("Channels 31-16", CType(&HFFFF, Long), TestParameter.DataType.bin))
+    Parameters.Add(New TestParameter("Channels 47-32", CType(&HFFFF, Long), TestParameter.DataType.bin))
+    Parameters.Add(New TestParameter("Channels 63-48", CType(&HFFFF, Long), TestParameter.DataType.bin))
+    Parameters.Add(New TestParameter("Channels 78-64", CType(&H7FFF, Long), TestParameter.DataType.bin))
   End Sub
 
   Public Overrides Function PerformTest() As Integer
