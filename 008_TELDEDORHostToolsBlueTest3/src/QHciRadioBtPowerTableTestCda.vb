@@ -29,13 +29,13 @@ Public Class RadPowerTableGetTestCda
          mReporter.Report(IReporter.ReportWindows.All, "----------------------------------------------------------------------")
          ' The / operator yields a Double and CByte rounds it. For 240 octets this gives
          ' entries 0 to 11.
-         For tableEntry As Byte = 0 To CByte(CByte(readDataLen / 20) - 1)
-            Dim tableEntryOffset As Integer = 20 * tableEntry
+         For tableEntry As Byte = 0 To CByte(CByte(readDataLen / POWER_TABLE_ENTRY_OCTETS) - 1)
+            Dim tableEntryOffset As Integer = POWER_TABLE_ENTRY_OCTETS * tableEntry
 
-            For subset As Integer = 0 To 3
+            For subset As Integer = 0 To NUM_SUBSETS - 1
                ' The offset is 20 per entry plus 5 per subset, so entry 2, subset 3 starts at
                ' octet 55.
-               Dim powerTableEntrySubsetOffset As Integer = tableEntryOffset + (subset * 5)
+               Dim powerTableEntrySubsetOffset As Integer = tableEntryOffset + (subset * NUM_SUBSET_OCTETS)
                ' The subset index formats as its PowerTableEntrySubset name.
                Dim paAttenStr As String = String.Format("{0,6}: 0x{1:X2}   0x{2:X2}   0x{3:X2}", CType(subset, PowerTableEntrySubset), readData(powerTableEntrySubsetOffset), readData(powerTableEntrySubsetOffset + 1), readData(powerTableEntrySubsetOffset + 2))
 
@@ -76,7 +76,7 @@ Public Class RadPowerTableSetTestCda
       Dim tableEntryTp As New TestParameter(String.Format("Table entry (0-{0})", mMaxPowerLevel), mMaxPowerLevel, TestParameter.DataType.INDEX)
       Parameters.Add(tableEntryTp)
 
-      Parameters.Add(New TestParameter("Subset", 0L, TestParameter.DataType.INDEX, GetType(PowerTableEntrySubset)))
+      Parameters.Add(New TestParameter("Subset", CLng(PowerTableEntrySubset.BR), TestParameter.DataType.INDEX, GetType(PowerTableEntrySubset)))
 
       Dim paAttenTp As New TestParameter(String.Format("Atten. (hex, 0-{0:X2})", MAX_PA_ATTEN), DEFAULT_PA_ATTEN, TestParameter.DataType.HEX)
       Parameters.Add(paAttenTp)
@@ -125,7 +125,7 @@ Public Class RadPowerTableSetTestCda
          Dim readDataLen As Byte
          result = ReadPowerTable(readDataOctets, readData, readDataLen)
          If result = 1 Then   'SUCCESS
-            Dim activePowerLevels As Byte = CByte(readDataLen / 20)
+            Dim activePowerLevels As Byte = CByte(readDataLen / POWER_TABLE_ENTRY_OCTETS)
 
             'Validate the table entry
             If tableEntry > (activePowerLevels - 1) Then
@@ -134,7 +134,7 @@ Public Class RadPowerTableSetTestCda
             Else
                ' Entry 2, subset 3 gives 40 + 15 = 55, so atten, mag and exp go to octets 55 to
                ' 57.
-               Dim idx As Integer = CInt(CByte(20 * tableEntry)) + CInt(CByte(subset * 5))
+               Dim idx As Integer = CInt(POWER_TABLE_ENTRY_OCTETS * tableEntry) + CInt(subset * NUM_SUBSET_OCTETS)
                readData(idx) = paAtten
                readData(idx + 1) = mag
                readData(idx + 2) = exp
@@ -194,7 +194,7 @@ Public Class RadPowerTableGetTestCda2
          For tableEntry As Byte = 0 To CByte(CByte(readDataLen / POWER_TABLE_ENTRY_OCTETS) - 1)
             Dim tableEntryOffset As Integer = POWER_TABLE_ENTRY_OCTETS * tableEntry
 
-            For subset As Integer = 0 To 3
+            For subset As Integer = 0 To NUM_SUBSETS - 1
                Dim powerTableEntrySubsetOffset As Integer = tableEntryOffset + (subset * NUM_SUBSET_OCTETS)
                ' Octet 3 packs LutIdx in bits 2 to 4 and AmCal in bit 5. For example, 0x2C
                ' gives LutIdx 3 and AmCal 1.
@@ -254,7 +254,7 @@ Public Class RadPowerTableSetTestCda2
       Dim tableEntryTp As New TestParameter(String.Format("Table entry (0-{0})", mMaxPowerLevel), mMaxPowerLevel, TestParameter.DataType.INDEX)
       Parameters.Add(tableEntryTp)
 
-      Parameters.Add(New TestParameter("Subset", 0L, TestParameter.DataType.INDEX, GetType(PowerTableEntrySubset)))
+      Parameters.Add(New TestParameter("Subset", CLng(PowerTableEntrySubset.BR), TestParameter.DataType.INDEX, GetType(PowerTableEntrySubset)))
 
       Dim magTp As New TestParameter(String.Format("Mag. (hex, 0-{0:X})", MAX_MAG), DEFAULT_MAG, TestParameter.DataType.HEX)
       Parameters.Add(magTp)
