@@ -113,7 +113,7 @@ Public Class StartAudioLoopbackTest
                     If testReturn = PASS Then
                         If srcDev = StreamDevice.CODEC OrElse srcDev = StreamDevice.DIGITAL_MIC Then
                             ' Only CODEC and DIGITAL_MIC sources get this setting.
-                            testReturn = teAudioConfigure(TestEngine.TestEngineHandle, [loop].SourceId, 1825, 1800)
+                            testReturn = teAudioConfigure(TestEngine.TestEngineHandle, [loop].SourceId, STREAM_AUDIO_DIGITAL_GAIN_KEYID, 1800)
                             If Not testReturn = PASS Then
                                 mReporter.Report(IReporter.ReportWindows.LIVE, "ERROR: Failed to configure digital gain.")
                             End If
@@ -124,7 +124,7 @@ Public Class StartAudioLoopbackTest
                         If sinkDev = StreamDevice.CODEC Then
                             ' Only a CODEC sink gets this setting. The tone test sends the
                             ' same key and value.
-                            testReturn = teAudioConfigure(TestEngine.TestEngineHandle, [loop].SinkId, 802, 0)
+                            testReturn = teAudioConfigure(TestEngine.TestEngineHandle, [loop].SinkId, STREAM_CODEC_DAC_MODE_KEYID, STREAM_CODEC_DAC_MODE_CLASS_AB)
                             If Not testReturn = PASS Then
                                 mReporter.Report(IReporter.ReportWindows.LIVE, "ERROR: Failed to configure DAC mode.")
                             End If
@@ -451,7 +451,7 @@ Public Class StartAudioToneTest
         If testReturn = PASS AndAlso TestEngine.ChipFamily = ChipFamilyType.CSRA68100 Then
 
             ' Same DAC mode setting as the loopback test, applied only on this family.
-            testReturn = teAudioConfigure(TestEngine.TestEngineHandle, mSinkId, 802, 0)
+            testReturn = teAudioConfigure(TestEngine.TestEngineHandle, mSinkId, STREAM_CODEC_DAC_MODE_KEYID, STREAM_CODEC_DAC_MODE_CLASS_AB)
 
             'Let the test return handler do the reporting if it failed on last call
             If Not testReturn = PASS Then

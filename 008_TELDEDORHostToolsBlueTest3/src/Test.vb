@@ -213,7 +213,7 @@ Public MustInherit Class AudioLoopbackTest
         Dim lRes As Integer = 1
         For Each lAudioLoop In mAudioLoops
             ' lRes is 1 at the start of every pass, because a failure exits the loop.
-            If (TestEngine.ChipFamily = 5 AndAlso lAudioLoop.OperatorId > 0) Then
+            If (TestEngine.ChipFamily = ChipFamilyType.CSRA68100 AndAlso lAudioLoop.OperatorId > 0) Then
                 Dim lOperatorIds As UShort() = {lAudioLoop.OperatorId}
                 lRes = Global.TestEngine.teAudioStopOperators(TestEngine.TestEngineHandle, lOperatorIds, 1)
                 If (lRes <> 1) Then
@@ -224,7 +224,7 @@ Public MustInherit Class AudioLoopbackTest
             If (lRes = 1 AndAlso lAudioLoop.TransformId0 > 0) Then
                 lRes = Global.TestEngine.teAudioDisconnect(TestEngine.TestEngineHandle, lAudioLoop.TransformId0)
                 If (lRes <> 1) Then
-                    If (TestEngine.ChipFamily = 5) Then
+                    If (TestEngine.ChipFamily = ChipFamilyType.CSRA68100) Then
                         mReporter.Report(IReporter.ReportWindows.RPT_INFO, String.Format("ERROR: Failed to disconnect audio between source channel {0} and passthrough operator.", lAudioLoop.SourceChannelId))
                     Else
                         mReporter.Report(IReporter.ReportWindows.RPT_INFO, String.Format("ERROR: Failed to disconnect audio between source channel {0} and sink channel {1}.", lAudioLoop.SourceChannelId, lAudioLoop.SinkChannelId))
@@ -232,7 +232,7 @@ Public MustInherit Class AudioLoopbackTest
                 End If
             End If
 
-            If (TestEngine.ChipFamily = 5) Then
+            If (TestEngine.ChipFamily = ChipFamilyType.CSRA68100) Then
                 If (lRes = 1 AndAlso lAudioLoop.TransformId1 > 0) Then
                     lRes = Global.TestEngine.teAudioDisconnect(TestEngine.TestEngineHandle, lAudioLoop.TransformId1)
                     If (lRes <> 1) Then
