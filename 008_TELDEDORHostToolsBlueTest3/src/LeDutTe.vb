@@ -102,7 +102,7 @@ Public Class LeDutTe
             Return Leert(aChannel, 1, 0)
         End If
 
-        lRes = CheckTeRes(TestEngine.radiotestBle(mConnHandle, 1, aChannel, 0, 0), "BLE TEST RX")
+        lRes = CheckTeRes(TestEngine.radiotestBle(mConnHandle, BleRadioTest.TestCommands.TEST_RX, aChannel, 0, 0), "BLE TEST RX")
         If lRes = 1 Then
             mTestModeActive = True
         End If
@@ -114,7 +114,7 @@ Public Class LeDutTe
             Return Leett(aChannel, aLength, aPayloadType, 1)
         End If
 
-        lRes = CheckTeRes(TestEngine.radiotestBle(mConnHandle, 2, aChannel, aLength, aPayloadType), "BLE TEST TX")
+        lRes = CheckTeRes(TestEngine.radiotestBle(mConnHandle, BleRadioTest.TestCommands.TEST_TX, aChannel, aLength, aPayloadType), "BLE TEST TX")
         If lRes = 1 Then
             mTestModeActive = True
         End If
@@ -155,7 +155,7 @@ Public Class LeDutTe
                     mTestModeActive = False
                 End If
             Else
-                lRes = CheckTeRes(TestEngine.radiotestBle(mConnHandle, 0, 0, 0, 0), "BLE TEST END")
+                lRes = CheckTeRes(TestEngine.radiotestBle(mConnHandle, BleRadioTest.TestCommands.TEST_END, 0, 0, 0), "BLE TEST END")
                 If lRes = 1 Then
                     mTestModeActive = False
                     ' The radiotest path has no packet count of its own, so for RX it is read

@@ -16,7 +16,7 @@ Public Class TesterIfDialog
     ''' These defaults are replaced in the constructor by whatever the control loads.
     ''' </summary>
     Private mBaud As UInteger = 9600
-    Private mProtocol As LeTesterInterface.UartProtocol = 0
+    Private mProtocol As LeTesterInterface.UartProtocol = LeTesterInterface.UartProtocol.TWO_WIRE
 
     Public ReadOnly Property TesterIfEnabled() As Boolean
         Get
