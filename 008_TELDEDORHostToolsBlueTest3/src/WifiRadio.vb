@@ -98,7 +98,7 @@ Public Class WifiTxTest
       Parameters.Add(pwrModeTp)
 
       ' The default of 16 in half-dB steps is 8 dBm.
-      Dim pwrValTp As New TestParameter("Power (dBm x2)", 16L, TestParameter.DataType.LONG_Renamed)
+      Dim pwrValTp As New TestParameter("Power (dBm x2)", DEFAULT_SPECIFIED_POWER, TestParameter.DataType.LONG_Renamed)
       Parameters.Add(pwrValTp)
 
       Dim dutyCycleTp As New TestParameter("Duty Cycle", DEFAULT_DUTY_CYCLE, TestParameter.DataType.INDEX)

@@ -22,7 +22,7 @@ Public Class WifiRxTest
     Public Sub New()
         MyBase.New("WIFI RX")
         Me.ContinuousEnabled = True
-        Me.Parameters.Add(New TestParameter("Start/Stop", 0, TestParameter.DataType.ENUM, GetType(RxControl)))
+        Me.Parameters.Add(New TestParameter("Start/Stop", CLng(RxControl.RX_START), TestParameter.DataType.ENUM, GetType(RxControl)))
         Me.Parameters.Add(New TestParameter("Frequency (MHz)", 2442, TestParameter.DataType.RANGE))
         Me.Parameters.Add(New TestParameter("Report interval (s)", 1, TestParameter.DataType.ENUM))
     End Sub
