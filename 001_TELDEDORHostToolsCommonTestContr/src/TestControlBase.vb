@@ -98,11 +98,11 @@ Partial Public Class TestControlBase
     ''' aFormatString receives the bit field as argument {0}.
     ''' </summary>
     Public Sub ReportBits(ByVal aReportWindow As IReporter.ReportWindows, ByVal aFormatString As String, ByVal aBitField As System.UInt32) Implements IReporter.ReportBits
-        Report(IReporter.ReportWindows.Standard, String.Format(aFormatString, aBitField))
+        Report(aReportWindow, String.Format(aFormatString, aBitField))
     End Sub
 
     Public Sub ReportBits(ByVal aReportWindow As IReporter.ReportWindows, ByVal aFormatString As String, ByVal aBitField As System.UInt64) Implements IReporter.ReportBits
-        Report(IReporter.ReportWindows.Standard, String.Format(aFormatString, aBitField))
+        Report(aReportWindow, String.Format(aFormatString, aBitField))
     End Sub
 
 #End Region 'Reporter
@@ -291,10 +291,13 @@ Partial Public Class TestControlBase
         lValid = Me.ValidateTestArguments()
         If lValid Then
             mTestMutex.WaitOne()
-            lMessage = mCurrentTest.DescribeCommand
-            If Not String.IsNullOrEmpty(lMessage) Then Report(IReporter.ReportWindows.Standard, lMessage)
-            PerformTest(mCurrentTest)
-            mTestMutex.ReleaseMutex()
+            Try
+                lMessage = mCurrentTest.DescribeCommand
+                If Not String.IsNullOrEmpty(lMessage) Then Report(IReporter.ReportWindows.Standard, lMessage)
+                PerformTest(mCurrentTest)
+            Finally
+                mTestMutex.ReleaseMutex()
+            End Try
         Else
             Report(IReporter.ReportWindows.Standard, _
                             "Validation failed for highlighted parameter (reverted to previous value).")
@@ -350,6 +353,7 @@ Partial Public Class TestControlBase
     Private Sub TestList_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListBoxTests.SelectedIndexChanged
         Dim lIndex As Integer
 
+        If ListBoxTests.SelectedItem Is Nothing Then Return
         lIndex = TestIndexFromName(ListBoxTests.SelectedItem.ToString)
         If lIndex <> -1 Then
             ' Reselecting the current test (names compared without case) leaves its editors
@@ -394,20 +398,24 @@ Partial Public Class TestControlBase
         Return lSuccess
     End Function
     Private Sub StopLogging()
-        If mLogWriter IsNot Nothing Then
-            ' A blank line ends each session in the file.
-            mLogWriter.WriteLine()
-            mLogWriter.Close()
-            mLogWriter = Nothing
-        End If
+        SyncLock mLogLock
+            If mLogWriter IsNot Nothing Then
+                ' A blank line ends each session in the file.
+                mLogWriter.WriteLine()
+                mLogWriter.Close()
+                mLogWriter = Nothing
+            End If
+        End SyncLock
     End Sub
     Private Sub LogMessage(ByVal aText As String)
-        If mLogWriter IsNot Nothing Then
-            mLogWriter.WriteLine(aText)
-            ' Flushed after every line so the file is complete up to the last message if the
-            ' process stops.
-            mLogWriter.Flush()
-        End If
+        SyncLock mLogLock
+            If mLogWriter IsNot Nothing Then
+                mLogWriter.WriteLine(aText)
+                ' Flushed after every line so the file is complete up to the last message if the
+                ' process stops.
+                mLogWriter.Flush()
+            End If
+        End SyncLock
     End Sub
 #End Region 'Form Event Handlers
 
@@ -481,7 +489,7 @@ Partial Public Class TestControlBase
 
                 ' Selecting the first entry raises SelectedIndexChanged, which loads that
                 ' test's parameters.
-                SetListBoxSelectedIndex(ListBoxTests, 0)
+                If ListBoxTests.Items.Count > 0 Then SetListBoxSelectedIndex(ListBoxTests, 0)
 
                 Me.OnConnectionSuccess()
                 EnableButtons(True)
@@ -551,7 +559,7 @@ Partial Public Class TestControlBase
         ' effect once that run returns. The next run is scheduled only when this run
         ' succeeded, no stop was requested and the test still has ContinuousEnabled.
         mTestMutex.WaitOne()
-        If lOK And Not mStopTest And mContinuousTest.ContinuousEnabled Then
+        If lOK AndAlso Not mStopTest AndAlso mContinuousTest IsNot Nothing AndAlso mContinuousTest.ContinuousEnabled Then
             Me.CreateTestTimer(mContinuousTest.GetContinuousTestPeriod)
         Else
             ' Stop the test if it failed or because StopCurrentTest was called
@@ -810,6 +818,7 @@ Partial Public Class TestControlBase
 #Region "Construction and destruction"
     Private mLogFileName As String
     Private mLogWriter As TextWriter
+    Private ReadOnly mLogLock As New Object
 
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
         Dim lBasePath As String
