@@ -31,6 +31,7 @@ Public Class TestParameterEditor
 
             For Each Element As Control In Me.mDynTextBoxes
                 Me.Controls.Remove(Element)
+                Element.Dispose()
             Next
             mDynTextBoxes.Clear()
             If Me.mTestParameter IsNot Nothing Then
