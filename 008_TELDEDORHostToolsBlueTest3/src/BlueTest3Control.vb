@@ -109,6 +109,7 @@ Public Class BlueTest3Control
         ' The tester interface is reopened on every successful connection while enabled in the
         ' dialog.
         If mTesterIfDialog.TesterIfEnabled Then
+            CloseTesterIf()
             OpenTesterIf()
         End If
         OnModeChange()
