@@ -367,17 +367,16 @@ Public Class StartAudioToneTest
         'Connect the audio sink
         If testReturn = PASS Then
             testReturn = ConnectAudio(CType(streamDevId, UShort), Parameters.Item(1).Value, channel)
+            If testReturn = PASS Then
+                ' The flag is set once the sink, operator and connection are in place, so a
+                ' later start or stop releases them even if the tone then fails to play.
+                mRunningToneTest = True
+            End If
         End If
 
         'Send operator message
         If testReturn = PASS Then
             testReturn = PlayOperatorMessage()
-            If testReturn = PASS Then
-                ' The flag is set only after the message and start both pass. If ConnectAudio
-                ' passed and PlayOperatorMessage failed, the flag stays False and a later
-                ' start skips StopAndDisconnect.
-                mRunningToneTest = True
-            End If
         End If
 
         Return testReturn
