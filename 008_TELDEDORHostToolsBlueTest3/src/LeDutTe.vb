@@ -142,14 +142,14 @@ Public Class LeDutTe
     End Function
 
     ''' <summary>
-    ''' Returns True without touching the chip when no test is active. The Bc7 threshold here is
-    ''' lower than the Bc8 used to start, so a Bc7 test started with radiotestBle is ended with
-    ''' hciLeTestEnd. The flag stays set if ending fails, so the call can be repeated.
+    ''' Returns True without touching the chip when no test is active. The Bc8 threshold here
+    ''' matches the one used to start, so a test is ended on the same path that began it.
+    ''' The flag stays set if ending fails, so the call can be repeated.
     ''' </summary>
     Public Overrides Function Lete(aRxRunning As Boolean, ByRef aNumPackets As UShort) As Boolean
         Dim lRes As Integer = 1
         If (mTestModeActive) Then
-            If (mTestEngine.ChipIsMulti AndAlso mTestEngine.ChipType >= XapHelperClr.XapHelper.ChipTypes.Bc7) Then
+            If (mTestEngine.ChipIsMulti AndAlso mTestEngine.ChipType >= XapHelperClr.XapHelper.ChipTypes.Bc8) Then
                 lRes = CheckTeRes(TestEngine.hciLeTestEnd(mConnHandle, aNumPackets), "BLE TEST END")
                 If lRes = 1 Then
                     mTestModeActive = False
