@@ -136,9 +136,6 @@ Public Class WifiTxTest
             If (mode = TxMode.FRAME OrElse mode = TxMode.TX99) AndAlso (pktLen < MIN_PACKET_LEN OrElse pktLen > MAX_PACKET_LEN) Then
                mReporter.Report(IReporter.ReportWindows.Results, String.Format("ERROR: Packet length must be between {0} and {1}", MIN_PACKET_LEN, MAX_PACKET_LEN))
                result = 0
-            ElseIf maxPkts > 0 AndAlso mode <> TxMode.OFF AndAlso mode <> TxMode.FRAME Then
-               'Max packets only for frame mode
-               mReporter.Report(IReporter.ReportWindows.Results, "WARNING: Max. Packets value ignored due to selected mode.")
             ElseIf mode = TxMode.SINE AndAlso pwrMode = PowerMode.SPECIFIED Then
                'Check for SPECIFIED power in SINE mode
                mReporter.Report(IReporter.ReportWindows.Results, "WARNING: Power settings ignored due to selected mode.")
@@ -153,6 +150,10 @@ Public Class WifiTxTest
                   mReporter.Report(IReporter.ReportWindows.Results, String.Format("ERROR: Duty Cycle must be between {0} and {1}", MIN_DUTY_CYCLE, MAX_DUTY_CYCLE))
                   result = 0
                End If
+            End If
+            If result = 1 AndAlso maxPkts > 0 AndAlso mode <> TxMode.OFF AndAlso mode <> TxMode.FRAME Then
+               'Max packets only for frame mode
+               mReporter.Report(IReporter.ReportWindows.Results, "WARNING: Max. Packets value ignored due to selected mode.")
             End If
          End If
       End If
