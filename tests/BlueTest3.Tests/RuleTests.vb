@@ -29,6 +29,15 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub WifiTx_APowerAboveTheMaximumIsRefused_AlsoWhenMaxPacketsIsIgnored()
+        Using b As New Bench("cda2")
+            Dim r = b.Run("WIFI TX", Nothing, Nothing, Nothing, Nothing, "10", Nothing, "Specified", "40")
+            Assert.Contains("ERROR: Power value must be less than 35.", r)
+            Assert.DoesNotContain("successful", r)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ContinuousTest_EndsAtItsPacketLimit()
         Using b As New Bench("cda2")
             Dim editors = b.Pick("ENHANCED RX")

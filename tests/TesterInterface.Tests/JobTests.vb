@@ -98,6 +98,18 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Reconnecting_AfterALostHandle_ClosesTheOpenInterfaceBeforeOpeningANewOne()
+        Using r As New Rig(UartProtocol.HCI)
+            Dim before = r.Control.TesterIf
+            Global.TestEngine.closeTestEngine(CType(TELDEDOR.HostTools.Common.TestControl.TestBase.DeviceControl, Device).TestEngineHandle)
+            r.Find(Of Button)("ButtonUser1").PerformClick()
+            Assert.True(Rig.WaitFor(Function() r.Control.TesterIf IsNot before AndAlso r.Control.TesterIf.Connected))
+            Assert.False(before.Connected)
+            Assert.Equal("00", Hex(r.Tester.Hci(&HC03)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Closing_WhileTheTesterIsActive_AsksFirst()
         Using r As New Rig(UartProtocol.HCI)
             r.Tester.Hci(&HC03)
