@@ -97,11 +97,11 @@ Public Class BlueTest3Control
     End Sub
 
     Private Sub BlueTest3Control1_ConnectionSuccess(sender As Object, e As EventArgs) Handles MyBase.ConnectionSuccess
-        ' Multi chips lose the warm reset. Chip type 38 keeps the cold reset button's earlier
+        ' Multi chips lose the warm reset. An Atlas chip keeps the cold reset button's earlier
         ' state and text.
         If TestEngine.ChipIsMulti Then
             ButtonUser2.Visible = False
-            If Not TestEngine.ChipType = 38 Then
+            If Not TestEngine.ChipType = XapHelper.ChipTypes.ChipAtlas Then
                 ButtonUser1.Visible = True
                 ButtonUser1.Text = "Reset"
             End If
