@@ -470,8 +470,8 @@ Public Class StartAudioToneTest
 
         If testReturn = PASS Then
             ' Adding 8192 to the operator ID gives the point it feeds the sink from, as in the
-            ' loopback test. An ID of 100 gives 8292. The +0 does not change the value.
-            Dim inputPort As UShort = CUShort(CUShort(mOperatorIds(0) + 0) + 8192)
+            ' loopback test. An ID of 100 gives 8292.
+            Dim inputPort As UShort = CUShort(mOperatorIds(0) + 8192)
             testReturn = teAudioConnect(TestEngine.TestEngineHandle, inputPort, mSinkId, mTransformId)
 
             'Let the test return handler do the reporting if it failed on last call
