@@ -83,12 +83,17 @@ Namespace TELDEDOR.HostTools.Common.TesterInterface
             mReader.Start()
         End Sub
 
-        ''' <summary>Stops reading and releases the port; may be called from a TifEvent handler.</summary>
+        ''' <summary>
+        ''' Stops reading and releases the port; may be called from a TifEvent handler. From another
+        ''' thread it waits, a second at most, for the reader to let go of the line, so that the
+        ''' reader takes no byte meant for a port opened next.
+        ''' </summary>
         Public Sub Close()
             mStop = True
             mConnected = False
             mInitiated = False
             If mPort IsNot Nothing Then mPort.Close()
+            If mReader IsNot Nothing AndAlso mReader IsNot Thread.CurrentThread Then mReader.Join(1000)
         End Sub
 
         ''' <summary>
