@@ -156,8 +156,7 @@ Public Class TestParameterEditor
             IsValid = Me.ComboBoxValue.SelectedIndex >= 0
             If IsValid Then
                 Dim Pair As NamedValue = CType(Me.ComboBoxValue.SelectedItem, NamedValue)
-                ' The value is passed as decimal text and parsed by the parameter's Type.
-                IsValid = Me.mTestParameter.Validate(New String() {Pair.Value.ToString()})
+                IsValid = Me.mTestParameter.Validate(New String() {Me.PickedText(Pair.Value)})
             End If
             If IsValid = False Then
                 Me.ComboBoxValue.Focus()
@@ -185,7 +184,7 @@ Public Class TestParameterEditor
                     ' The first member whose name matches wins, so duplicate descriptions all
                     ' resolve to the first.
                     If displayName = Me.ComboBoxValue.SelectedItem.ToString Then
-                        IsValid = Me.mTestParameter.Validate(New String() {fi.GetRawConstantValue().ToString()})
+                        IsValid = Me.mTestParameter.Validate(New String() {Me.PickedText(CLng(fi.GetRawConstantValue()))})
                         Exit For
                     End If
 
@@ -198,6 +197,20 @@ Public Class TestParameterEditor
         End If
 
         Return IsValid
+    End Function
+
+    ''' <summary>
+    ''' A value picked from the drop-down as the text Validate parses for the parameter's Type: hex
+    ''' digits for the x types, decimal for the others.
+    ''' </summary>
+    Private Function PickedText(ByVal aValue As Long) As String
+        Select Case Me.mTestParameter.Type
+            Case TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.x, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.x2,
+                 TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.x4, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.x8,
+                 TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.x12, TELDEDOR.HostTools.Common.TestControl.TestParameter.DataType.x16
+                Return aValue.ToString("X")
+        End Select
+        Return aValue.ToString()
     End Function
 
     ''' <summary>

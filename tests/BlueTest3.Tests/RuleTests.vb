@@ -19,6 +19,27 @@ Public Class RuleTests
         Assert.Equal(value, p.Value)
     End Sub
 
+    Private Enum HexPick
+        Sixteen = 16
+        ThirtyTwo = 32
+    End Enum
+
+    <Fact>
+    Public Sub Editor_AValuePickedFromTheDropDownIsStoredAsPicked_AlsoForAHexType()
+        Using f As New Form, listEd As New TestParameterEditor, enumEd As New TestParameterEditor
+            f.Controls.AddRange({listEd, enumEd})
+            f.Show()
+            Dim listP As New TestParameter("p", 16L, TestParameter.DataType.x2, New Long() {16, 32})
+            Dim enumP As New TestParameter("e", 16L, TestParameter.DataType.x2, GetType(HexPick))
+            listEd.TestParameter = listP
+            enumEd.TestParameter = enumP
+            listEd.Controls.OfType(Of ComboBox)().Single().SelectedIndex = 1
+            enumEd.Controls.OfType(Of ComboBox)().Single().SelectedIndex = 1
+            Assert.True(listEd.Validate() And enumEd.Validate())
+            Assert.Equal({32L, 32L}, {listP.Value, enumP.Value})
+        End Using
+    End Sub
+
     <Fact>
     Public Sub InvalidEntry_IsReportedAndTheTestDoesNotRun()
         Using b As New Bench("bc7")
